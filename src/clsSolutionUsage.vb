@@ -1,0 +1,77 @@
+Imports Newtonsoft.Json
+Imports System.Threading
+
+''' <summary>
+''' Counters for one solution for the UTC day in CurrentDate. Every "Last" property is a UTC
+''' timestamp.
+''' </summary>
+Public Class clsSolutionUsage
+
+    Public Property CurrentDate As Date
+
+    Public Property MessagesInLast As Date
+    Public Property MessagesIn As Integer
+    Public Property MessagesOut As Integer
+    Public Property MessagesStarted As Integer
+    Public Property MessagesFailed As Integer
+    Public Property MessagesFailedLast As Date
+    Public Property MessagesCompleted As Integer
+    Public Property MessagesCompletedLast As Date
+    Public Property WebMessageStoreViewCount As Integer
+    Public Property BytesIn As Long
+    Public Property LastError As String = ""
+
+    Public Sub IncMessagesIn()
+        Dim x As Integer = Me.MessagesIn
+        Interlocked.Increment(x)
+        Me.MessagesIn = x
+        Me.MessagesInLast = Now.ToUniversalTime
+    End Sub
+
+    Public Sub IncMessagesCompleted()
+        Dim x As Integer = Me.MessagesCompleted
+        Interlocked.Increment(x)
+        Me.MessagesCompleted = x
+        Me.MessagesCompletedLast = Now.ToUniversalTime
+    End Sub
+    Public Sub IncMessagesFailed()
+        Dim x As Integer = Me.MessagesFailed
+        Interlocked.Increment(x)
+        Me.MessagesFailed = x
+        Me.MessagesFailedLast = Now.ToUniversalTime
+    End Sub
+    Public Sub IncMessageStoreWebView()
+        Dim x As Integer = Me.WebMessageStoreViewCount
+        Interlocked.Increment(x)
+        Me.WebMessageStoreViewCount = x
+
+    End Sub
+    Public Sub IncBytesReceived(ByVal Bytes As Long)
+        Dim x As Long = Me.BytesIn
+        ' A negative Bytes lowers the total.
+        Interlocked.Add(x, Bytes)
+        Me.BytesIn = x
+    End Sub
+
+    Public Sub New()
+
+        ' Only the UTC date is kept, with the time at midnight.
+        Me.CurrentDate = Now.ToUniversalTime.Date
+    End Sub
+    Public Sub Clear()
+        ' Nothing sets a Date to Date.MinValue. Clear also starts the day again at today's UTC
+        ' date.
+        Me.MessagesInLast = Nothing
+        Me.MessagesCompletedLast = Nothing
+        Me.MessagesFailedLast = Nothing
+        Me.MessagesIn = 0
+        Me.MessagesOut = 0
+        Me.MessagesCompleted = 0
+        Me.MessagesStarted = 0
+        Me.MessagesFailed = 0
+        Me.WebMessageStoreViewCount = 0
+        Me.BytesIn = 0
+        Me.LastError = ""
+        Me.CurrentDate = Now.ToUniversalTime.Date
+    End Sub
+End Class
