@@ -237,7 +237,7 @@ Public Class clsMessageSources
 
     <Newtonsoft.Json.JsonIgnore>
     <LiteDB.BsonIgnore>
-    Default Public ReadOnly Property CountActive(Optional NotId As String = "") As Integer
+    Public ReadOnly Property CountActive(Optional NotId As String = "") As Integer
         Get
             'Thread Safe
 

@@ -234,6 +234,14 @@ Public Class clsActionBuiltInStore
     Property SQLParameters As String = ""
     Property ReturnAs As Integer
     Property AssignTo As String = ""
+    ''' <summary>
+    ''' The ReturnAs numbers, shared by the embedded files store step.
+    ''' </summary>
+    Public Enum ReturnAsEnum
+        Text
+        Json
+        CSV
+    End Enum
 
     <Newtonsoft.Json.JsonIgnore>
     <LiteDB.BsonIgnore>
@@ -260,7 +268,7 @@ Public Class clsActionBuiltInStore
 
     <Newtonsoft.Json.JsonIgnore>
     <LiteDB.BsonIgnore>
-    ReadOnly Property ConnectionString(DBName As String) As String
+    Default ReadOnly Property ConnectionString(DBName As String) As String
         Get
             ' For example, DBName "Orders" with Password "x" gives
             ' "Filename=<store>Orders.db;Connection=shared;Password=x;", with "ReadOnly=true;"

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports Newtonsoft.Json
 Imports LiteDB
-Imports ThinkAutomationCoreClasses.ThinkAutomation.TGlobals
+Imports ThinkAutomationCoreClasses.TGlobals
 
 Public Class clsActionCSV
 

@@ -76,7 +76,7 @@ Public Class clsMessageSourceTypeFilePickup
 
     Public Sub CreateFilePickupAddVectors(ThisAutomation As clsAutomation, CollectionName As String)
 
-        ThisAutomation.ActionList.AddComment()
+        ThisAutomation.ActionList.AddComment("")
         ThisAutomation.ActionList.AddComment("Convert Document To Text")
         'If not attaching, convert into content into DocumentText
         'Get the extension if not attaching
@@ -93,7 +93,7 @@ Public Class clsMessageSourceTypeFilePickup
             Action = CType(NewAction.ActionObject, clsActionSet)
             Action.Name = "Extension"
             Action.Value = "%Path%"
-            Action.Operation = OperationTypes.FileExtension
+            Action.Operation = clsActionSet.SetActionOperationType.FileExtension
             'Only extract body for specific items
             NewAction = ThisAutomation.ActionList.Create("If")
             Dim NewCondition As New clsConditionLine
@@ -118,7 +118,7 @@ Public Class clsMessageSourceTypeFilePickup
         Else
             'Use the message body as the document text
             Action.Value = "%Msg_Body%"
-            Action.Operation = OperationTypes.GroupReplace
+            Action.Operation = clsActionSet.SetActionOperationType.GroupReplace
             'Create the path as the subject for good measure
             NewAction = ThisAutomation.ActionList.Create("Set")
             Action = CType(NewAction.ActionObject, clsActionSet)
@@ -126,12 +126,12 @@ Public Class clsMessageSourceTypeFilePickup
             Action.Value = "%Msg_Subject%"
             ' Path is taken from the sanitized subject because the Dated/Source header and the
             ' vector key below read %Path%.
-            Action.Operation = OperationTypes.FileSanitize
+            Action.Operation = clsActionSet.SetActionOperationType.FileSanitize
         End If
 
 
         'Add to the doc text if there's anything in there
-        ThisAutomation.ActionList.AddComment()
+        ThisAutomation.ActionList.AddComment("")
         ' Text with nothing in it skips the vector store and goes to the Else return.
         Dim NewIf = ThisAutomation.ActionList.Create("If")
         Dim NewIfCondition As New clsConditionLine
@@ -172,10 +172,10 @@ Public Class clsMessageSourceTypeFilePickup
             A.ExtractJsonPath = ExtractFrom
             A.InsertFieldName = ExtractFrom
             If IsDate Then
-                A.FieldType = ExtractFieldTypes.FieldDate
+                A.FieldType = ExtractFieldType.TypeDate
             End If
             If IsLong Then
-                A.FieldType = ExtractFieldTypes.FieldLong
+                A.FieldType = ExtractFieldType.TypeInteger
             End If
             Return A
         Catch

@@ -12,7 +12,7 @@ Public Class clsHTMLCSSInline
     ''' <summary>
     ''' Convert HTML CSS to inline
     ''' </summary>
-    Public ReadOnly Property HTMLCssToInLine(HTML As String, Optional BaseUrl As String = "") As String
+    Default Public ReadOnly Property HTMLCssToInLine(HTML As String, Optional BaseUrl As String = "") As String
         Get
             Try
                 If String.IsNullOrEmpty(HTML) = False Then
@@ -22,7 +22,7 @@ Public Class clsHTMLCSSInline
                         ' PreMailer gets Nothing.
                         If BaseUrl.IsUrl Then objUri = New Uri(BaseUrl)
                         Dim objPreMailer As PreMailer.Net.PreMailer = New PreMailer.Net.PreMailer(HTML, objUri)
-                        Dim mailerResult As PreMailerResult = objPreMailer.MoveCssInline
+                        Dim mailerResult As InlineResult = objPreMailer.MoveCssInline
                         Dim s As String = mailerResult.Html
                         ' Browsers ignore the self-closing slash on title and treat the rest of
                         ' the page as title text, so the open-and-close pair is written instead.

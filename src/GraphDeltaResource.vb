@@ -9,4 +9,5 @@ Public Enum GraphDeltaResource
     ''' </summary>
     DriveItemsSite = 4
     DriveItemsUser
+    Messages
 End Enum

@@ -1,5 +1,5 @@
 ''' <summary>
-''' SourceTypeNone is 0, the default; members run to 20, so append new sources.
+''' SourceTypeNone is 0, the default; members run to 23, so append new sources.
 ''' </summary>
 Public Enum MessageSourceType
     SourceTypeNone
@@ -23,4 +23,7 @@ Public Enum MessageSourceType
     SourceTypeTwitter
     SourceTypeMicrosoftGraphDelta
     SourceTypeWebChat
+    SourceTypeAmazonS3
+    SourceTypeDynamicsOData
+    SourceTypeALL
 End Enum

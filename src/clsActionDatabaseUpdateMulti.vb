@@ -113,7 +113,7 @@ Public Class clsActionDatabaseUpdateMulti
 						actSqlTable.Fields.Add(actField)
 					Next
 					'Now to generate our SQL
-					strSQLInsert = actSqlTable(False)
+					strSQLInsert = actSqlTable.InsertStatement(False)
 					strSQLUpdate = actSqlTable.UpdateStatement(False)
 					strSQLSelect = actSqlTable.SelectStatement(False)
 					strSQLSelectFieldsTableData = tdColumnsPrimaryKey.TableString

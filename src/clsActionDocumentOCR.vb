@@ -84,7 +84,7 @@ Public Class clsActionDocumentOCR
           If ListOfPages Is Nothing Then Return False
           Dim PageCt As Integer
           Dim PageCount As Integer = ListOfPages.Count
-          Dim sb As New Text.StringBuilder
+          Dim sb As New System.Text.StringBuilder
           Me.AutoRotate = True 'By default auto-rotate PDFs
           For Each PageFile In ListOfPages
             ImageFileName = PageFile 'Since existing code uses ImageFileName from here

@@ -457,7 +457,7 @@ Public Class clsActionMessage
             ' With the Ignore error option, skipped files are not treated as a failure, and the
             ' message's error state is cleared so the send continues.
             If SkippedFiles AndAlso EMessage.OnError IsNot Nothing Then
-                If EMessage.OnError.ErrorOption = clsActionMessageOnError.ErrorOptionType.Ignore Then
+                If EMessage.OnError.ErrorOption = clsActionOnError.ErrorOptionType.Ignore Then
                     EMessage.LastError = ""
                     EMessage.ErrorCount = 0
                     SkippedFiles = False

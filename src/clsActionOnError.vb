@@ -13,6 +13,15 @@ Public Class clsActionOnError
     <BsonIgnore>
     Public Property ClassGroup As String = "Flow"
     Public Property ErrorOption As Integer
+    ''' <summary>
+    ''' The ErrorOption numbers. Ignore is "Resume Next": the error is logged and the next step runs.
+    ''' </summary>
+    Public Enum ErrorOptionType
+        Ignore = 0
+        Retry = 1
+        GoToLabel = 2
+        ExecuteAutomation = 3
+    End Enum
     Public Property PassToAutomationID As String = ""
     Public Property PassToAutomationName As String = ""
     Public Property GotoLabel As String = ""

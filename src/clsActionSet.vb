@@ -14,6 +14,23 @@ Public Class clsActionSet
     Public Property Append As Boolean
     Public Property Persist As Boolean
     Public Property IsGlobal As Boolean
+    ''' <summary>
+    ''' Names for the Operation numbers that templates set; each value is its OperationDesc case.
+    ''' RemoveBotSignature and RemoveUrlParameters have no OperationDesc case yet, so they show
+    ''' no operation text.
+    ''' </summary>
+    Public Enum SetActionOperationType
+        Assign = 0
+        DefineMultiLine = 0
+        GroupReplace = 0
+        LowerCase = 8
+        TrimSpaces = 9
+        ConvertToPlainText = 14
+        FileSanitize = 31
+        FileExtension = 62
+        RemoveBotSignature = 109
+        RemoveUrlParameters = 110
+    End Enum
     Public Sub New()
         _id = TGlobals.UniqueKey
     End Sub

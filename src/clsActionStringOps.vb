@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 ''' in OperationDesc, and the other properties are read only by the operations that use them.
 ''' </summary>
 Public Class clsActionStringOps
-    Public Property _id As String = ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.UniqueKey
+    Public Property _id As String = ThinkAutomationCoreClasses.TGlobals.UniqueKey
     Public Property ClassName As String = "StringOps"
     Public Property ClassDesc As String = "Text Operation"
     ''' <summary>
@@ -37,50 +37,50 @@ Public Class clsActionStringOps
         Get
             ' The text starts with the operation name and then Data. An OperationType outside 0 to
             ' 32 gives an empty name.
-            Dim strRet As String = ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUpUnQuoted(Me.OperationDesc(Me.OperationType)) & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(Data, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param1)
+            Dim strRet As String = ThinkAutomationCoreClasses.TGlobals.MarkUpUnQuoted(Me.OperationDesc(Me.OperationType)) & ThinkAutomationCoreClasses.TGlobals.MarkUp(Data, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param1)
             Select Case OperationType
                 ' Right, left and the trim operations show only Len; StartPos is not shown.
                 Case 0, 1, 8, 9, 10
                     'StartLen(x)
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(Len, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(")")
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("(") & ThinkAutomationCoreClasses.TGlobals.MarkUp(Len, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.TGlobals.MarkUp(")")
                 Case 2, 20
                     'MID
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(StartPos, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2)
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("(") & ThinkAutomationCoreClasses.TGlobals.MarkUp(StartPos, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2)
                     ' Len is optional for sub string and mask inside, and the comma is added only
                     ' when it is non-empty, e.g. "(3,5)" or "(3)".
                     If Len.Length > 0 Then
-                        strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp($",{Len}", ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2)
+                        strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp($",{Len}", ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2)
                     End If
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(")")
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp(")")
                 Case 6
                     'indexof
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(LookFor, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(")")
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("(") & ThinkAutomationCoreClasses.TGlobals.MarkUp(LookFor, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.TGlobals.MarkUp(")")
                 Case 27
                     'regex
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(LookFor, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2)
-                    If RegexAll Then strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(All)", ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param3)
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp(LookFor, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2)
+                    If RegexAll Then strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("(All)", ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param3)
                 Case 28
                     'regex replace
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(LookFor, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("With") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(RegexReplace, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2)
-                    If RegexAll Then strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(All)", ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param3)
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp(LookFor, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.TGlobals.MarkUp("With") & ThinkAutomationCoreClasses.TGlobals.MarkUp(RegexReplace, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2)
+                    If RegexAll Then strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("(All)", ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param3)
                 Case 30
                     'json path
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUpUnQuoted("Path") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(LookFor, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2)
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUpUnQuoted("Path") & ThinkAutomationCoreClasses.TGlobals.MarkUp(LookFor, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2)
                 Case 32
                     'Summarize
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp($"{SummaryPercent}%", ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("Max Sentences") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(SummarySentences.ToString, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param3)
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp($"{SummaryPercent}%", ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.TGlobals.MarkUp("Max Sentences") & ThinkAutomationCoreClasses.TGlobals.MarkUp(SummarySentences.ToString, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param3)
                 Case 7
                     'format
-                    strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(Format, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(")")
+                    strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("(") & ThinkAutomationCoreClasses.TGlobals.MarkUp(Format, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2) & ThinkAutomationCoreClasses.TGlobals.MarkUp(")")
                 ' For the HTML conversions, each filter appears only when it is set.
                 Case 15, 16, 21, 29, 31
                     'html to plain/xml/json/markdown
-                    If String.IsNullOrEmpty(HTMLDropTags) = False Then strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("Drop Tags") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(HTMLDropTags, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param3)
-                    If String.IsNullOrEmpty(HTMLDropClassNames) = False Then strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("Drop Classes") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(HTMLDropClassNames, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param3)
-                    If HTMLSupressLinks Then strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(Suppress Links)", ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param3)
-                    If HTMLSupressImages Then strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(Suppress Images)", ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param3)
+                    If String.IsNullOrEmpty(HTMLDropTags) = False Then strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("Drop Tags") & ThinkAutomationCoreClasses.TGlobals.MarkUp(HTMLDropTags, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param3)
+                    If String.IsNullOrEmpty(HTMLDropClassNames) = False Then strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("Drop Classes") & ThinkAutomationCoreClasses.TGlobals.MarkUp(HTMLDropClassNames, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param3)
+                    If HTMLSupressLinks Then strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("(Suppress Links)", ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param3)
+                    If HTMLSupressImages Then strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUp("(Suppress Images)", ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param3)
             End Select
-            strRet &= ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUpAssignTo(AssignTo)
+            strRet &= ThinkAutomationCoreClasses.TGlobals.MarkUpAssignTo(AssignTo)
 
             Return strRet
         End Get
@@ -269,6 +269,6 @@ Public Class clsActionStringOps
     ''' Serializes with the shared JSON settings. Properties marked JsonIgnore are left out.
     ''' </summary>
     Public Overrides Function ToString() As String
-        Return Newtonsoft.Json.JsonConvert.SerializeObject(Me, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.JsonSettings)
+        Return Newtonsoft.Json.JsonConvert.SerializeObject(Me, ThinkAutomationCoreClasses.TGlobals.JsonSettings)
     End Function
 End Class

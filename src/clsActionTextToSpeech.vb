@@ -3,7 +3,7 @@
 ''' SaveToName.
 ''' </summary>
 Public Class clsActionTextToSpeech
-    Public Property _id As String = ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.UniqueKey
+    Public Property _id As String = ThinkAutomationCoreClasses.TGlobals.UniqueKey
     Public Property ClassName As String = "TextToSpeech"
     Public Property ClassDesc As String = "Text To Speech"
     ''' <summary>
@@ -22,16 +22,16 @@ Public Class clsActionTextToSpeech
             ' Text under 100 characters is shown in full after a space. Longer text is shown as a
             ' count, e.g. 250 characters shows "250 Characters". A backslash is added between
             ' folder and name when missing.
-            Return ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(IIf(Me.Text.Length < 100, " " & Me.Text, Me.Text.Length.ToString & " Characters").ToString, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param1) &
-                ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("With Voice") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(Me.Voice, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2) &
-                ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("Save To") & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp(Me.SaveToFolder.AppendBackSlashIfMissing & Me.SaveToName, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param2) &
-                IIf(Me.DeleteAfter, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUp("(Delete After)", ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.Theme.SyntaxColor.Param3), "").ToString() & ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.MarkUpAssignTo(Me.AssignTo, "Assign Saved Path To")
+            Return ThinkAutomationCoreClasses.TGlobals.MarkUp(IIf(Me.Text.Length < 100, " " & Me.Text, Me.Text.Length.ToString & " Characters").ToString, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param1) &
+                ThinkAutomationCoreClasses.TGlobals.MarkUp("With Voice") & ThinkAutomationCoreClasses.TGlobals.MarkUp(Me.Voice, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2) &
+                ThinkAutomationCoreClasses.TGlobals.MarkUp("Save To") & ThinkAutomationCoreClasses.TGlobals.MarkUp(Me.SaveToFolder.AppendBackSlashIfMissing & Me.SaveToName, ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param2) &
+                IIf(Me.DeleteAfter, ThinkAutomationCoreClasses.TGlobals.MarkUp("(Delete After)", ThinkAutomationCoreClasses.TGlobals.Theme.SyntaxColor.Param3), "").ToString() & ThinkAutomationCoreClasses.TGlobals.MarkUpAssignTo(Me.AssignTo, "Assign Saved Path To")
         End Get
     End Property
     ''' <summary>
     ''' Serializes with the shared JSON settings. Ignored properties are left out.
     ''' </summary>
     Public Overrides Function ToString() As String
-        Return Newtonsoft.Json.JsonConvert.SerializeObject(Me, ThinkAutomationCoreClasses.ThinkAutomation.TGlobals.JsonSettings)
+        Return Newtonsoft.Json.JsonConvert.SerializeObject(Me, ThinkAutomationCoreClasses.TGlobals.JsonSettings)
     End Function
 End Class

@@ -351,7 +351,7 @@ Public Class clsActions
     End Property
     <Newtonsoft.Json.JsonIgnore>
     <LiteDB.BsonIgnore>
-    Default Public ReadOnly Property UsedClassNames(Optional SeparateSetTypes As Boolean = False) As List(Of String)
+    Public ReadOnly Property UsedClassNames(Optional SeparateSetTypes As Boolean = False) As List(Of String)
         Get
             Try
                 Dim L As New List(Of String)
@@ -363,7 +363,7 @@ Public Class clsActions
                             If SeparateSetTypes Then
                                 Dim AA As clsActionSet = TryCast(A.ActionObject, clsActionSet)
                                 If (AA IsNot Nothing) AndAlso (AA.Operation > 0) Then
-                                    Dim UIText As String = AA.UIOperationText(AA.Operation)
+                                    Dim UIText As String = AA.OperationDesc(AA.Operation)
                                     Dim I As Integer = UIText.IndexOf(":")
                                     ' Only the text after the first colon is kept. Example: "Text:
                                     ' Append" gives "Set (Append)".
@@ -958,7 +958,7 @@ Public Class clsActions
         End Try
     End Function
 
-    Public ReadOnly Property Item(Id As String) As clsAction
+    Default Public ReadOnly Property Item(Id As String) As clsAction
         Get
             Try
                 For Each A In List

@@ -114,7 +114,7 @@ Public Class clsDatabaseSchemaColumn
    ''' Returns the bare type name for the given engine only. MaxLength, Precision, Scale, AutoInc,
    ''' Nullable and DefaultValue are not applied here.
    ''' </summary>
-   Public ReadOnly Property CreateColumnType(DBType As DatabaseType) As String
+   Default Public ReadOnly Property CreateColumnType(DBType As DatabaseType) As String
       Get
          Select Case DataType.ToLower
             Case "char"

@@ -399,7 +399,8 @@ Public Class clsDatabaseSchemaCreateStatementGenerator
                             If reader("EXTRA").ToString().Contains("auto_increment") Then
                                 columnALine.Append(" AUTO_INCREMENT")
                             End If
-                            If Not reader("COLUMN_DEFAULT") Is DBNull.Value Then
+                            ' MariaDB reports a column without a default as the text NULL.
+                            If Not reader("COLUMN_DEFAULT") Is DBNull.Value AndAlso reader("COLUMN_DEFAULT").ToString() <> "NULL" Then
                                 ' Every default is written as a quoted string literal with single
                                 ' quotes doubled. For example, a default of 0 becomes DEFAULT '0',
                                 ' and it's becomes DEFAULT 'it''s'.

@@ -57,7 +57,7 @@ Public Class clsDocumentPageRange
         End Set
     End Property
 
-    Public ReadOnly Property HasPage(ByVal PageNumber As Integer) As Boolean
+    Default Public ReadOnly Property HasPage(ByVal PageNumber As Integer) As Boolean
         Get
             Try
                 ' Both bounds at 0 with no comma, as with an empty range, means every page

@@ -317,37 +317,37 @@ Public Class clsFieldParsing
 
                     'formatting per type
                     Select Case .FieldType
-                        Case eFieldType.et_Text, eFieldType.et_PDF
+                        Case ExtractFieldType.TypeString, ExtractFieldType.TypeText
                             If .MaxLength > 0 Then
                                 Extracted = Extracted.Truncate(.MaxLength)
                             End If
-                        Case eFieldType.et_Number ' Number
+                        Case ExtractFieldType.TypeNumeric ' Number
                             If IsNumeric(Extracted) Then
                                 Extracted = Extracted.NumericValueStringFromString(True)
                             Else
                                 Extracted = ""
                             End If
 
-                        Case eFieldType.et_Date
+                        Case ExtractFieldType.TypeDate
                             Extracted = Extracted.DateFromString.DateStringSQLFormat
 
-                        Case eFieldType.et_Time
+                        Case ExtractFieldType.TypeTime
                             Extracted = Extracted.TimeFromStringAsSQLTime()
 
-                        Case eFieldType.et_DateTime
+                        Case ExtractFieldType.TypeDateTime
                             Extracted = Extracted.DateFromString.DateAndTimeStringSQLFormat
 
-                        Case eFieldType.et_Boolean
+                        Case ExtractFieldType.TypeBoolean
                             Extracted = Extracted.BoolFromString.ToString
 
-                        Case eFieldType.et_Integer, eFieldType.et_Dec0
+                        Case ExtractFieldType.TypeInteger, ExtractFieldType.TypeSmallInt
                             If IsNumeric(Extracted) Then
                                 Extracted = Extracted.NumericValueStringFromString(True)
                                 Extracted = Extracted.IntFromString.ToString
                             Else
                                 Extracted = ""
                             End If
-                        Case eFieldType.et_Decimal, eFieldType.et_Dec1, eFieldType.et_Dec2
+                        Case ExtractFieldType.TypeDecimal, ExtractFieldType.TypeSingle, ExtractFieldType.TypeDouble
                             If IsNumeric(Extracted) Then
                                 Extracted = Extracted.NumericValueStringFromString(True)
                                 Dim DblVal As Double = Extracted.DblFromString
@@ -377,7 +377,7 @@ Public Class clsFieldParsing
                 If Extracted.Length = 0 AndAlso .DefaultValue.Length > 0 Then
                     Extracted = EMessage.ReplaceFieldNames(.DefaultValue, False)
                 End If
-                If .FieldType = eFieldType.et_Text Or .FieldType = eFieldType.et_PDF Then
+                If .FieldType = ExtractFieldType.TypeString Or .FieldType = ExtractFieldType.TypeText Then
                     'text cases 
                     Select Case .ChangeCase
                         Case eTextCase.Upper
@@ -400,13 +400,13 @@ Public Class clsFieldParsing
                             Select Case .FieldType
                                 ' For numeric types, zero counts as empty. Val reads only a period
                                 ' as the decimal separator.
-                                Case eFieldType.et_Number, eFieldType.et_Integer, eFieldType.et_Decimal, eFieldType.et_Dec0, eFieldType.et_Dec1, eFieldType.et_Dec2
+                                Case ExtractFieldType.TypeNumeric, ExtractFieldType.TypeInteger, ExtractFieldType.TypeDecimal, ExtractFieldType.TypeSmallInt, ExtractFieldType.TypeSingle, ExtractFieldType.TypeDouble
                                     If Extracted.Length = 0 Then
                                         InvalidData = True
                                     ElseIf Val(Extracted) = 0 Then
                                         InvalidData = True
                                     End If
-                                Case eFieldType.et_Date, eFieldType.et_DateTime
+                                Case ExtractFieldType.TypeDate, ExtractFieldType.TypeDateTime
                                     If Extracted.DateFromString = Date.MinValue Then
                                         InvalidData = True
                                     End If
@@ -435,32 +435,32 @@ Public Class clsFieldParsing
                                 If Tok.Length > 0 Then
                                     'check tokens
                                     Select Case .FieldType
-                                        Case eFieldType.et_Text, eFieldType.et_PDF
+                                        Case ExtractFieldType.TypeString, ExtractFieldType.TypeText
                                             If Extracted = Tok Then
                                                 ValidData = True
                                             End If
 
-                                        Case eFieldType.et_Number, eFieldType.et_Integer, eFieldType.et_Decimal, eFieldType.et_Dec0, eFieldType.et_Dec1, eFieldType.et_Dec2
+                                        Case ExtractFieldType.TypeNumeric, ExtractFieldType.TypeInteger, ExtractFieldType.TypeDecimal, ExtractFieldType.TypeSmallInt, ExtractFieldType.TypeSingle, ExtractFieldType.TypeDouble
                                             If Val(Extracted) = Val(Tok) Then
                                                 ValidData = True
                                             End If
 
-                                        Case eFieldType.et_Date
+                                        Case ExtractFieldType.TypeDate
                                             If Extracted.DateFromString.Date = Tok.DateFromString.Date Then
                                                 ValidData = True
                                             End If
 
-                                        Case eFieldType.et_Time
+                                        Case ExtractFieldType.TypeTime
                                             If Extracted.TimeFromStringAsSQLTime = Tok.TimeFromStringAsSQLTime Then
                                                 ValidData = True
                                             End If
 
-                                        Case eFieldType.et_DateTime
+                                        Case ExtractFieldType.TypeDateTime
                                             If Extracted.DateFromString = Tok.DateFromString Then
                                                 ValidData = True
                                             End If
 
-                                        Case eFieldType.et_Boolean
+                                        Case ExtractFieldType.TypeBoolean
                                             If Extracted.ToLower = Tok.ToLower Then
                                                 ValidData = True
                                             End If

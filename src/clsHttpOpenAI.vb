@@ -195,7 +195,7 @@ Public Class clsHttpOpenAI
                     Return ""
                 End If
 
-                Dim builder As New StringBuilder
+                Dim builder As New Text.StringBuilder
                 Dim blnSuccess As Boolean
                 Dim blnUnsuccessful As Boolean
                 Dim blnShouldRetry As Boolean
@@ -433,7 +433,7 @@ Public Class clsHttpOpenAI
                         'grok-embedding-large	v1-multimodal.1 - 2-v1	2048	8192
                 End Select
 
-                Dim builder As New StringBuilder
+                Dim builder As New Text.StringBuilder
                 Dim blnSuccess As Boolean
                 Dim blnUnsuccessful As Boolean
                 Dim blnShouldRetry As Boolean
@@ -870,7 +870,7 @@ Public Class clsHttpOpenAI
 
                 Dim objRequest As New Chilkat.JsonObject
                 Dim jsonMessagesArray As List(Of clsHttpOpenAIConversationMessage) = Nothing
-                Dim sbContext As New StringBuilder
+                Dim sbContext As New Text.StringBuilder
 
                 objRequest.EmitCompact = False
                 ' Azure gets no model field; the deployment chosen is whatever Provider.Model.Name

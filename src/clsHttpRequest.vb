@@ -332,7 +332,7 @@ Public Class clsHttpRequest
                 strResponse.Status = HttpRest.LastStatus
                 If HttpRest.LastStatusSuccess Then
                     strResponse.StatusText = HttpRest.LastStatusText
-                    strResponse.ContentType = HttpRest.Header("Content-Type")
+                    strResponse.ContentType = HttpRest.ResponseHeader("Content-Type")
                     strResponse.LastHeaders = HttpRest.ResponseHeaders()
                     If String.IsNullOrEmpty(strResponse.ContentType) Then
                         strResponse.ContentType = ContentType

@@ -275,7 +275,7 @@ Public Class clsKnowledgeStoreCachedItem
             intEmbeddingsCount = 0
             If Not String.IsNullOrEmpty(EmbeddingsCommaSeparated) Then
                 Embeddings = New List(Of Double)
-                For Each val In EmbeddingsCommaSeparated.Split(",")
+                For Each val As String In EmbeddingsCommaSeparated.Split(",")
                     Embeddings.Add(Double.Parse(val))
                     intEmbeddingsCount += 1
                 Next

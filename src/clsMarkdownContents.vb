@@ -331,7 +331,7 @@ Public Class clsMarkdownContents
             Dim strClassDesc As String
             Dim intColor As Integer
             Dim objToHTML As New clsMarkDownToHTML
-            Dim objActionsAvail As List(Of clsActionAvailable) = (New clsSolution).ThinkAutomationClasses(LocalSettings.ActionClasses)
+            Dim objActionsAvail As List(Of clsActionAvailable) = (New clsSolution).AvailableActions(LocalSettings.ActionClasses)
             Dim strFile As String
 
             For Each objTopic As clsMarkdownContentsTopic In CodeTopics

@@ -1157,7 +1157,7 @@ Public Class clsMessage
                 ' before reading. Options left by an earlier call carry over.
                 If objTokenizer Is Nothing Then objTokenizer = New clsTokenizer
                 objTokenizer.InputText = SubjectAndBody()
-                Return objTokenizer(False)
+                Return objTokenizer.WordCount(False)
             Catch
                 MessageError("WordCount")
                 Return 0

@@ -108,7 +108,7 @@ Public Class clsMessageAppendTextAttachments
             Dim strAttName As String
             Dim strContentType As String
             Dim strAttachText As String
-            Dim sb As New StringBuilder
+            Dim sb As New Text.StringBuilder
             strAttachText = ""
             If ForKnowledgeBase = True Then
                 ' In knowledge-base mode, a leading <EndPage> closes the existing body as its

@@ -101,7 +101,7 @@ Public Class clsMessageExtractedFields
 
     <JsonIgnore>
     <BsonIgnore>
-    Public ReadOnly Property Item(FieldName As String) As clsMessageExtractedField
+    Default Public ReadOnly Property Item(FieldName As String) As clsMessageExtractedField
         Get
             Try
                 Dim tValue As clsMessageExtractedField = Nothing

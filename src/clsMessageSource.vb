@@ -1150,7 +1150,7 @@ Public Class clsMessageSource
             Else
                 objActionSet.Value = "%Msg_LastReplyBody%"
             End If
-            objActionSet.Operation = OperationEnum.DefineMultiLine
+            objActionSet.Operation = clsActionSet.SetActionOperationType.DefineMultiLine
 
             'Remove Bot Signatures
             objActionSet = ThisAutomation.ActionList.Create(strAction_Set).ActionObject
@@ -1158,13 +1158,13 @@ Public Class clsMessageSource
             ' Each clean-up step reads and rewrites %EmailMessage%, so it works on the text
             ' the previous step left.
             objActionSet.Value = "%EmailMessage%"
-            objActionSet.Operation = OperationEnum.RemoveBotSignature
+            objActionSet.Operation = clsActionSet.SetActionOperationType.RemoveBotSignature
 
             'Remove any urls
             objActionSet = ThisAutomation.ActionList.Create(strAction_Set).ActionObject
             objActionSet.Name = "EmailMessage"
             objActionSet.Value = "%EmailMessage%"
-            objActionSet.Operation = OperationEnum.RemoveUrlParameters
+            objActionSet.Operation = clsActionSet.SetActionOperationType.RemoveUrlParameters
 
             ThisAutomation.ActionList.AddComment("")
             ' The knowledge store branch runs whenever a collection name is given, whatever

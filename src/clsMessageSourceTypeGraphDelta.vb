@@ -272,8 +272,8 @@ Public Class clsMessageSourceTypeGraphDelta
             ' FieldType is only set when a flag is True, otherwise the action keeps its own
             ' default. If both flags were passed, true/false would win because it is assigned
             ' last.
-            If IsDate Then Action.FieldType = clsCheckParameterV5.CheckParameterForVariable.CheckFieldType.DateType
-            If IsBoolean Then Action.FieldType = clsCheckParameterV5.CheckParameterForVariable.CheckFieldType.TrueFalseType
+            If IsDate Then Action.FieldType = ExtractFieldType.TypeDate
+            If IsBoolean Then Action.FieldType = ExtractFieldType.TypeBoolean
             Return Action
         Catch
             Return Nothing

@@ -78,7 +78,7 @@ Public Class clsMessageSourceTypeTeams
 			action.ExtractJsonPath = ExtractFrom
 			action.InsertFieldName = Name
 			If IsDate Then
-				action.FieldType = clsActionExtractField.ExtractFieldType.DateField
+				action.FieldType = ExtractFieldType.TypeDate
 			End If
 			Return action
 		Catch ex As Exception

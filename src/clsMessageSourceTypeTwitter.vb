@@ -316,7 +316,7 @@ Public Class clsMessageSourceTypeTwitter
 			action.ExtractJsonPath = ExtractFrom
 			action.InsertFieldName = ExtractFrom
 			If IsDate Then
-				action.FieldType = clsActionExtractField.ExtractFieldType.DateTimeField
+				action.FieldType = ExtractFieldType.TypeDateTime
 			End If
 			Return action
 		Catch ex As Exception

@@ -212,7 +212,7 @@ Public Class clsMessageSourceTypeWebChat
             With DirectCast(ThisAutomation.ActionList.Create("Set").ActionObject, clsActionSet)
                 .Name = "ChatMessage"
                 .Value = "%Msg_Body%"
-                .Operation = Enums.eSetOperation.Assign
+                .Operation = clsActionSet.SetActionOperationType.Assign
             End With
 
             With DirectCast(ThisAutomation.ActionList.Create("Set").ActionObject, clsActionSet)
@@ -221,7 +221,7 @@ Public Class clsMessageSourceTypeWebChat
                 ' The case values and the start token are compared in lower case, so this step
                 ' must stay before the If and the Select. The AI prompt and the "You said" echo
                 ' also receive the lowered text.
-                .Operation = Enums.eSetOperation.LowerCase   'make lowercase for checks later
+                .Operation = clsActionSet.SetActionOperationType.LowerCase   'make lowercase for checks later
             End With
 
             With DirectCast(ThisAutomation.ActionList.Create("Set").ActionObject, clsActionSet)
@@ -229,7 +229,7 @@ Public Class clsMessageSourceTypeWebChat
                 .Value = "%ChatMessage%"
                 ' Trimming lets padded input still match "[webchatstart]" and the case values
                 ' exactly.
-                .Operation = Enums.eSetOperation.TrimSpaces
+                .Operation = clsActionSet.SetActionOperationType.TrimSpaces
             End With
 
             ThisAutomation.ActionList.AddComment("")
@@ -251,7 +251,7 @@ Public Class clsMessageSourceTypeWebChat
 
                 ThisAutomation.ActionList.AddComment("Respond to chat starting")
                 ThisAutomation.ActionList.AddReturn("Welcome %Msg_FromName%! This is a sample chat automation. The time is currently %time%. Say 'HTML' for sample HTML response, 'Markdown' for sample markdown response or 'Buttons' for sample button selector.")
-                ThisAutomation.ActionList.Create("EndIf")
+                ai = ThisAutomation.ActionList.Create("EndIf")
 
                 ThisAutomation.ActionList.AddComment("")
                 ' Case values must stay lower case, because the message was lowered before
@@ -322,7 +322,7 @@ Public Class clsMessageSourceTypeWebChat
                 End With
                 ThisAutomation.ActionList.AddReturn("You said: %ChatMessage%")
 
-                ThisAutomation.ActionList.Create("EndSelect")
+                ai = ThisAutomation.ActionList.Create("EndSelect")
 
             Else
 
@@ -335,7 +335,7 @@ Public Class clsMessageSourceTypeWebChat
                 ' message goes to the AI without added context.
                 If UseKnowledgeStoreCollection.Length > 0 Then
                     ThisAutomation.ActionList.AddReturn($"Welcome %Msg_FromName%! I can answer questions about {ChatAbout}.")
-                    ThisAutomation.ActionList.Create("EndIf")
+                    ai = ThisAutomation.ActionList.Create("EndIf")
                     ThisAutomation.ActionList.AddComment("")
 
                     ThisAutomation.ActionList.AddComment("Add our default context")
@@ -401,7 +401,7 @@ Public Class clsMessageSourceTypeWebChat
                     ThisAutomation.ActionList.AddReturn($"%{strResponse}%")
                 Else
                     ThisAutomation.ActionList.AddReturn($"Welcome %Msg_FromName%!")
-                    ThisAutomation.ActionList.Create("EndIf")
+                    ai = ThisAutomation.ActionList.Create("EndIf")
                     ThisAutomation.ActionList.AddComment("")
 
                     ThisAutomation.ActionList.AddComment("Send to AI to get the response")

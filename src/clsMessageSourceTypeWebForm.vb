@@ -321,15 +321,15 @@ Public Class clsMessageSourceTypeWebForm
             ' Keep this type mapping in step with the one in SampleJson.
             Select Case ThisField.FieldType.ToLower
                 Case "date"
-                    thisEF.FieldType = clsCustomField.CustomFieldType.DateOnly
+                    thisEF.FieldType = ExtractFieldType.TypeDate
                 Case "time"
-                    thisEF.FieldType = clsCustomField.CustomFieldType.TimeOnly
+                    thisEF.FieldType = ExtractFieldType.TypeTime
                 Case "boolean"
-                    thisEF.FieldType = clsCustomField.CustomFieldType.True_False
+                    thisEF.FieldType = ExtractFieldType.TypeBoolean
                 Case "number"
-                    thisEF.FieldType = clsCustomField.CustomFieldType.Numeric
+                    thisEF.FieldType = ExtractFieldType.TypeNumeric
                 Case Else
-                    thisEF.FieldType = clsCustomField.CustomFieldType.Text
+                    thisEF.FieldType = ExtractFieldType.TypeText
             End Select
 
             ' Other fields are cleared so a re-run leaves no stale sample on them.

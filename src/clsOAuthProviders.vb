@@ -179,9 +179,9 @@ Public Class clsOAuthProviders
                 ' so one that fails to map is skipped instead of aborting the whole load. Items
                 ' ends up ordered by _id.
                 Dim ProviderRef = col.Query().OrderBy(Function(x) x._id).Select(Function(x) New With {x._id, x.Name}).ToList()
-                For Each provider In ProviderRef
+                For Each ref In ProviderRef
                     Try
-                        Dim tmp As clsOAuthProvider = col.FindOne(Function(x) x._id.Equals(provider._id))
+                        Dim tmp As clsOAuthProvider = col.FindOne(Function(x) x._id.Equals(ref._id))
                         If tmp IsNot Nothing Then Items.Add(tmp)
                     Catch ex As Exception
                     End Try

@@ -22,10 +22,9 @@ Public Class clsQueuedMessageNew
         End Get
     End Property
     ''' <summary>
-    ''' This is the default property, so it can be read with indexer syntax. It returns Nothing
-    ''' after logging if parsing fails.
+    ''' It returns Nothing after logging if parsing fails.
     ''' </summary>
-    <JsonIgnore> Default Public ReadOnly Property MessageDetail(Optional ThisMessageSource As clsMessageSource = Nothing) As clsQueuedMessageDetail
+    <JsonIgnore> Public ReadOnly Property MessageDetail(Optional ThisMessageSource As clsMessageSource = Nothing) As clsQueuedMessageDetail
         Get
             Try
                 Dim QD As New clsQueuedMessageDetail

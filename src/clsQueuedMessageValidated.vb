@@ -84,7 +84,7 @@ Public Class clsQueuedMessageValidated
     ''' bare form count as the same variable. Returns Nothing when Variables is Nothing, because the
     ''' failed loop is caught.
     ''' </summary>
-    Private Default ReadOnly Property ExistingVariable(Name As String) As clsKeyValuePair
+    Private ReadOnly Property ExistingVariable(Name As String) As clsKeyValuePair
         Get
             Try
                 Name = Name.Trim.ToLower.RemoveEnclosings(ReplaceEncloseStart, ReplaceEncloseEnd)

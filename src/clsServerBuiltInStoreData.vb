@@ -1031,10 +1031,10 @@ Public Class clsServerBuiltInStoreData
                                 ' Other ReturnAs values set only RecordsAffected and leave
                                 ' AssignValue unset.
                                 Select Case Settings.ReturnAs
-                                    Case clsActionBuiltInStoreFiles.ReturnAsEnum.Json
+                                    Case clsActionBuiltInStore.ReturnAsEnum.Json
                                         Result.AssignValue = JsonConvert.SerializeObject(resRows, Formatting.Indented)
                                         Result.Log.Add($"List files from embedded database {Settings.NameAndCollection} returned {resRows.Count} files.")
-                                    Case clsActionBuiltInStoreFiles.ReturnAsEnum.CSV
+                                    Case clsActionBuiltInStore.ReturnAsEnum.CSV
                                         Dim objcsv As New Chilkat.Csv
                                         objcsv.HasColumnNames = True
                                         objcsv.SetColumnName(0, "DatabaseName")

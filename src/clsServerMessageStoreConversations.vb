@@ -311,7 +311,7 @@ Public Class clsServerMessageStoreSearchItem
                     mr = mrec.Items(0)
                     I -= 1
                 Case Else
-                    mr = mrec.Item(SearchText)
+                    mr = mrec.Search(SearchText)
                     If mr Is Nothing Then
 
                         mr = mrec.Items(0)

@@ -354,6 +354,27 @@ Public Class clsSettingAIProvider
         End Get
     End Property
     ''' <summary>
+    ''' Sets the context size of the listed model with this name (ignoring case), and of the
+    ''' selected Model when it has that name. True only when a size changed, so callers know to
+    ''' save; a name not in Models changes nothing.
+    ''' </summary>
+    Public Function ModelSetContextSize(Name As String, MaxTokens As Integer) As Boolean
+        Dim Changed As Boolean
+        If Models IsNot Nothing Then
+            For Each AModel In Models
+                If String.Equals(AModel.Name, Name, StringComparison.OrdinalIgnoreCase) AndAlso AModel.MaxTokens <> MaxTokens Then
+                    AModel.MaxTokens = MaxTokens
+                    Changed = True
+                End If
+            Next
+        End If
+        If Model IsNot Nothing AndAlso String.Equals(Model.Name, Name, StringComparison.OrdinalIgnoreCase) AndAlso Model.MaxTokens <> MaxTokens Then
+            Model.MaxTokens = MaxTokens
+            Changed = True
+        End If
+        Return Changed
+    End Function
+    ''' <summary>
     ''' The name match is case-insensitive. An unknown name on OpenAI, Grok or Gemini returns the
     ''' provider default model rather than the requested name, and appends it to Models. Other
     ''' providers get a new 128000-token model with the requested name that is not added to the

@@ -449,7 +449,7 @@ Public Class clsSolution
                 ' and dates stay ascending.
                 If DailyReportSortOrder = 0 Then listTemp.Reverse()
 
-                For Each str In listTemp
+                For Each str As String In listTemp
                     ' The key looked up must be the _id that follows the tab. A lookup that finds
                     ' nothing skips the row rather than ending the report.
                     str = TrimAfter(str, vbTab)
@@ -476,7 +476,7 @@ Public Class clsSolution
                 listTemp.Sort()
                 If DailyReportSortOrder = 0 Then listTemp.Reverse()
 
-                For Each str In listTemp
+                For Each str As String In listTemp
                     str = TrimAfter(str, vbTab)
                     ' The key is handled the same way as in the sources table above.
                     Dim objAutomation = Automations(str)
@@ -703,7 +703,7 @@ Public Class clsSolution
                     Return listGlobalVariableNames.Values.ToList
                 Else
                     Dim listResult As New List(Of String)
-                    For Each str In listGlobalVariableNames.Values
+                    For Each str As String In listGlobalVariableNames.Values
                         listResult.Add(str.RemoveEnclosings(ReplaceEncloseStart, ReplaceEncloseEnd))
                     Next
                     Return listResult

@@ -32,7 +32,7 @@ Public Class clsSolutions
 
     Public Sub SetCustomActions(ByVal CustomActions As clsCustomActions)
         Try
-            For Each Item In Items
+            For Each Item As KeyValuePair(Of String, clsSolution) In Items
                 ' Every current solution gets the same instance. Solutions added later are not
                 ' updated by this call.
                 Item.Value.CustomActions = CustomActions
@@ -102,7 +102,7 @@ Public Class clsSolutions
                 For Each Item As KeyValuePair(Of String, clsSolution) In Items
                     ' Library solutions are skipped. Any exception gives 0 rather than a
                     ' partial count.
-                    If Not Item.Value.IsLibrary Then intCount += Item.Value.MessageSources(NotId)
+                    If Not Item.Value.IsLibrary Then intCount += Item.Value.MessageSources.CountActive(NotId)
                 Next
                 Return intCount
             Catch ex As Exception
@@ -164,7 +164,7 @@ Public Class clsSolutions
         Get
             Try
                 Dim intSolutions As Integer
-                For Each Item In Items.Values
+                For Each Item As clsSolution In Items.Values
                     If Not Item.IsLibrary Then intSolutions += 1
                 Next
                 ' The solution count excludes libraries, but the automation count includes
@@ -224,7 +224,7 @@ Public Class clsSolutions
                 If Items.Count > 0 Then
                     ' Dictionary order is not defined, so this is any non-library solution,
                     ' not a specific one. If only libraries exist, one of them is returned.
-                    For Each Item In Items.Values
+                    For Each Item As clsSolution In Items.Values
                         If Not Item.IsLibrary Then
                             Return Item
                         End If
@@ -414,7 +414,7 @@ Public Class clsSolutions
             ' This is only a pre-check. Each solution still decides in CustomActionUpdated
             ' whether the library affects it.
             If UsesCustomActionLibraryId(LibraryId) Then
-                For Each Item In Items
+                For Each Item As KeyValuePair(Of String, clsSolution) In Items
                     Item.Value.CustomActionUpdated(LibraryId)
                 Next
             End If
@@ -445,7 +445,7 @@ Public Class clsSolutions
                 Dim Stats As clsQueuedMessagesStats
                 Dim colStats As New List(Of clsQueuedMessagesStats)
                 For Each Item As KeyValuePair(Of String, clsSolution) In Items
-                    For Each MS In Item.Value.MessageSources.Items.Values
+                    For Each MS As clsMessageSource In Item.Value.MessageSources.Items.Values
                         ' Only sources with activity or an error get an entry. Those entries
                         ' set MessageSourceId and leave AutomationId, Queued and Out unset.
                         If (MS.ProcessInfo.MessagesToday > 0) Or (MS.ProcessInfo.ErrorsCount > 0) Or (MS.ProcessInfo.BytesReceived > 0) Or Not String.IsNullOrEmpty(MS.ProcessInfo.LastError) Then

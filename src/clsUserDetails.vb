@@ -386,7 +386,7 @@ Public Class clsTableDataColumnData
     ''' </summary>
     Public ReadOnly Property RowString As String
         Get
-            Dim str As New StringBuilder
+            Dim str As New Text.StringBuilder
             Dim blnNoData As Boolean = True
             For lngX As Integer = 0 To ColumnDefinitions.Count - 1
                 If ColHasData(lngX) Then

@@ -145,7 +145,7 @@ Public Class clsVariables
                 ' Exits early so text with no placeholder skips the loop.
                 If Not Data.ContainsVariable Then Return Data
 
-                For Each val In Items
+                For Each val As KeyValuePair(Of String, clsKeyValuePair) In Items
 
                     ' With Option Compare Text, Replace matches the placeholder
                     ' case-insensitively. A value that itself holds a placeholder may be

@@ -3,12 +3,13 @@ Namespace Global.ThinkAutomationCoreClasses
 Module CoreExtensionMethods
     Private strReservedWords As List(Of String)
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function IsSQLReservedWord(Word As String) As Boolean
         Try
             ' Built once on first use; entries are trimmed, lowercased and deduplicated.
             If strReservedWords Is Nothing Then
                 strReservedWords = New List(Of String)
-                Dim guidebook As List(Of String) = My.Resources.ReservedWords.Split(","c).ToList
+                Dim guidebook As List(Of String) = ThinkAutomation.My.Resources.ReservedWords.Split(","c).ToList
                 For Each str As String In guidebook
                     str = str.Trim.ToLower()
                     If str.Length > 0 AndAlso Not strReservedWords.Contains(str) Then _

@@ -461,6 +461,12 @@ Public Class clsTableData
         End Try
     End Sub
 
+    Public ReadOnly Property ColCount() As Integer
+        Get
+            Return If(ColumnDefinitions Is Nothing, 0, ColumnDefinitions.Count)
+        End Get
+    End Property
+
     Public ReadOnly Property RowCount() As Integer
         Get
             Try

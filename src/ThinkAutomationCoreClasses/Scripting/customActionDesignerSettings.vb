@@ -64,14 +64,14 @@ Namespace Global.ThinkAutomationCoreClasses.Scripting
 
                         If itemName.Length > 0 Then
                             If Not IDentries.Contains(itemId) Then
-                                tbl.set_RowColString(r, 0, itemName)
+                                tbl.RowColString(r, 0) = itemName
                                 If itemId = SelectedId Then
                                     ' The selection marker goes into the Id column in front of the
                                     ' id. Any reader of this table must strip it before comparing
                                     ' ids.
-                                    tbl.set_RowColString(r, 1, $"<Selected/>{itemId}")
+                                    tbl.RowColString(r, 1) = $"<Selected/>{itemId}"
                                 Else
-                                    tbl.set_RowColString(r, 1, itemId)
+                                    tbl.RowColString(r, 1) = itemId
                                 End If
                                 r = r + 1
                                 IDentries.Add(itemId)
@@ -129,13 +129,13 @@ Namespace Global.ThinkAutomationCoreClasses.Scripting
                             ' Duplicates are checked on the id only, as in KeyValuePairs. The same
                             ' id under different parents keeps only the first row.
                             If Not IDentries.Contains(itemId) Then
-                                tbl.set_RowColString(r, 0, itemName)
+                                tbl.RowColString(r, 0) = itemName
                                 If itemId = SelectedId Then
-                                    tbl.set_RowColString(r, 1, $"<Selected/>{itemId}")
+                                    tbl.RowColString(r, 1) = $"<Selected/>{itemId}"
                                 Else
-                                    tbl.set_RowColString(r, 1, itemId)
+                                    tbl.RowColString(r, 1) = itemId
                                 End If
-                                tbl.set_RowColString(r, 2, itemParentId)
+                                tbl.RowColString(r, 2) = itemParentId
                                 r = r + 1
                                 IDentries.Add(itemId)
                             End If

@@ -1,0 +1,32 @@
+Imports ThinkAutomationCoreClasses
+Imports ThinkAutomationCoreClasses.ThinkAutomation
+
+' Starts the library as a host does: local settings on a data folder, then the server settings
+' through clsSettingsLoader (the first run writes ServerSettings.json), and prints a few of them.
+Module Program
+
+    Function Main(args As String()) As Integer
+        If args.Length < 1 Then
+            Console.Error.WriteLine("Usage: ThinkAutomationExample <data folder>")
+            Return 1
+        End If
+
+        Dim Local As New clsThinkAutomationLocalSettings(args(0))
+        TGlobals.LocalSettings = Local
+        Dim Loader As New clsSettingsLoader(Local)
+        Local.Settings = Loader.Load
+        If Local.Settings Is Nothing Then
+            Console.Error.WriteLine("The server settings could not be loaded.")
+            Return 2
+        End If
+
+        Console.WriteLine($"Settings file:       {Loader.SettingsFile}")
+        Console.WriteLine($"Server id:           {Local.Settings.ServerUid}")
+        Console.WriteLine($"Default user:        {Local.Settings.DefaultUserName}")
+        Console.WriteLine($"Allowed addresses:   {Local.Settings.WhiteListIPAddresses}")
+        Console.WriteLine($"Maintenance times:   {Local.Settings.DailyMaintenanceTime}")
+        Console.WriteLine($"Registered edition:  {If(Local.RegisteredProEdition, "Professional", If(Local.RegisteredCommunityEdition, "Community", "none (unregistered)"))}")
+        Return 0
+    End Function
+
+End Module

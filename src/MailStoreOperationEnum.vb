@@ -1,0 +1,14 @@
+''' <summary>
+''' The Operation setting of a Message Store Operation step.
+''' </summary>
+Public Enum MailStoreOperationEnum
+    GetCurrentConversation
+    GetConversation
+    DropMessage
+    DropCurrentConversation
+    DropConversation
+    PauseMessageSource
+    ResumeMessageSource
+    GetMessageSourceStatus
+    Search
+End Enum

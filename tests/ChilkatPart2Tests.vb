@@ -1,0 +1,278 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports ThinkAutomationCoreClasses
+Imports ThinkAutomationCoreClasses.ThinkAutomation
+Imports Xunit
+
+''' <summary>
+''' The jobs that run on the Chilkat stand-in's mail, MIME and network classes, through the library's
+''' own callers: parsing a message, the queue intake, outgoing MIME, SMTP sending to a responder on
+''' 127.0.0.1, bounce detection, the REST and HTTP clients against a local listener, and the local
+''' secret store.
+''' </summary>
+Public Class ChilkatPart2Tests
+
+    Private Shared ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ChilkatPart2Tests")
+
+    Shared Sub New()
+        Directory.CreateDirectory(Folder)
+        If TGlobals.LocalSettings Is Nothing Then
+            TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Folder) With {.Settings = New clsSettings}
+        End If
+    End Sub
+
+    Private Shared Function Mime(ParamArray Lines As String()) As String
+        Return String.Join(vbCrLf, Lines) & vbCrLf
+    End Function
+
+    ' Plain and HTML bodies, a PDF attachment and an inline image the HTML refers to.
+    Private Shared ReadOnly IncomingMime As String = Mime(
+        "From: Pat Jones <pat@example.org>", "To: Sales <sales@contoso.example>, help@contoso.example",
+        "Cc: lee@example.org", "Subject: Order 1234", "Date: Tue, 01 Dec 2026 10:00:00 +0000",
+        "Message-ID: <m1@example.org>", "X-Priority: 1 (Highest)", "MIME-Version: 1.0",
+        "Content-Type: multipart/mixed; boundary=""mix""", "",
+        "--mix", "Content-Type: multipart/alternative; boundary=""alt""", "",
+        "--alt", "Content-Type: text/plain; charset=utf-8", "", "Please ship order 1234.",
+        "--alt", "Content-Type: multipart/related; boundary=""rel""", "",
+        "--rel", "Content-Type: text/html; charset=utf-8", "", "<p>Please ship <b>order 1234</b>.</p><img src=""cid:logo1"">",
+        "--rel", "Content-Type: image/png; name=""logo.png""", "Content-ID: <logo1>", "Content-Transfer-Encoding: base64", "", "AQIDBA==",
+        "--rel--", "--alt--",
+        "--mix", "Content-Type: application/pdf; name=""order.pdf""", "Content-Disposition: attachment; filename=""order.pdf""",
+        "Content-Transfer-Encoding: base64", "", Convert.ToBase64String(Encoding.ASCII.GetBytes("%PDF-1.4 order")),
+        "--mix--")
+
+    <Fact>
+    Public Sub IncomingMimeFillsTheMessageAndSavesItsAttachments()
+        Dim Message As New clsMessage(Nothing, New clsAutomation)
+        Message.Mime = IncomingMime
+        Assert.Equal("pat@example.org", Message.From.FirstAddress)
+        Assert.Equal("Order 1234", Message.Subject)
+        Assert.Equal(2, Message.ToAddress.Count)
+        Assert.Equal("lee@example.org", Message.CC.FirstAddress)
+        Assert.Contains("Please ship order 1234.", Message.BodyPlainText)
+        Assert.Contains("<b>order 1234</b>", Message.BodyHTML)
+        Assert.Equal("HIGH", Message.Importance)
+        Assert.Equal(New Date(2026, 12, 1, 10, 0, 0, DateTimeKind.Utc).ToLocalTime, Message.Dated)
+        ' The attachment and the related image are saved to the task's temp folder.
+        Dim Pdf = Message.Attachments.Items.Single
+        Assert.Equal("order.pdf", Pdf.Name)
+        Assert.Equal("%PDF-1.4 order", File.ReadAllText(Pdf.Location))
+        Dim Logo = Message.RelatedItems.Items.Single
+        Assert.Equal("logo1", Logo.RelatedContentID)
+        Assert.Equal(New Byte() {1, 2, 3, 4}, File.ReadAllBytes(Logo.Location))
+        ' Not a delivery report.
+        Assert.Equal("", Message.BounceType)
+    End Sub
+
+    <Fact>
+    Public Sub DeliveryReportIsAHardBounceForTheFailedRecipient()
+        Dim Message As New clsMessage(Nothing, New clsAutomation) With {.DontSaveAttachments = True}
+        Message.Mime = Mime("From: Mail Delivery System <MAILER-DAEMON@mx.example.org>", "To: sales@contoso.example",
+            "Subject: Undelivered Mail Returned to Sender", "MIME-Version: 1.0",
+            "Content-Type: multipart/report; report-type=delivery-status; boundary=""r""", "",
+            "--r", "Content-Type: text/plain", "", "Your message could not be delivered.",
+            "--r", "Content-Type: message/delivery-status", "", "Reporting-MTA: dns; mx.example.org", "",
+            "Final-Recipient: rfc822; nobody@example.org", "Action: failed", "Status: 5.1.1", "",
+            "--r--")
+        Assert.Equal("Hard Bounce", Message.BounceType)
+        Assert.Equal("nobody@example.org", Message.BounceAddress)
+    End Sub
+
+    <Fact>
+    Public Sub QueueIntakeNamesDuplicateAttachmentsApart()
+        Dim Queued As New clsQueuedMessageNew With {.Mime = Mime(
+            "From: pat@example.org", "To: sales@contoso.example", "Subject: Two reports", "MIME-Version: 1.0",
+            "Content-Type: multipart/mixed; boundary=""m""", "",
+            "--m", "Content-Type: text/plain", "", "See attached.",
+            "--m", "Content-Type: text/csv; name=""report.csv""", "Content-Disposition: attachment; filename=""report.csv""", "", "a,b",
+            "--m", "Content-Type: text/csv; name=""report.csv""", "Content-Disposition: attachment; filename=""report.csv""", "", "c,d",
+            "--m--")}
+        Dim Detail = Queued.MessageDetail
+        Assert.Equal("Two reports", Detail.Subject)
+        Assert.Equal("pat@example.org", Detail.SentFrom)
+        ' The second copy gets its index before the extension and the stored MIME is rewritten.
+        Dim Eml As New Chilkat.Email
+        Assert.True(Eml.SetFromMimeText(Queued.Mime))
+        Assert.Equal({"report.csv", "report1.csv"}, {Eml.GetAttachmentFilename(0), Eml.GetAttachmentFilename(1)})
+        Assert.Equal("c,d", Encoding.ASCII.GetString(Eml.GetAttachmentData(1)))
+    End Sub
+
+    Private Shared Function Outgoing() As clsAutomationOutgoingMessage
+        Return New clsAutomationOutgoingMessage With {
+            .SentFrom = "Sales <sales@contoso.example>", .SendTo = New clsMessageRecipients("pat@example.org"),
+            .CC = New clsMessageRecipients("lee@example.org"), .Bcc = New clsMessageRecipients(""),
+            .Subject = "Your order", .MessagePlainText = "It has shipped.", .MessageHtml = "<p>It has <b>shipped</b>.</p>",
+            .Attachments = New List(Of clsAutomationOutgoingMessageAttachment) From {
+                New clsAutomationOutgoingMessageAttachment With {.Filename = "invoice.txt", .Base64 = Convert.ToBase64String(Encoding.ASCII.GetBytes("Total 10"))}},
+            .SendVia = New clsAutomationOutgoingMessageSendVia With {.SMTPServer = "127.0.0.1"}}
+    End Function
+
+    <Fact>
+    Public Sub OutgoingMessageMimeReadsBackIntoAMessage()
+        Dim Text = Outgoing().Mime
+        Dim Back As New clsAutomationOutgoingMessage
+        Back.SetFromMimeText(Text)
+        Assert.Equal("Your order", Back.Subject)
+        Assert.Equal("pat@example.org", Back.SendTo.FirstAddress)
+        Assert.Equal("lee@example.org", Back.CC.FirstAddress)
+        Assert.Contains("<b>shipped</b>", Back.MessageHtml)
+        Assert.Contains("It has shipped.", Back.MessagePlainText)
+        Dim Invoice = Back.Attachments.Single
+        Assert.Equal("invoice.txt", Invoice.Filename)
+        Assert.Equal("Total 10", Encoding.ASCII.GetString(Invoice.Binary))
+    End Sub
+
+    ' A minimal SMTP responder on 127.0.0.1 that refuses recipients starting with "bad".
+    Private Shared Function SmtpResponder(Received As Text.StringBuilder) As Integer
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Threading.Tasks.Task.Run(
+            Sub()
+                Using Client = Listener.AcceptTcpClient(), Stream = Client.GetStream(), Reader As New StreamReader(Stream), Writer As New StreamWriter(Stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                    Writer.WriteLine("220 localhost ready")
+                    Dim InData = False
+                    Do
+                        Dim Line = Reader.ReadLine()
+                        If Line Is Nothing Then Exit Do
+                        If InData Then
+                            If Line = "." Then InData = False : Writer.WriteLine("250 queued") Else Received.AppendLine(Line)
+                            Continue Do
+                        End If
+                        Received.AppendLine(Line)
+                        Dim Command = Line.ToUpperInvariant()
+                        If Command.StartsWith("EHLO") Then
+                            Writer.WriteLine("250 localhost")
+                        ElseIf Command.StartsWith("RCPT TO:<BAD") Then
+                            Writer.WriteLine("550 5.1.1 no such user")
+                        ElseIf Command.StartsWith("DATA") Then
+                            Writer.WriteLine("354 go ahead") : InData = True
+                        ElseIf Command.StartsWith("QUIT") Then
+                            Writer.WriteLine("221 bye") : Exit Do
+                        Else
+                            Writer.WriteLine("250 ok")
+                        End If
+                    Loop
+                End Using
+                Listener.Stop()
+            End Sub)
+        Return CType(Listener.LocalEndpoint, IPEndPoint).Port
+    End Function
+
+    <Fact>
+    Public Sub SmtpSendDeliversTheMimeToEveryRecipient()
+        Dim Received As New Text.StringBuilder
+        Dim Message = Outgoing()
+        Message.SendVia.SMTPPort = SmtpResponder(Received)
+        Dim Result = New clsSendOutgoingEmail().Send(Message)
+        Assert.True(Result.Success, Result.FailedReason)
+        Dim Session = Received.ToString
+        Assert.Contains("MAIL FROM:<sales@contoso.example>", Session)
+        Assert.Contains("RCPT TO:<pat@example.org>", Session)
+        Assert.Contains("RCPT TO:<lee@example.org>", Session)
+        Assert.Contains("Subject: Your order", Session)
+    End Sub
+
+    <Fact>
+    Public Sub SmtpRejectionAndRefusedConnectionAreNotRetried()
+        Dim Message = Outgoing()
+        Message.SendTo = New clsMessageRecipients("bad@example.org")
+        Message.CC = New clsMessageRecipients("")
+        Message.SendVia.SMTPPort = SmtpResponder(New Text.StringBuilder)
+        Dim Rejected = New clsSendOutgoingEmail().Send(Message)
+        Assert.False(Rejected.Success)
+        Assert.False(Rejected.Retry)
+        Assert.Contains("550", Rejected.FailedReason)
+        ' Nothing listens on the port any more: a connection-level failure, not retried.
+        Dim Refused = New clsSendOutgoingEmail().Send(Message)
+        Assert.False(Refused.Success)
+        Assert.False(Refused.Retry)
+        Assert.Contains("Connect rejected", Refused.FailedReason)
+    End Sub
+
+    ' A local HTTP listener answering each request with its method, path, query, body and one header.
+    Private Shared Function HttpResponder(Count As Integer) As String
+        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
+        Probe.Start()
+        Dim Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
+        Probe.Stop()
+        Dim Listener As New HttpListener
+        Dim Prefix = $"http://127.0.0.1:{Port}/"
+        Listener.Prefixes.Add(Prefix)
+        Listener.Start()
+        Threading.Tasks.Task.Run(
+            Sub()
+                For i As Integer = 1 To Count
+                    Dim Context = Listener.GetContext()
+                    Dim Body = New StreamReader(Context.Request.InputStream).ReadToEnd()
+                    Dim Answer As New Newtonsoft.Json.Linq.JObject From {
+                        {"method", Context.Request.HttpMethod}, {"path", Context.Request.Url.AbsolutePath}, {"query", Context.Request.Url.Query},
+                        {"body", Body}, {"auth", If(Context.Request.Headers("Authorization"), "")}}
+                    Dim Bytes = Encoding.UTF8.GetBytes(Answer.ToString())
+                    Context.Response.StatusCode = If(Context.Request.Url.AbsolutePath = "/missing", 404, 200)
+                    Context.Response.ContentType = "application/json"
+                    Context.Response.AddHeader("X-Request-Id", $"r{i}")
+                    Context.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
+                    Context.Response.Close()
+                Next
+                Listener.Stop()
+            End Sub)
+        Return Prefix
+    End Function
+
+    <Fact>
+    Public Sub RestClientSendsBodyQueryAndTokenAndReadsStatus()
+        Dim Url = HttpResponder(2)
+        Dim Rest As New clsHttpRest With {.AuthorizationToken = "Bearer abc", .Verb = "POST", .URL = Url & "orders", .ContentType = "application/json", .PostBody = "{""id"":1}"}
+        Rest.AddQueryStringParameter("page", "2")
+        Dim Answer = Newtonsoft.Json.Linq.JObject.Parse(Rest.SendRequest)
+        Assert.Equal(200, Rest.LastStatus)
+        Assert.Equal("POST", CStr(Answer("method")))
+        Assert.Equal("?page=2", CStr(Answer("query")))
+        Assert.Equal("{""id"":1}", CStr(Answer("body")))
+        Assert.Equal("Bearer abc", CStr(Answer("auth")))
+        Assert.Equal("r1", Rest.ResponseHeader("X-Request-Id"))
+        ' An error status is reported with its text.
+        Rest.Verb = "GET"
+        Rest.URL = Url & "missing"
+        Rest.SendRequest()
+        Assert.Equal(404, Rest.LastStatus)
+        Assert.False(Rest.LastStatusSuccess)
+    End Sub
+
+    <Fact>
+    Public Sub HttpRequestSendsAndDownloads()
+        Dim Url = HttpResponder(2)
+        Dim Request As New clsHttpRequest(Nothing, Nothing)
+        Request.AddQueryStringParameter("q", "a b", False)
+        Dim Response = Request.SendRequest("GET", Url & "search")
+        Assert.True(Response.Success, Response.ErrorText)
+        Assert.Equal("application/json", Response.ContentType)
+        Assert.Equal("?q=a%20b", CStr(Newtonsoft.Json.Linq.JObject.Parse(Response.Response)("query")))
+        Assert.Contains("X-Request-Id: r1", Response.LastHeaders, StringComparison.OrdinalIgnoreCase)
+        Dim Target = Path.Combine(Folder, "download.json")
+        Assert.True(New clsHttpRequest(Nothing, Nothing).Download(Url & "file", Target))
+        Assert.Equal("/file", CStr(Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Target))("path")))
+        ' Nothing listens any more: the request fails with the connect-fail reason.
+        Dim Failed = New clsHttpRequest(Nothing, Nothing).SendRequest("GET", Url & "again")
+        Assert.False(Failed.Success)
+        Assert.NotEqual("", Failed.ErrorText)
+    End Sub
+
+    <Fact>
+    Public Sub LocalSecretIsStoredReadAndDeleted()
+        Chilkat.Secrets.LocalStoreFolder = Path.Combine(Folder, "secrets")
+        Dim Secret As New clsSettingsSecret With {.Service = "crm", .UserName = "api"}
+        Secret.SecretServerSide = "s3cret"
+        Assert.Equal("", Secret.LastError)
+        ' A new object reads it from the store, which keeps no plain text.
+        Assert.Equal("s3cret", New clsSettingsSecret With {.Service = "crm", .UserName = "api"}.SecretServerSide)
+        Assert.DoesNotContain("s3cret", File.ReadAllText(Path.Combine(Folder, "secrets", "secrets.json")))
+        Secret.Delete()
+        Dim Gone As New clsSettingsSecret With {.Service = "crm", .UserName = "api"}
+        Assert.Equal("", Gone.SecretServerSide)
+        Assert.NotEqual("", Gone.LastError)
+    End Sub
+
+End Class

@@ -1,0 +1,106 @@
+Imports System.IO
+Imports ThinkAutomationCoreClasses
+Imports ThinkAutomationCoreClasses.ThinkAutomation
+Imports Xunit
+
+' Text analysis of messages: tokens, summaries and concepts, the last reply, and signatures.
+Public Class TextAnalysisTests
+
+    Private Shared Function NewMessage(Body As String) As clsMessage
+        If TGlobals.LocalSettings Is Nothing Then TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.GetTempPath())
+        Return New clsMessage(Nothing, New clsAutomation) With {.BodyPlainText = Body}
+    End Function
+
+    <Fact>
+    Public Sub TokenizeCountsStemmedWordsWithoutCommonWordsOrNumbers()
+        Dim t As New clsTokenizer With {
+            .InputText = "The invoices were sent. Invoice 1234 is overdue, and the invoice total is wrong!",
+            .Stem = True, .SortByCount = True, .IncludeCount = True, .IncludeNumbers = False}
+        Dim Tokens = t.Tokenize
+        ' "invoices" and "invoice" share the stem "invoic"; "the", "were", "is", "and" and 1234 are dropped.
+        Assert.Equal("invoic 3", Tokens(0))
+        Assert.Equal({"overdu 1", "sent 1", "total 1", "wrong 1"}, Tokens.Skip(1).OrderBy(Function(x) x).ToArray)
+        Assert.Equal(5, t.LastTokenizeCount)
+    End Sub
+
+    <Fact>
+    Public Sub WordCountCountsAllOrUniqueWords()
+        Assert.Equal(5, New clsTokenizer With {.InputText = "The cat and THE hat."}.WordCount)
+        Assert.Equal(4, New clsTokenizer With {.InputText = "The cat and THE hat."}.WordCount(True))
+        Assert.Equal(0, New clsTokenizer().WordCount)
+    End Sub
+
+    <Fact>
+    Public Sub SentenceModeReturnsTheSentenceWithTheRepeatedKeyword()
+        ' Only keywords seen more than once score: "invoice" is twice in the second sentence.
+        Dim t As New clsTokenizer With {
+            .InputText = "Our invoice system failed today. The invoice total on the invoice was wrong. Lunch was nice.",
+            .Sentences = True, .ReturnTop = 1, .SortByCount = True}
+        Assert.Equal({"The invoice total on the invoice was wrong."}, t.Tokenize.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub SummarizeKeepsTheBestSentencesInTextOrder()
+        Dim Ops As New clsActionStringOps
+        Dim Text As String = "Lunch is at noon. The server restarts every night. Backups run before the server restarts. " &
+            "The server room is cold. Parking is free."
+        ' 40 percent of five sentences is two; they come back in the order of the text.
+        Assert.Equal("The server restarts every night. Backups run before the server restarts.", Ops.Summarize(Text, 40, 2))
+        ' The sentence limit wins over the percent; a sentence without an end mark gets a period.
+        Assert.Equal("The server room is cold.", Ops.Summarize("Lunch is at noon. The server room is cold", 100, 1, "en"))
+        Assert.Equal("", Ops.Summarize(""))
+    End Sub
+
+    <Fact>
+    Public Sub MessageConceptsAreItsMostFrequentWords()
+        Dim Msg = NewMessage("The invoice for March is attached. Please pay the invoice by Friday. The invoice number is on page one.")
+        Dim Concepts = Msg.Concepts.Split(" "c)
+        Assert.Equal("invoice", Concepts(0))
+        Assert.Contains("march", Concepts)
+        Assert.DoesNotContain("the", Concepts)
+        Assert.Equal(Msg.Concepts, Msg.Summary)
+
+        ' Other languages have no concepts, and their summary is the digest.
+        Msg.Language = "fr"
+        Assert.Equal("", Msg.Concepts)
+        Assert.Equal(Msg.Digest, Msg.Summary)
+    End Sub
+
+    <Fact>
+    Public Sub LastReplyDropsTheQuotedMessage()
+        Dim Msg = NewMessage(String.Join(vbCrLf, {"Yes, Friday works for me.", "", "Tom", "",
+            "On Mon, 3 Mar 2025 at 10:00, Jane Smith <jane@example.com>", "wrote:", "> Can we meet on Friday?", "> Jane"}))
+        Assert.Equal("Yes, Friday works for me." & vbCrLf & vbCrLf & "Tom", Msg.BodyPlainTextLastReply)
+        Assert.DoesNotContain("Can we meet", Msg.Digest)
+
+        ' Outlook's header block and a trailing block of quoted lines end the reply too.
+        Msg = NewMessage(String.Join(vbLf, {"See the figures below.", "________________________________", "From: Jane Smith",
+            "Sent: Monday, March 3, 2025", "To: Tom", "Subject: Figures", "", "Old text"}))
+        Assert.Equal("See the figures below.", Msg.BodyPlainTextLastReply)
+        Msg = NewMessage("Agreed." & vbLf & "> Shall we go ahead?" & vbLf & ">" & vbLf)
+        Assert.Equal("Agreed.", Msg.BodyPlainTextLastReply)
+    End Sub
+
+    <Fact>
+    Public Sub SignatureStartsAfterTheSignOffAndGivesTheContactDetails()
+        Dim Msg = NewMessage(String.Join(vbCrLf, {"Hi,", "", "Please find the report attached.", "", "Kind regards", "",
+            "Jane Smith", "Sales Director", "Example Widgets Ltd", "10 High Street, London SW1A 1AA",
+            "Tel: 020 7946 0000", "Mobile: 07700 900123", "www.examplewidgets.com"}))
+        Msg.Subject = "Report"
+        Msg.From = New clsMessageRecipients("Jane Smith <jane.smith@examplewidgets.com>")
+        Msg.ToAddress = New clsMessageRecipients("support@customer.org")
+
+        Dim Sig = New clsSignatureParsing(Msg, New clsMessageSignatureParserText).Extract
+        Assert.NotNull(Sig)
+        ' "Kind regards" is the sign-off line, so the signature block starts below it.
+        Assert.EndsWith("Kind regards", Sig.PreSignatureText.Trim)
+        Assert.StartsWith("Jane Smith", Sig.Text)
+        ' Labelled phones by their markers, the UK post code by its pattern.
+        Assert.Equal("020 7946 0000", Sig.Phone)
+        Assert.Equal("07700 900123", Sig.MobilePhone)
+        Assert.Equal("SW1A 1AA", Sig.PostCode)
+        Assert.Equal("United Kingdom", Sig.Country)
+        Assert.Equal("www.examplewidgets.com", Sig.WebAddress)
+    End Sub
+
+End Class
