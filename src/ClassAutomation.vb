@@ -162,7 +162,7 @@ Public Class clsMessageSourceTypeFilePickup
     End Sub
     ''' <summary>
     ''' Any failure while creating the action returns Nothing instead of throwing. If IsDate and
-    ''' IsLong are both true, FieldLong wins because it is assigned last.
+    ''' IsLong are both true, the number type wins because it is assigned last.
     ''' </summary>
     Private Function FilePickupExtractedField(ThisAutomation As clsAutomation, ExtractFrom As String, Optional IsDate As Boolean = False, Optional IsLong As Boolean = False) As clsActionExtractField
         Try
@@ -175,7 +175,7 @@ Public Class clsMessageSourceTypeFilePickup
                 A.FieldType = ExtractFieldType.TypeDate
             End If
             If IsLong Then
-                A.FieldType = ExtractFieldType.TypeInteger
+                A.FieldType = ExtractFieldType.TypeNumeric
             End If
             Return A
         Catch

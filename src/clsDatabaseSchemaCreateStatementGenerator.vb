@@ -403,8 +403,10 @@ Public Class clsDatabaseSchemaCreateStatementGenerator
                             If Not reader("COLUMN_DEFAULT") Is DBNull.Value AndAlso reader("COLUMN_DEFAULT").ToString() <> "NULL" Then
                                 ' Every default is written as a quoted string literal with single
                                 ' quotes doubled. For example, a default of 0 becomes DEFAULT '0',
-                                ' and it's becomes DEFAULT 'it''s'.
-                                columnALine.Append($" DEFAULT '{reader("COLUMN_DEFAULT").ToString().Replace("'", "''")}'")
+                                ' and it's becomes DEFAULT 'it''s'. MariaDB reports a string default
+                                ' as such a literal already, and it is taken as it is.
+                                Dim strDefault As String = reader("COLUMN_DEFAULT").ToString()
+                                columnALine.Append(If(strDefault.Length > 1 AndAlso strDefault.StartsWith("'") AndAlso strDefault.EndsWith("'"), $" DEFAULT {strDefault}", $" DEFAULT '{strDefault.Replace("'", "''")}'"))
                             End If
                             columnALine.Append(If(reader("IS_NULLABLE").ToString() = "YES", "", " NOT NULL"))
                             columns.Add(columnALine.ToString())

@@ -162,7 +162,7 @@ Public Class clsMessageForMsgJson
                 Me.SolutionId = .SolutionId
                 Me.MessageSourceId = .MessageSourceId
                 Me.AutomationId = .AutomationId
-                Me.MessageStoreId = .MessageSourceId
+                Me.MessageStoreId = .MessageStoreId
             End With
         Catch ex As Exception
             ' Fields assigned before the failure keep their new values, so the object can be left

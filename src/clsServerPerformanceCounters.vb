@@ -40,16 +40,16 @@ Public Class clsServerPerformanceCounters
             If ForProcessName.Length = 0 Then
                 Dim currentProcess As Process = Process.GetCurrentProcess()
                 ' Process names carry no extension and several processes may share one name. The
-                ' instance named this way matches only one of them.
-                ForProcessName = currentProcess.ProcessName
+                ' instance named this way matches only one of them. Mono names them by process id.
+                ForProcessName = If(Type.GetType("Mono.Runtime") Is Nothing, currentProcess.ProcessName, currentProcess.Id.ToString)
             Else
                 ForProcessName = ForProcessName
             End If
 
             'Initialize the performance counters
             PerformanceCounterCPU = New PerformanceCounter("Process", "% Processor Time", ForProcessName, True)
-            ' The private working set is read in bytes.
-            PerformanceCounterRam = New PerformanceCounter("Process", "Working Set - Private", ForProcessName, True)
+            ' The private working set is read in bytes (Mono has only the whole working set).
+            PerformanceCounterRam = New PerformanceCounter("Process", If(Type.GetType("Mono.Runtime") Is Nothing, "Working Set - Private", "Working Set"), ForProcessName, True)
             intProcessors = Environment.ProcessorCount
 
             'Ready for use

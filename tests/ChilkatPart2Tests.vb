@@ -191,34 +191,48 @@ Public Class ChilkatPart2Tests
         Assert.Contains("Connect rejected", Refused.FailedReason)
     End Sub
 
-    ' A local HTTP listener answering each request with its method, path, query, body and one header.
+    ' A local HTTP responder answering each request with its method, path, query, body and one
+    ' header. Plain TcpListener: Mono's HttpListener stops parsing requests once a code-page
+    ' encoding provider is registered in the process (see the report of issue 6).
     Private Shared Function HttpResponder(Count As Integer) As String
-        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
-        Probe.Start()
-        Dim Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
-        Probe.Stop()
-        Dim Listener As New HttpListener
-        Dim Prefix = $"http://127.0.0.1:{Port}/"
-        Listener.Prefixes.Add(Prefix)
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
-        Threading.Tasks.Task.Run(
+        Dim Worker As New Threading.Thread(
             Sub()
-                For i As Integer = 1 To Count
-                    Dim Context = Listener.GetContext()
-                    Dim Body = New StreamReader(Context.Request.InputStream).ReadToEnd()
-                    Dim Answer As New Newtonsoft.Json.Linq.JObject From {
-                        {"method", Context.Request.HttpMethod}, {"path", Context.Request.Url.AbsolutePath}, {"query", Context.Request.Url.Query},
-                        {"body", Body}, {"auth", If(Context.Request.Headers("Authorization"), "")}}
-                    Dim Bytes = Encoding.UTF8.GetBytes(Answer.ToString())
-                    Context.Response.StatusCode = If(Context.Request.Url.AbsolutePath = "/missing", 404, 200)
-                    Context.Response.ContentType = "application/json"
-                    Context.Response.AddHeader("X-Request-Id", $"r{i}")
-                    Context.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
-                    Context.Response.Close()
-                Next
+                Dim i As Integer = 0
+                While i < Count
+                    Using Client = Listener.AcceptTcpClient(), Stream = Client.GetStream()
+                        Dim Reader As New StreamReader(Stream, Encoding.ASCII)
+                        Dim First = Reader.ReadLine()
+                        ' A connection that closes without a request (a reachability check) is not counted.
+                        If First Is Nothing Then Continue While
+                        i += 1
+                        Dim Parts = First.Split(" "c)
+                        Dim Length As Integer = 0, Auth As String = ""
+                        Dim Line = Reader.ReadLine()
+                        While Not String.IsNullOrEmpty(Line)
+                            Dim Colon = Line.IndexOf(":"c)
+                            Dim Name = Line.Substring(0, Colon).Trim.ToLower
+                            If Name = "content-length" Then Length = CInt(Line.Substring(Colon + 1))
+                            If Name = "authorization" Then Auth = Line.Substring(Colon + 1).Trim
+                            Line = Reader.ReadLine()
+                        End While
+                        Dim Chars(Length - 1) As Char
+                        If Length > 0 Then Reader.ReadBlock(Chars, 0, Length)
+                        Dim Target As New Uri("http://127.0.0.1" & Parts(1))
+                        Dim Answer As New Newtonsoft.Json.Linq.JObject From {
+                            {"method", Parts(0)}, {"path", Target.AbsolutePath}, {"query", Target.Query}, {"body", New String(Chars)}, {"auth", Auth}}
+                        Dim Body = Encoding.UTF8.GetBytes(Answer.ToString())
+                        Dim Status = If(Target.AbsolutePath = "/missing", "404 Not Found", "200 OK")
+                        Dim Head = Encoding.ASCII.GetBytes($"HTTP/1.1 {Status}{vbCrLf}Content-Type: application/json{vbCrLf}X-Request-Id: r{i}{vbCrLf}Content-Length: {Body.Length}{vbCrLf}Connection: close{vbCrLf}{vbCrLf}")
+                        Stream.Write(Head, 0, Head.Length)
+                        Stream.Write(Body, 0, Body.Length)
+                    End Using
+                End While
                 Listener.Stop()
-            End Sub)
-        Return Prefix
+            End Sub) With {.IsBackground = True}
+        Worker.Start()
+        Return $"http://127.0.0.1:{CType(Listener.LocalEndpoint, IPEndPoint).Port}/"
     End Function
 
     <Fact>

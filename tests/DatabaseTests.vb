@@ -10,6 +10,13 @@ Public Class DatabaseTests
 
     Private ReadOnly SQLiteFile As String = Path.Combine(Path.GetTempPath(), $"ta_dbtests_{Guid.NewGuid():N}.db")
 
+    Public Sub New()
+        ' Step lists, message flags and view links read the server settings of this instance.
+        If TGlobals.LocalSettings Is Nothing Then
+            TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.Combine(Path.GetTempPath(), "ModelTests")) With {.Settings = New clsSettings}
+        End If
+    End Sub
+
     Private Function Connection(db As DatabaseType) As clsActionDatabaseConnection
         Dim c As New clsActionDatabaseConnection With {.DBType = db}
         Select Case db
@@ -130,6 +137,7 @@ Public Class DatabaseTests
     <InlineData(DatabaseType.PostgreSQL, "public")>
     Public Sub CreateStatementScriptRebuildsTheLiveTable(db As DatabaseType, schemaName As String)
         CreateOrders(db)
+        Execute(db, "ALTER TABLE orders ADD note VARCHAR(20) DEFAULT 'it''s'")
         Dim generator As New clsDatabaseSchemaCreateStatementGenerator With {.DBType = db, .ConnectionString = Connection(db).ConnectionStringWithProvider}
         Dim script As String = generator("orders", schemaName)
         Assert.Contains("CREATE UNIQUE INDEX", script)
@@ -138,8 +146,11 @@ Public Class DatabaseTests
         Dim schema As New clsDatabaseSchemaRead With {.Provider = db, .IncludeIndexes = True}
         schema.ConnectionString = Connection(db).ConnectionStringWithProvider
         Dim orders = schema("orders")
-        Assert.Equal({"id", "customer_name", "amount", "order_date"}, orders.Columns.Select(Function(c) c.Name))
+        Assert.Equal({"id", "customer_name", "amount", "order_date", "note"}, orders.Columns.Select(Function(c) c.Name))
         Assert.Contains(orders.Indexes, Function(i) i.Unique AndAlso i.ColumnNames = "customer_name,order_date")
+        ' The string default comes back as it was.
+        Execute(db, "INSERT INTO orders (id, customer_name) VALUES (7, @v0)", "Ann")
+        Assert.Equal("it's", Execute(db, "SELECT note FROM orders WHERE customer_name = @v0", "Ann"))
         Assert.Equal("", generator.LastError)
     End Sub
 
@@ -271,7 +282,7 @@ Public Class DatabaseTests
                 "FolderId VARCHAR(24), Keywords VARCHAR(200))")
         Dim rowsToAdd = {("65a000000000000000000001", "Invoice 100 due", "ann@example.com", #2024-01-01 10:00#, 120),
                          ("65a000000000000000000002", "Order shipped", "bob@example.com", #2024-01-02 10:00#, 80),
-                         ("65a000000000000000000003", "Re: invoice question", "cy@example.com", #2024-01-03 10:00#, 50)}
+                         ("65a000000000000000000003", "Re: invoice, question", "cy@example.com", #2024-01-03 10:00#, 50)}
         For Each r In rowsToAdd
             Execute(db, "INSERT INTO MessageStore (Id, SolutionId, Subject, SentFrom, SentTo, MessageDate, MessageSize, AutomationId, AutomationReturnValue, AttachmentNames, FolderId) " &
                     "VALUES (@v0, @v1, @v2, @v3, @v4, @v5, @v6, @v7, @v8, @v9, @v10)", r.Item1, "sol1", r.Item2, r.Item3, "me@example.com", r.Item4, r.Item5, "auto1", "", "", "")
@@ -313,6 +324,180 @@ Public Class DatabaseTests
         sum.Parameters.Add("@SolutionId", summary.SolutionId)
         sum.Parameters.Add("@SearchText", summary.SearchTextWithPercents)
         Assert.Equal({120, 50}, Rows(db, sum).Select(Function(r) Convert.ToInt32(r(0))))
+    End Sub
+
+    <Fact>
+    Public Sub CSVExportWritesTheLoadedListOfTheQuery()
+        CreateMessageStore(DatabaseType.SQLite)
+        Dim query As New clsServerMessageStoreQuery With {.SolutionId = "sol1", .RowsPerPage = 2}
+        Dim page As New UniCommand(query.SQLStatement(eDatabaseTypes.SQLite, False), Nothing)
+        page.Parameters.Add("@SolutionId", query.SolutionId)
+        query.CreateList()
+        Dim Text = Function(v As Object) If(v Is DBNull.Value, "", v.ToString())
+        For Each r In Rows(DatabaseType.SQLite, page)
+            query.Messages.Add(New clsDBMessageStoreMessage With {._id = Text(r(0)), .SolutionId = Text(r(1)), .MessageSourceId = Text(r(2)),
+                               .IncomingUid = Text(r(3)), .Subject = Text(r(4)), .SentFrom = Text(r(5)), .SentTo = Text(r(6)), .Importance = Text(r(7)),
+                               .MessageDate = Convert.ToDateTime(r(8)), .MessageSize = Convert.ToInt32(r(10)), .AutomationId = Text(r(11)),
+                               .AutomationSuccess = True, .AutomationReturnValue = Text(r(15)), .AttachmentNames = Text(r(18))})
+        Next
+        Dim lines = query("Orders").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal("Id,SolutionId,MessageSourceId,AutomationId,AutomationName,IncomingId,MessageDate,MessageSize,MessageFlags,SentTo,SentFrom,Subject," &
+                     "Importance,Attachments,AttachmentNames,AutomationStatus,AutomationProcessedDate,AutomationReturnValue,AutomationError", lines(0))
+        ' Newest first; a cell holding the delimiter is quoted; an unset date is written as it stands.
+        Assert.Equal({"65a000000000000000000003,sol1,,auto1,Orders,,2024-01-03 10:00:00,50,,me@example.com,cy@example.com,""Re: invoice, question"",,N,,Success,0001-01-01 00:00:00,,",
+                      "65a000000000000000000002,sol1,,auto1,Orders,,2024-01-02 10:00:00,80,,me@example.com,bob@example.com,Order shipped,,N,,Success,0001-01-01 00:00:00,,"}, lines.Skip(1))
+
+        ' The outbox list has its own columns; an unscheduled item leaves ScheduledDate blank.
+        Dim outbox As New clsServerMessageStoreQuery With {.IsOutbox = True}
+        outbox.CreateList()
+        outbox.Outbox.Add(New clsDBOutbox With {._id = "o1", .SolutionId = "sol1", .DateAdded = #2024-02-01 08:00#, .Scheduled = True, .ScheduledDate = #2024-02-02 09:30#, .SendTo = "a@example.com", .SendType = 2000})
+        outbox.Outbox.Add(New clsDBOutbox With {._id = "o2", .SolutionId = "sol1", .DateAdded = #2024-02-01 08:00#, .Subject = "Hi", .Status = 1})
+        lines = outbox("Orders").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal("Id,SolutionId,AutomationId,AutomationName,MessageStoreId,DateAdded,Scheduled,ScheduledDate,Status,SendTo,SendFrom,SendType,Subject,Attachments,AttachmentNames", lines(0))
+        Assert.Equal({"o1,sol1,,Orders,,2024-02-01 08:00:00,Y,2024-02-02 09:30:00,0,a@example.com,,Call,,N,",
+                      "o2,sol1,,Orders,,2024-02-01 08:00:00,N,,1,,,Email,Hi,N,"}, lines.Skip(1))
+        ' Sent items without a loaded list give no export.
+        Assert.Equal("", New clsServerMessageStoreQuery With {.IsSentItems = True}("Orders"))
+    End Sub
+
+    <Theory>
+    <InlineData(DatabaseType.SQLite)>
+    <InlineData(DatabaseType.MySQL)>
+    <InlineData(DatabaseType.PostgreSQL)>
+    Public Sub DatabasesToUpdateGroupsTheExtractedFieldsIntoTableStatements(db As DatabaseType)
+        Execute(db, "DROP TABLE IF EXISTS customers")
+        Execute(db, $"CREATE TABLE customers (email VARCHAR(100) PRIMARY KEY, {If(db = DatabaseType.PostgreSQL, """FullName""", "FullName")} VARCHAR(50))")
+        Dim automation As clsAutomation = New clsSolution With {.Name = "Tests"}.Automations.CreateDefault
+        Dim steps As clsActions = automation.ActionList
+        ' Fields: name, table, column, key, enabled. A field without a table or a disabled one is not written.
+        For Each f In {("Email", "customers", "email", True, True), ("Name", "Customers ", "FullName", False, True),
+                       ("Phone", "", "", False, True), ("Fax", "customers", "fax", False, False)}
+            Dim fieldStep As clsAction = steps.Create("ExtractField")
+            fieldStep.Enabled = f.Item5
+            Dim field = CType(fieldStep.ActionObject, clsActionExtractField)
+            field.Name = f.Item1
+            field.InsertInto = f.Item2
+            field.InsertFieldName = f.Item3
+            field.KeyExists = f.Item4
+        Next
+        CType(steps.Create("DatabaseUpdate").ActionObject, clsActionDatabaseUpdate).Connection = Connection(db)
+        Dim tables As clsActionsSQLUpdateTables = steps.DatabasesToUpdate()
+        ' Table names match in any case and without surrounding spaces.
+        Assert.Equal("customers", tables.List.Single().Table)
+        Assert.Equal({"Email", "Name"}, tables.List.Single().Fields.Select(Function(f) f.Name))
+        Dim values As New Dictionary(Of String, Object) From {{"@email", "a@example.com"}, {"@FullName", "Ann"}}
+        For Each statement In {tables.InsertStatements, tables.UpdateStatements}
+            Using conn As New UniConnection(Connection(db).ConnectionStringWithProvider)
+                conn.Open()
+                Using cmd As New UniCommand(statement, conn)
+                    For Each v In values
+                        cmd.Parameters.Add(v.Key, v.Value)
+                    Next
+                    Assert.Equal(1, cmd.ExecuteNonQuery())
+                End Using
+            End Using
+            values("@FullName") = "Anne"
+        Next
+        Dim find As New UniCommand(tables.SelectStatements, Nothing)
+        find.Parameters.Add("@email", "a@example.com")
+        Assert.Equal("Anne", Rows(db, find).Single()(1))
+
+        ' The tables are kept until a refresh is asked for.
+        Dim faxStep As clsAction = steps.List.First(Function(s) Not s.Enabled)
+        CType(faxStep.ActionObject, clsActionExtractField).InsertInto = "other"
+        faxStep.Enabled = True
+        Assert.Same(tables, steps.DatabasesToUpdate())
+        Assert.Equal({"customers", "other"}, steps.DatabasesToUpdate(True).List.Select(Function(t) t.Table))
+        ' A table with no key field gets no update or select, and the comments say so.
+        Assert.Equal("-- No key fields for table other data will only be Inserted." & vbCrLf, steps.DatabasesToUpdate().List(1).UpdateStatement(True))
+    End Sub
+
+    Private Shared Function SearchItem(id As String, from As String, subject As String, importance As String, size As Integer) As clsServerMessageStoreSearchItem
+        Return New clsServerMessageStoreSearchItem With {._id = id, .SentFrom = from, .SentTo = "Support <support@example.com>, sales@example.com",
+            .Subject = subject, .Importance = importance, .MessageDate = New Date(2024, 3, 4, 5, 6, 7, DateTimeKind.Utc), .MessageSize = size,
+            .AttachmentNames = "", .AutomationReturnValue = "", .Digest = "short text"}
+    End Function
+
+    <Fact>
+    Public Sub SearchDataRendersTheFoundItemsInEachFormat()
+        Dim search As New clsServerMessageStoreSearchQuery With {.SearchToAddress = "sales", .IncludeDigest = True,
+            .Items = New List(Of clsServerMessageStoreSearchItem) From {SearchItem("m1", "Ann <ann@example.com>", "Price < 5, today", "H", 2048),
+                                                                       SearchItem("m2", "bob@example.com", "Hello", "N", 10)}}
+        Dim url As String = search.ViewURL("m1")
+        Assert.EndsWith("viewmessage?id=" & TGlobals.LocalSettings.ViewMessageTaId("m1", ""), url)
+
+        Dim csv = search(2).Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal("Id,From,To,Dated,Importance,Subject,Size,Attachments,ReturnValue,Url,Digest", csv(0))
+        Assert.Equal($"m1,Ann <ann@example.com>,""Support <support@example.com>, sales@example.com"",2024-03-04 05:06:07,H,""Price < 5, today"",2048,,,{url},short text", csv(1))
+        Assert.Equal(3, csv.Length)
+
+        ' JSON names the searched recipient first and counts the others.
+        Dim json = Newtonsoft.Json.Linq.JArray.Parse(search(1))
+        Assert.Equal({"Ann", "bob@example.com"}, json.Select(Function(j) j("from").ToString()))
+        Assert.Equal("sales@example.com (+1)", json(0)("to").ToString())
+        Assert.Equal(2048, CInt(json(0)("size")))
+        Assert.Equal("short text", json(1)("digest").ToString())
+
+        ' HTML encodes the text and marks high importance; the header and rows have eight cells each.
+        Dim html As String = search(3)
+        Assert.StartsWith("<table id=""taMessages"">", html)
+        Assert.Contains("<td>Price &lt; 5, today</td>", html)
+        Assert.Contains("<td>2 KB</td>", html)
+        Assert.Equal(2, html.Split({"<td>&#x2757;</td>"}, StringSplitOptions.None).Length)
+        Assert.EndsWith("</table>" & Environment.NewLine, html)
+        Assert.Contains("<td><div class=""text-nowrap"">Price &lt; 5, today</div></td>", search(4))
+
+        ' Markdown writes one block per message with a view link and the digest.
+        Dim md As String = search(0)
+        Assert.Contains("From:         **Ann <ann@example.com>**", md)
+        Assert.Contains($"Detail:       [View](#{url})", md)
+        Assert.Contains("Message:" & Environment.NewLine & "short text", md)
+        Assert.Equal(3, md.Split({"---" & Environment.NewLine}, StringSplitOptions.None).Length)
+
+        ' An unknown format gives nothing, a failed search its error whatever the format.
+        Assert.Equal("", search(9))
+        search.Success = False
+        search.ErrorMessage = "Search failed"
+        Assert.Equal("Search failed", search(1))
+    End Sub
+
+    <Fact>
+    Public Sub ConversationDataRendersTheMessagesAsAConversation()
+        Dim conversation As New clsServerMessageStoreConversationQuery With {.FromAddress = "Ann <ann@example.com>", .ToAddress = "Support <support@example.com>",
+            .Items = New List(Of clsServerMessageStoreConversationItem) From {
+                New clsServerMessageStoreConversationItem With {._id = "c0", .Body = "[webchatstart]", .SentFrom = "ann@example.com", .SentTo = "support@example.com"},
+                New clsServerMessageStoreConversationItem With {._id = "c1", .Body = "Is 2 < 3? ", .SentFrom = "Ann <ann@example.com>", .SentTo = "Support <support@example.com>",
+                    .MessageDate = #2024-03-04 05:06:07#, .AttachmentNames = "a.pdf", .ViewUrl = "https://example.com/v?id=c1&x=1", .AutomationReturnValue = "Yes, it is."},
+                New clsServerMessageStoreConversationItem With {._id = "c2", .Body = "**Yes**", .SentFrom = "Support <support@example.com>", .SentTo = "ann@example.com",
+                    .MessageDate = #2024-03-04 05:07:00#, .AttachmentNames = "", .ViewUrl = "https://example.com/v?id=c2"}}}
+
+        ' The start marker of a web chat is left out; the text is trimmed.
+        Dim csv = conversation(Enums.enumConversationDataReturnType.Csv, False).Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal({"Id,FromName,ToName,Dated,Message,Attachments,Url",
+                      "c1,Ann,Support,2024-03-04 05:06:07,Is 2 < 3?,a.pdf,https://example.com/v?id=c1&x=1",
+                      "c2,Support,ann@example.com,2024-03-04 05:07:00,**Yes**,,https://example.com/v?id=c2"}, csv)
+        Assert.Equal(2, conversation.ItemsCount)
+
+        ' HTML puts the sender's messages on the left and the replies on the right; Markdown becomes HTML.
+        conversation.IncludeLink = True
+        Dim html As String = conversation(Enums.enumConversationDataReturnType.HTML, False)
+        Dim bubbles = html.Split({"<div style=""display:flex;justify-content:flex-"}, StringSplitOptions.None).Skip(1).ToList()
+        Assert.Equal(2, bubbles.Count)
+        Assert.StartsWith("start", bubbles(0))
+        Assert.Contains("Is 2 &lt; 3?", bubbles(0))
+        Assert.Contains("<a href=""https://example.com/v?id=c1&amp;x=1"" target=""_blank"">View</a>", bubbles(0))
+        Assert.StartsWith("end", bubbles(1))
+        Assert.Contains("<strong>Yes</strong>", bubbles(1))
+
+        ' In a web chat each automation reply follows as a message from the bot.
+        Dim json = Newtonsoft.Json.Linq.JObject.Parse(conversation(Enums.enumConversationDataReturnType.Json, True, "Helper"))("Conversation")
+        Assert.Equal({"Ann>Support", "Helper>Ann", "Support>ann@example.com"}, json.Select(Function(j) $"{j("FromName")}>{j("ToName")}"))
+        Assert.Equal(3, conversation.ItemsCount)
+        Assert.Contains("From:        **Helper**", conversation(Enums.enumConversationDataReturnType.MarkDown, True, "Helper"))
+
+        conversation.Success = False
+        conversation.ErrorMessage = "Not found"
+        Assert.Equal("Not found", conversation(Enums.enumConversationDataReturnType.HTML, False))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -37,7 +37,9 @@ Public Class ModelSettingsTests
 
     <Fact>
     Public Sub ChangesAModelContextSizeOnlyWhenItDiffers()
+        ' OpenAI is the enum's first member, so its models come from SetDefaults, as clsSettingsLoader does.
         Dim OpenAI As New clsSettingAIProvider With {.Provider = AIProviderType.OpenAI}
+        OpenAI.SetDefaults()
         Dim Model = OpenAI.ModelForName("gpt-4.1-mini")
         Assert.Equal("gpt-4.1-mini", Model.Name)
         Dim Before = Model.MaxTokens
@@ -48,6 +50,28 @@ Public Class ModelSettingsTests
         ' The same size again, or a model the provider does not list, changes nothing.
         Assert.False(OpenAI.ModelSetContextSize("gpt-4.1-mini", Before + 1))
         Assert.False(OpenAI.ModelSetContextSize("no-such-model", 5))
+    End Sub
+
+    <Fact>
+    Public Sub ProvidersNameTheirEndpointsAndModels()
+        Dim Grok As New clsSettingAIProvider With {.Provider = AIProviderType.Grok}
+        Assert.Equal("https://api.x.ai/v1/chat/completions", Grok.CompletionEndpoint)
+        Assert.Equal("Grok (xAI) [grok-3-mini]", Grok.DisplayName)
+        Assert.Equal({"grok-3-mini", "grok-3"}, Grok.Models.Select(Function(M) M.Name))
+        Assert.Same(Grok.Model, Grok.ModelForName("GROK-3-MINI"))
+        ' An unknown model on a listed provider gives the provider default.
+        Assert.Equal("grok-3-mini", Grok.ModelForName("grok-9").Name)
+        Assert.Contains("Grok (xAI) [grok-3-mini]", Grok.ActionDescription)
+        Grok.Moderated = True
+        Assert.Contains("(Moderated)", Grok.ActionDescription)
+
+        ' Azure sends every call to its deployment and the bare key.
+        Dim Azure As New clsSettingAIProvider With {.Provider = AIProviderType.Azure, .DeploymentEndpoint = "https://example.invalid/deploy", .APIKey = "k1"}
+        Assert.Equal("https://example.invalid/deploy", Azure.CompletionEndpoint)
+        Assert.Equal("", Azure.EmbeddingsEndPoint)
+        Assert.False(Azure.UsingEmbeddings)
+        Assert.Equal("k1", Azure.Authorization)
+        Assert.Equal("Bearer k1", New clsSettingAIProvider With {.Provider = AIProviderType.Gemini, .APIKey = "k1"}.Authorization)
     End Sub
 
     <Fact>

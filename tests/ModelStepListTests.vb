@@ -114,6 +114,13 @@ Public Class ModelStepListTests
         Assert.Contains("<Border Padding=""20,0,0,0"">", Xaml)
     End Sub
 
+    ''' <summary>The stored form of a step: a Send Email step writes its schedule time as computed at that moment.</summary>
+    Private Shared Function Stored(Json As String) As String
+        Dim Obj = Newtonsoft.Json.Linq.JObject.Parse(Json)
+        Obj.Remove("ScheduledDateUtc")
+        Return Obj.ToString
+    End Function
+
     <Fact>
     Public Sub FactoryBuildsEveryStepAndRestoresItFromJson()
         Dim Steps = NewAutomation().ActionList
@@ -123,9 +130,9 @@ Public Class ModelStepListTests
             Dim ClassName As String = Name
             Dim Built = Steps.NewObject(ClassName)
             If Built Is Nothing Then Failed.Add(Name) : Continue For
-            Dim Json As String = Built.ToString
+            Dim Json As String = Stored(Built.ToString)
             Dim Again = Steps.NewObject(ClassName, Json)
-            If Again Is Nothing OrElse Again.ToString <> Json Then Failed.Add(Name & " (json)")
+            If Again Is Nothing OrElse Stored(Again.ToString) <> Json Then Failed.Add(Name & " (json)")
         Next
         Assert.Empty(Failed)
         ' An unknown name gives Nothing (it is not a custom action of the solution either).

@@ -25,6 +25,7 @@ Public Class StandInServerFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("CHILKAT_HOSTMAP", Nothing)
         Server.Dispose()
+        If Directory.Exists(Server.MailFolder) Then Directory.Delete(Server.MailFolder, True)
     End Sub
 End Class
 
@@ -40,6 +41,7 @@ Public Class WebApiTests
 
     Private Function OpenAI(Optional moderated As Boolean = False) As clsHttpOpenAI
         Dim provider As New clsSettingAIProvider With {.Provider = AIProviderType.OpenAI, .APIKey = "sk-stand-in", .Moderated = moderated}
+        provider.SetDefaults()
         Return New clsHttpOpenAI(New clsHttpOpenAIConversationsCache(), provider) With {.ConversationId = Guid.NewGuid().ToString("N")}
     End Function
 

@@ -987,14 +987,15 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' Removes the first Count characters.
+    ''' Removes the leading blanks (as TrimBlanks does) and returns their number in Count.
     ''' </summary>
     <Extension>
-    Public Function TrimFirst(Text As String, Count As Integer) As String
+    Public Function TrimFirst(Text As String, ByRef Count As Integer) As String
+        Count = 0
         If String.IsNullOrEmpty(Text) Then Return ""
-        If Count <= 0 Then Return Text
-        If Count >= Text.Length Then Return ""
-        Return Text.Substring(Count)
+        Dim Trimmed As String = Text.TrimStart(" "c, vbTab(0), vbCr(0), vbLf(0), ChrW(160))
+        Count = Text.Length - Trimmed.Length
+        Return Trimmed
     End Function
 
     <Extension>
@@ -1243,19 +1244,18 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' Unicode normalisation (form KC): compatibility characters become their plain forms, and
-    ''' typographic quotes, dashes and ellipses become ASCII. With KeepLineBreaks False, line
-    ''' breaks become spaces.
+    ''' Unicode normalisation: with Compatibility (the default) form KC, so compatibility characters
+    ''' become their plain forms, else form C. Typographic quotes, dashes and ellipses become ASCII.
+    ''' Line breaks stay: the callers split the result into lines.
     ''' </summary>
     <Extension>
-    Public Function NormalizeUnicodeText(Text As String, Optional KeepLineBreaks As Boolean = True) As String
+    Public Function NormalizeUnicodeText(Text As String, Optional Compatibility As Boolean = True) As String
         If String.IsNullOrEmpty(Text) Then Return ""
-        Text = Text.Normalize(NormalizationForm.FormKC)
+        Text = Text.Normalize(If(Compatibility, NormalizationForm.FormKC, NormalizationForm.FormC))
         Text = Regex.Replace(Text, "[\u2018\u2019\u201A\u201B\u2032]", "'")
         Text = Regex.Replace(Text, "[\u201C\u201D\u201E\u201F\u2033]", """")
         Text = Regex.Replace(Text, "[\u2010-\u2015\u2212]", "-")
         Text = Text.Replace(ChrW(&H2026), "...").Replace(ChrW(&H2022), "-")
-        If Not KeepLineBreaks Then Text = Regex.Replace(Text, "\r?\n|\r", " ")
         Return Text
     End Function
 

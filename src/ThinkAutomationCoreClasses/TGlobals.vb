@@ -268,12 +268,13 @@ Namespace Global.ThinkAutomationCoreClasses
             Return lngSeconds.ToString("x8")
         End Function
 
-        ''' <summary>The folder of a path with forward slashes and no slash at the end.</summary>
+        ''' <summary>The folder of a path with forward slashes and no slash at the end ("/" for the root).</summary>
         Public Function DirectoryFromPathUNCStyle(FilePath As String) As String
             If String.IsNullOrEmpty(FilePath) Then Return ""
             Dim strPath As String = FilePath.Replace("\", "/")
             Dim intPos As Integer = strPath.LastIndexOf("/")
             If intPos = -1 Then Return ""
+            If intPos = 0 Then Return "/"
             Return strPath.Substring(0, intPos)
         End Function
 

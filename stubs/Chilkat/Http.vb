@@ -122,6 +122,8 @@ Namespace Chilkat
                     If total > 0 Then client.Timeout = TimeSpan.FromSeconds(total)
                     Dim message As New HttpRequestMessage(New HttpMethod(verb.ToUpperInvariant()), url)
                     message.Content = content
+                    ' Like Chilkat, the body follows the headers at once (no "Expect: 100-continue").
+                    message.Headers.ExpectContinue = False
                     If Not String.IsNullOrEmpty(AuthToken) Then
                         message.Headers.TryAddWithoutValidation("Authorization", "Bearer " & AuthToken)
                     ElseIf Not String.IsNullOrEmpty(Login) AndAlso Not (DigestAuth OrElse NtlmAuth OrElse NegotiateAuth) Then
@@ -141,14 +143,18 @@ Namespace Chilkat
                         End If
                     Next
                     Log($"{message.Method} {url}")
-                    Using answer = client.SendAsync(message).GetAwaiter().GetResult()
-                        Dim response = HttpResponse.FromMessage(answer)
-                        Log($"{response.StatusCode} {response.StatusText}")
-                        LastContentType = response.ContentType
-                        LastMethodSuccess = True
-                        If cacheFile.Length > 0 AndAlso UpdateCache AndAlso response.StatusCode = 200 Then WriteCache(cacheFile, response)
-                        Return response
-                    End Using
+                    ' Sent and read on the thread pool, away from the caller's synchronization
+                    ' context (a busy one, e.g. a test runner's, would hold up the continuations).
+                    Dim response = Task.Run(Function()
+                                                Using answer = client.SendAsync(message).GetAwaiter().GetResult()
+                                                    Return HttpResponse.FromMessage(answer)
+                                                End Using
+                                            End Function).GetAwaiter().GetResult()
+                    Log($"{response.StatusCode} {response.StatusText}")
+                    LastContentType = response.ContentType
+                    LastMethodSuccess = True
+                    If cacheFile.Length > 0 AndAlso UpdateCache AndAlso response.StatusCode = 200 Then WriteCache(cacheFile, response)
+                    Return response
                 End Using
             Catch ex As Exception
                 Dim inner = ex

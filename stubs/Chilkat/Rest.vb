@@ -32,7 +32,10 @@ Namespace Chilkat
 
         Public Function UseConnection(connection As Socket, autoReconnect As Boolean) As Boolean
             If connection Is Nothing OrElse Not connection.IsConnected Then Return False
+            ' The requests go through HttpClient; the connected socket only showed the server is
+            ' reachable, so it is closed and its server and proxy settings are kept.
             Me.connection = connection
+            connection.Close()
             ConnectFailReason = 0
             Return True
         End Function

@@ -2,8 +2,8 @@
 ' layer and an OptimaGPT server): chat/completions and responses, embeddings, moderations, models and
 ' OptimaGPT's optima/v1/capabilities and optima/v1/models. No model runs here; answers are computed
 ' from the request:
-' - a chat answer is the sentence of the system and earlier messages that shares most words with the
-'   last user message, else that message repeated; asked for JSON it is wrapped as {"answer": ...};
+' - a chat answer is the sentence (without surrounding quotes) of the system and earlier messages
+'   that shares most words with the last user message, else that message repeated; asked for JSON it is wrapped as {"answer": ...};
 ' - an embedding is the text's words hashed into a normalised vector (shared words, similar vectors);
 ' - moderation flags the categories whose words (Categories) occur in the input;
 ' - usage counts a token per 4 characters.
@@ -132,7 +132,7 @@ Namespace StandIn
                 For Each sentence In Regex.Split(t, "(?<=[.!?])\s+|\n+")
                     Dim score = WordSet(sentence).Where(Function(w) asked.Contains(w)).Count()
                     If score > bestScore Then
-                        best = sentence.Trim()
+                        best = sentence.Trim().Trim(""""c, "'"c, " "c)
                         bestScore = score
                     End If
                 Next

@@ -1,6 +1,7 @@
 ' Stand-in for the outside web services the library calls (an OpenAI-compatible AI API, Microsoft
 ' sign-in and Graph, Azure Form Recognizer and Cosmos DB, Twitter, NuGet, SendGrid and the vendor's
-' licence and usage service): one HttpListener on 127.0.0.1 at a free port, answering each
+' licence and usage service): one small HTTP/1.1 listener (TcpListener: Mono's HttpListener hangs
+' once a code-page encoding provider is registered in the process) on 127.0.0.1 at a free port, answering each
 ' service's paths from the request and the files of its data folder (directory.json, tweets.json,
 ' packages.json). The code's hosts reach it through Chilkat's host map (HostMapSetting).
 Imports System.Collections.Concurrent
@@ -15,7 +16,7 @@ Namespace StandIn
     Public Class StandInServer
         Implements IDisposable
 
-        Private listener As HttpListener
+        Private listener As TcpListener
         Private ReadOnly services As New List(Of Service)
 
         ' The folder holding directory.json, tweets.json and packages.json.
@@ -29,7 +30,7 @@ Namespace StandIn
         Public Property RateLimitNext As Integer
 
         Public Sub New(Optional dataFolder As String = Nothing, Optional mailFolder As String = Nothing)
-            Me.DataFolder = If(dataFolder, Path.Combine(Path.GetDirectoryName(GetType(StandInServer).Assembly.Location), "StandInData"))
+            Me.DataFolder = If(dataFolder, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInData"))
             Me.MailFolder = If(mailFolder, Path.Combine(Path.GetTempPath(), "StandInMail-" & Guid.NewGuid().ToString("N")))
             Dim identity As New MicrosoftIdentity(Me)
             services.Add(New LicenceService())
@@ -56,54 +57,46 @@ Namespace StandIn
 
         ' Listens on 127.0.0.1 at a free port (or the given one).
         Public Sub Start(Optional fixedPort As Integer = 0)
-            For attempt = 1 To 5
-                Dim p = fixedPort
-                If p = 0 Then
-                    Dim probe As New TcpListener(IPAddress.Loopback, 0)
-                    probe.Start()
-                    p = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-                    probe.Stop()
-                End If
-                Dim l As New HttpListener()
-                l.Prefixes.Add($"http://127.0.0.1:{p}/")
-                Try
-                    l.Start()
-                Catch ex As HttpListenerException When fixedPort = 0 AndAlso attempt < 5
-                    Continue For
-                End Try
-                listener = l
-                _Port = p
-                Exit For
-            Next
+            listener = New TcpListener(IPAddress.Loopback, fixedPort)
+            listener.Start()
+            _Port = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
             Dim loopThread As New Threading.Thread(AddressOf Listen) With {.IsBackground = True, .Name = "StandInServer"}
             loopThread.Start()
         End Sub
 
         Private Sub Listen()
-            While listener IsNot Nothing AndAlso listener.IsListening
-                Dim context As HttpListenerContext
+            While listener IsNot Nothing
+                Dim client As TcpClient
                 Try
-                    context = listener.GetContext()
+                    client = listener.AcceptTcpClient()
                 Catch
                     Exit While
                 End Try
-                Threading.ThreadPool.QueueUserWorkItem(Sub() Answer(context))
+                Threading.ThreadPool.QueueUserWorkItem(Sub() Answer(client))
             End While
         End Sub
 
-        Private Sub Answer(context As HttpListenerContext)
-            Dim x As New Exchange(context)
-            Requests.Enqueue($"{x.Method} {context.Request.Url.PathAndQuery}")
-            Try
-                If Not services.Any(Function(s) s.Handle(x)) Then
-                    x.Reply(404, New JObject From {{"error", New JObject From {{"code", "NotFound"}, {"message", $"No route for {x.Method} {x.Path}"}}}})
-                End If
-            Catch ex As Exception
+        ' One request a connection: the answer closes it.
+        Private Sub Answer(client As TcpClient)
+            Using client
+                Dim x As Exchange
                 Try
-                    x.Reply(500, New JObject From {{"error", New JObject From {{"code", "internal_server_error"}, {"message", ex.Message}}}})
+                    x = New Exchange(client.GetStream())
                 Catch
+                    Return
                 End Try
-            End Try
+                Requests.Enqueue($"{x.Method} {x.Target}")
+                Try
+                    If Not services.Any(Function(s) s.Handle(x)) Then
+                        x.Reply(404, New JObject From {{"error", New JObject From {{"code", "NotFound"}, {"message", $"No route for {x.Method} {x.Path}"}}}})
+                    End If
+                Catch ex As Exception
+                    Try
+                        x.Reply(500, New JObject From {{"error", New JObject From {{"code", "internal_server_error"}, {"message", ex.Message}}}})
+                    Catch
+                    End Try
+                End Try
+            End Using
         End Sub
 
         ' A JSON file of the data folder, or Nothing when it is missing.
@@ -118,7 +111,7 @@ Namespace StandIn
             listener = Nothing
             If l IsNot Nothing Then
                 Try
-                    l.Close()
+                    l.Stop()
                 Catch
                 End Try
             End If
@@ -136,30 +129,80 @@ Namespace StandIn
 
     ' One request and its answer.
     Friend Class Exchange
-        Private ReadOnly context As HttpListenerContext
+        Private ReadOnly stream As Stream
+        Private ReadOnly headers As New Specialized.NameValueCollection(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly queryString As Specialized.NameValueCollection
         Private bodyText As String
         Private bodyJson As JToken
 
         Friend ReadOnly Method As String
         Friend ReadOnly Path As String
+        ' The request target as sent: path and query.
+        Friend ReadOnly Target As String
         Friend ReadOnly Body As Byte()
 
-        Friend Sub New(context As HttpListenerContext)
-            Me.context = context
-            Method = context.Request.HttpMethod.ToUpperInvariant()
-            Path = Uri.UnescapeDataString(context.Request.Url.AbsolutePath)
+        ' Reads the request line, the headers and a Content-Length or chunked body.
+        Friend Sub New(stream As Stream)
+            Me.stream = stream
+            Dim parts = ReadLine().Split(" "c)
+            Method = parts(0).ToUpperInvariant()
+            Target = parts(1)
+            Dim q = Target.IndexOf("?"c)
+            Path = Uri.UnescapeDataString(If(q < 0, Target, Target.Substring(0, q)))
+            queryString = Web.HttpUtility.ParseQueryString(If(q < 0, "", Target.Substring(q + 1)))
+            Do
+                Dim line = ReadLine()
+                If line.Length = 0 Then Exit Do
+                Dim colon = line.IndexOf(":"c)
+                If colon > 0 Then headers.Add(line.Substring(0, colon).Trim(), line.Substring(colon + 1).Trim())
+            Loop
             Using ms As New MemoryStream()
-                If context.Request.HasEntityBody Then context.Request.InputStream.CopyTo(ms)
+                If Header("Transfer-Encoding").Equals("chunked", StringComparison.OrdinalIgnoreCase) Then
+                    Do
+                        Dim size = Convert.ToInt32(ReadLine().Split(";"c)(0).Trim(), 16)
+                        If size = 0 Then Exit Do
+                        ms.Write(ReadBytes(size), 0, size)
+                        ReadLine()
+                    Loop
+                Else
+                    Dim length As Integer
+                    If Integer.TryParse(Header("Content-Length"), length) AndAlso length > 0 Then ms.Write(ReadBytes(length), 0, length)
+                End If
                 Body = ms.ToArray()
             End Using
         End Sub
 
+        Private Function ReadLine() As String
+            Dim bytes As New List(Of Byte)
+            Do
+                Dim b = stream.ReadByte()
+                If b < 0 Then
+                    If bytes.Count = 0 Then Throw New EndOfStreamException()
+                    Exit Do
+                End If
+                If b = 10 Then Exit Do
+                If b <> 13 Then bytes.Add(CByte(b))
+            Loop
+            Return Encoding.UTF8.GetString(bytes.ToArray())
+        End Function
+
+        Private Function ReadBytes(count As Integer) As Byte()
+            Dim buffer(count - 1) As Byte
+            Dim read = 0
+            While read < count
+                Dim n = stream.Read(buffer, read, count - read)
+                If n <= 0 Then Throw New EndOfStreamException()
+                read += n
+            End While
+            Return buffer
+        End Function
+
         Friend Function Query(name As String) As String
-            Return If(context.Request.QueryString(name), "")
+            Return If(queryString(name), "")
         End Function
 
         Friend Function Header(name As String) As String
-            Return If(context.Request.Headers(name), "")
+            Return If(headers(name), "")
         End Function
 
         ' The bearer token of the Authorization header, else "".
@@ -173,7 +216,7 @@ Namespace StandIn
         ' Scheme, host and port the client addressed, e.g. "http://127.0.0.1:5000".
         Friend ReadOnly Property Origin As String
             Get
-                Return context.Request.Url.GetLeftPart(UriPartial.Authority)
+                Return "http://" & Header("Host")
             End Get
         End Property
 
@@ -208,18 +251,19 @@ Namespace StandIn
         End Sub
 
         Friend Sub Reply(status As Integer, text As String, contentType As String, Optional headers As IDictionary(Of String, String) = Nothing)
-            Dim response = context.Response
-            response.StatusCode = status
+            Dim bytes = Encoding.UTF8.GetBytes(If(text, ""))
+            Dim head As New StringBuilder($"HTTP/1.1 {status} {Web.HttpWorkerRequest.GetStatusDescription(status)}" & vbCrLf)
             If headers IsNot Nothing Then
                 For Each h In headers
-                    response.AddHeader(h.Key, h.Value)
+                    head.Append($"{h.Key}: {h.Value}" & vbCrLf)
                 Next
             End If
-            Dim bytes = Encoding.UTF8.GetBytes(If(text, ""))
-            If bytes.Length > 0 Then response.ContentType = contentType
-            response.ContentLength64 = bytes.Length
-            response.OutputStream.Write(bytes, 0, bytes.Length)
-            response.OutputStream.Close()
+            If bytes.Length > 0 Then head.Append($"Content-Type: {contentType}" & vbCrLf)
+            head.Append($"Content-Length: {bytes.Length}" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+            Dim headBytes = Encoding.ASCII.GetBytes(head.ToString())
+            stream.Write(headBytes, 0, headBytes.Length)
+            stream.Write(bytes, 0, bytes.Length)
+            stream.Flush()
         End Sub
     End Class
 
