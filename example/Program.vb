@@ -3,11 +3,12 @@ Imports ThinkAutomationCoreClasses.ThinkAutomation
 
 ' Starts the library as a host does: local settings on a data folder, then the server settings
 ' through clsSettingsLoader (the first run writes ServerSettings.json), and prints a few of them.
+' An optional message file (.eml) is read into a clsMessage as the server does with a new message.
 Module Program
 
     Function Main(args As String()) As Integer
         If args.Length < 1 Then
-            Console.Error.WriteLine("Usage: ThinkAutomationExample <data folder>")
+            Console.Error.WriteLine("Usage: ThinkAutomationExample <data folder> [message.eml]")
             Return 1
         End If
 
@@ -26,6 +27,15 @@ Module Program
         Console.WriteLine($"Allowed addresses:   {Local.Settings.WhiteListIPAddresses}")
         Console.WriteLine($"Maintenance times:   {Local.Settings.DailyMaintenanceTime}")
         Console.WriteLine($"Registered edition:  {If(Local.RegisteredProEdition, "Professional", If(Local.RegisteredCommunityEdition, "Community", "none (unregistered)"))}")
+
+        If args.Length > 1 Then
+            Dim Message As New clsMessage(Nothing, New clsAutomation)
+            Message.Mime = IO.File.ReadAllText(args(1))
+            Console.WriteLine($"Message from:        {Message.From.FirstFull}")
+            Console.WriteLine($"Subject:             {Message.Subject}")
+            Console.WriteLine("Plain-text body:")
+            Console.WriteLine(Message.BodyPlainText)
+        End If
         Return 0
     End Function
 

@@ -28,6 +28,7 @@ Public Class clsThinkAutomationLocalSettings
     Public Sub New(DataFolder As String)
         strDataPath = AppendSeparator(Path.GetFullPath(DataFolder))
         Directory.CreateDirectory(strDataPath)
+        Chilkat.Secrets.LocalStoreFolder = strDataPath
     End Sub
 
     Private Shared Function AppendSeparator(Folder As String) As String

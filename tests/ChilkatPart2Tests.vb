@@ -124,6 +124,86 @@ Public Class ChilkatPart2Tests
         Assert.Equal("Total 10", Encoding.ASCII.GetString(Invoice.Binary))
     End Sub
 
+    <Fact>
+    Public Sub OutgoingMessageSaveMimeReplacesTheFile()
+        Dim Target = Path.Combine(Folder, "outgoing.eml")
+        File.WriteAllText(Target, "old content")
+        Assert.True(Outgoing().SaveMime(Target))
+        Dim Back As New clsAutomationOutgoingMessage
+        Back.SetFromMimeText(File.ReadAllText(Target))
+        Assert.Equal("Your order", Back.Subject)
+        Assert.Equal("invoice.txt", Back.Attachments.Single.Filename)
+        ' A folder that does not exist fails without throwing.
+        Assert.False(Outgoing().SaveMime(Path.Combine(Folder, "no-such-folder", "x.eml")))
+    End Sub
+
+    <Fact>
+    Public Sub OutgoingMessageSendGridJsonCarriesRecipientsBodiesAttachmentsAndPriority()
+        Dim Message = Outgoing()
+        Message.Importance = 2
+        Dim Json = Newtonsoft.Json.Linq.JObject.Parse(Message.SendGridJson)
+        Dim Personal = Json("personalizations")(0)
+        Assert.Equal("pat@example.org", CStr(Personal("to")(0)("email")))
+        Assert.Equal("lee@example.org", CStr(Personal("cc")(0)("email")))
+        Assert.Null(Personal("bcc"))
+        Assert.Equal("sales@contoso.example", CStr(Json("from")("email")))
+        Assert.Equal("Sales", CStr(Json("from")("name")))
+        Assert.Equal("Your order", CStr(Json("subject")))
+        ' Plain text first, HTML second.
+        Assert.Equal("text/plain", CStr(Json("content")(0)("type")))
+        Assert.Contains("It has shipped.", CStr(Json("content")(0)("value")))
+        Assert.Equal("text/html", CStr(Json("content")(1)("type")))
+        Assert.Equal("invoice.txt", CStr(Json("attachments")(0)("filename")))
+        Assert.Equal("Total 10", Encoding.ASCII.GetString(Convert.FromBase64String(CStr(Json("attachments")(0)("content")))))
+        ' High importance goes out as X-Priority 1.
+        Assert.Equal("1", CStr(Json("headers")("X-Priority")))
+    End Sub
+
+    ' The stored copy of IncomingMime as the message store query hands it to the web view.
+    Private Shared Function StoredMessage() As clsDBMessageStoreMessage
+        Dim Stored As New clsDBMessage(Nothing) With {._id = "msg1", .Subject = "Order 1234", .SentFrom = "Pat Jones <pat@example.org>",
+            .SentTo = "sales@contoso.example", .Importance = "H", .MessageDate = New Date(2026, 12, 1, 10, 0, 0),
+            .Attachments = True, .AttachmentNames = "order.pdf", .Mime = IncomingMime}
+        Dim Query As New clsDBMessageStoreMessage
+        Stored.AssignToQueryMessage(Query)
+        Return Query
+    End Function
+
+    <Fact>
+    Public Sub StoredMessageViewPageShowsHeadersAndAttachmentLinks()
+        Dim Stored = StoredMessage()
+        Dim Page = Stored.MessageViewRenderedHTML("Orders")
+        Assert.Contains("<title>Order 1234</title>", Page)
+        Assert.Contains("<a href=""mailto:pat@example.org""", Page)
+        Assert.Contains("<a href=""mailto:lee@example.org""", Page)
+        Assert.Contains("High", Page)
+        Assert.Contains("Orders", Page)
+        ' Only the regular attachment gets a button, linked through the hashed id.
+        Assert.Contains($"viewmessagecontent?id={Stored.HashedIdForUrl}_a0"" target=""_blank"">order.pdf</a>", Page)
+        Assert.DoesNotContain("_a1", Page)
+        Assert.Contains($"viewmessagebody?id={Stored.HashedIdForUrl}", Page)
+    End Sub
+
+    <Fact>
+    Public Sub StoredMessageAttachmentsAreFoundByNameAndSaved()
+        Dim Stored = StoredMessage()
+        Assert.Equal(2, Stored.AttachmentsTotalCount)
+        Dim Pdf = Stored.Attachment(" ORDER.PDF")
+        Assert.Equal("order.pdf", Pdf.FileName)
+        Assert.Equal("application/pdf", Pdf.ContentType)
+        Assert.Equal("%PDF-1.4 order", Encoding.ASCII.GetString(Convert.FromBase64String(Pdf.Data)))
+        ' Related items are searched after the attachments.
+        Dim Logo = Stored.Attachment("logo.png")
+        Assert.Equal("logo1", Logo.ContentId)
+        Assert.Equal(New Byte() {1, 2, 3, 4}, Convert.FromBase64String(Logo.Data))
+        Assert.Null(Stored.Attachment("missing.txt"))
+        ' Saved under another name: written under its own name, then moved.
+        Dim Target = Path.Combine(Folder, "saved-" & Guid.NewGuid.ToString("N") & ".pdf")
+        Assert.True(Stored.SaveAttachment(0, Target))
+        Assert.Equal("%PDF-1.4 order", File.ReadAllText(Target))
+        Assert.False(Stored.SaveAttachment(1, Target))
+    End Sub
+
     ' A minimal SMTP responder on 127.0.0.1 that refuses recipients starting with "bad".
     Private Shared Function SmtpResponder(Received As Text.StringBuilder) As Integer
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
@@ -256,6 +336,20 @@ Public Class ChilkatPart2Tests
     End Sub
 
     <Fact>
+    Public Sub ScriptHttpHelperSendsTheRequestItWasGiven()
+        Dim Url = HttpResponder(1)
+        Dim Http As New Scripting.helpersHttp With {.URL = Url & "items", .Verb = "PUT", .AuthorizationToken = "Bearer xyz", .ContentType = "application/json", .PostBody = "{""n"":2}"}
+        Http.AddQueryStringParameter("q", "a")
+        Dim Answer = Newtonsoft.Json.Linq.JObject.Parse(Http.SendRequest)
+        Assert.Equal(200, Http.LastStatus)
+        Assert.Equal("PUT", CStr(Answer("method")))
+        Assert.Equal("/items", CStr(Answer("path")))
+        Assert.Equal("?q=a", CStr(Answer("query")))
+        Assert.Equal("{""n"":2}", CStr(Answer("body")))
+        Assert.Equal("Bearer xyz", CStr(Answer("auth")))
+    End Sub
+
+    <Fact>
     Public Sub HttpRequestSendsAndDownloads()
         Dim Url = HttpResponder(2)
         Dim Request As New clsHttpRequest(Nothing, Nothing)
@@ -276,13 +370,14 @@ Public Class ChilkatPart2Tests
 
     <Fact>
     Public Sub LocalSecretIsStoredReadAndDeleted()
-        Chilkat.Secrets.LocalStoreFolder = Path.Combine(Folder, "secrets")
+        ' The local settings point the store at their data folder.
+        Dim Data As New clsThinkAutomationLocalSettings(Path.Combine(Folder, "secrets"))
         Dim Secret As New clsSettingsSecret With {.Service = "crm", .UserName = "api"}
         Secret.SecretServerSide = "s3cret"
         Assert.Equal("", Secret.LastError)
         ' A new object reads it from the store, which keeps no plain text.
         Assert.Equal("s3cret", New clsSettingsSecret With {.Service = "crm", .UserName = "api"}.SecretServerSide)
-        Assert.DoesNotContain("s3cret", File.ReadAllText(Path.Combine(Folder, "secrets", "secrets.json")))
+        Assert.DoesNotContain("s3cret", File.ReadAllText(Path.Combine(Data.DataPath, "secrets.json")))
         Secret.Delete()
         Dim Gone As New clsSettingsSecret With {.Service = "crm", .UserName = "api"}
         Assert.Equal("", Gone.SecretServerSide)

@@ -108,4 +108,111 @@ Public Class MessageWorkPagesTests
         Assert.StartsWith("<!-- ThinkAutomation Redirect Start -->", Html)
     End Sub
 
+    <Fact>
+    Public Sub DebugStatusSendsOnlyValuesChangedSinceTheLastCall()
+        Dim Automation = MessageWorkFieldsTests.NewAutomation()
+        CType(Automation.ActionList.Create("Set").ActionObject, clsActionSet).Name = "Status"
+        Dim Field = CType(Automation.ActionList.Create("ExtractField").ActionObject, clsActionExtractField)
+        Field.Name = "Ref"
+        Field.LookFor = "Ref:"
+        Dim Msg = MessageWorkFieldsTests.NewMessage(Automation, "Ref: A-1")
+        Msg.FieldExtractor.ExtractField(Field)
+        Msg.VariableValue("Status") = New String("x"c, 6000)
+        Msg.Lists.Create("Names", Nothing, "Ann", 0, False)
+        Msg.DebugCurrentLineNumber = 3
+        Dim Status As New clsQueuedMessageDebugStatus
+        Status.SetFromMessage(Msg)
+        Assert.Equal("", Status.ClientId)
+        Assert.Equal(3, Status.BreakLine)
+        Assert.True(Status.Variables.First(Function(V) V.Name = "Status").Value.Length <= 5000)
+        Assert.Equal("A-1", Status.Variables.First(Function(V) V.Name = "Ref").Value)
+        Assert.Contains(Status.Variables, Function(V) V.Name = "List.Names")
+        ' The next call carries only what changed.
+        Msg.VariableValue("Status") = "done"
+        Status.SetFromMessage(Msg)
+        Assert.Equal({"Status"}, Status.Variables.Select(Function(V) V.Name).ToArray)
+        Assert.Equal("done", Status.Variables(0).Value)
+        Assert.Contains("""BreakLine"":3", Status.ToString)
+    End Sub
+
+    Private Shared Function NewValidationMessage(Automation As clsAutomation) As clsMessage
+        Dim Step1 = Automation.ActionList.Create("Validation")
+        Dim Validation = CType(Step1.ActionObject, clsActionValidation)
+        Validation.Title = "Approve %Msg_Subject%"
+        Validation.SurveyFields.Add(New clsActionValidationSurveyField With {.FieldName = "Reason", .Prompt = "Why %Msg_Subject%?", .AssignTo = "%Reason%"})
+        CType(Automation.ActionList.Create("Set").ActionObject, clsActionSet).Name = "Reason"
+        Dim Msg = MessageWorkFieldsTests.NewMessage(Automation)
+        Msg.ValidateActionId = Step1.Id
+        Msg.MessageStoreId = "M1"
+        Msg.VariableValue("Reason") = "none"
+        Msg.IFBlockID = "B7"
+        Return Msg
+    End Function
+
+    <Fact>
+    Public Sub ValidationRequestCarriesTheFormAndTheAnswersMergeByName()
+        Dim Msg = NewValidationMessage(MessageWorkFieldsTests.NewAutomation())
+        Dim Request As New clsQueuedMessageValidationRequest
+        Request.SetFromMessage(Msg)
+        Assert.Equal("Approve Order 77", Request.Title)
+        Assert.Equal("Why Order 77?", Request.SurveyFields(0).Prompt)
+        Assert.Equal("M1", Request.MessageStoreId)
+        Assert.Contains(Request.Variables, Function(V) V.Name = "$IfBlockId" AndAlso V.Value = "B7")
+        Assert.Contains(Request.Variables, Function(V) V.Name = "Reason" AndAlso V.Value = "none")
+
+        Dim Validated As New clsQueuedMessageValidated With {.Result = True}
+        Validated.SetVariablesFromRequest(Request)
+        Assert.Equal(Request.ActionId, Validated.ActionId)
+        ' Answers replace a value of the same name, enclosed or not, and add new names.
+        Validated.SetSurveyFields(New clsQueuedMessageValidated With {.Variables = New List(Of clsKeyValuePair) From {
+            New clsKeyValuePair("%Reason%", "urgent"), New clsKeyValuePair("Extra", "1")}})
+        Assert.Equal("urgent", Validated.Variables.Single(Function(V) V.Name = "Reason").Value)
+        Assert.Contains(Validated.Variables, Function(V) V.Name = "Extra")
+    End Sub
+
+    <Fact>
+    Public Sub ApprovalAndChatFormsBuildTheirPages()
+        Dim Automation = MessageWorkFieldsTests.NewAutomation()
+        Dim Request As New clsQueuedMessageValidationRequest
+        Request.SetFromMessage(NewValidationMessage(Automation))
+        ' The approval page is only built while serializing with HTML.
+        Assert.Equal("", Request.FormHTML)
+        Dim Json As String = Request.ToStringIncludingHTML
+        Assert.Contains("Why Order 77?", Json)
+        Assert.Contains("validate?taid=", Json)
+        Assert.DoesNotContain("FormHTML", Request.ToString)
+
+        Automation.Solution.Constants.Value("Brand") = "Acme"
+        Dim Source As New clsMessageSource With {.Name = "Chat", .Enabled = True, .AutomationId = Automation.Id, .MessageSourceType = MessageSourceType.SourceTypeWebChat}
+        Source.SetSolution(Automation.Solution)
+        Dim Chat As New clsMessageSourceTypeWebChat With {.Header = "%Brand% Help", .PublicPostURL = "https://127.0.0.1/chat?id=1", .MessageSource = Source}
+        Dim Page As String = Chat.FormHTML
+        Assert.Contains("Acme Help", Page)
+        Assert.Contains("https://127.0.0.1/chat?id=1&results=true", Page)
+        Chat.ForPreview = True
+        Chat.LocalPostURL = "http://127.0.0.1/local?id=1"
+        Assert.Contains("http://127.0.0.1/local?id=1&results=true", Chat.FormHTML)
+        Assert.Equal("", New clsMessageSourceTypeWebChat().FormHTML)
+    End Sub
+
+    <Fact>
+    Public Sub ChatPageFillsTheTemplateForSurveyThemeAndSize()
+        Dim Chat As New clsMessageSourceTypeWebChat
+        Dim Fields As New clsBootStrapTemplateFields With {.IsChat = True, .Skin = "Blue", .Title = "Help desk", .Header = "Say hello",
+            .ChatNameField = Chat.AskForNameNew, .ChatEmailField = Chat.AskForEmailNew, .ChatInitialMessage = " Hi! ",
+            .ChatMessagePlaceholder = "Type here", .ChatSendStartToken = True, .ButtonSubmitText = "Go", .ActionSubmit = "https://127.0.0.1/c?x=1",
+            .FormSize = 2, .Footer = "", .Enabled = True, .BootStrapVersion = 5}
+        Dim Page As String = New clsBootStrapTemplate(Fields).CreatChatPage
+        Assert.Contains("<title>ThinkAutomation</title>", Page)
+        Assert.Contains("Help desk", Page)
+        Assert.Contains("Please enter your email address:", Page)
+        Assert.Contains("$('#Name').focus()", Page)
+        Assert.Contains("postMessage('[webchatstart]');", Page)
+        Assert.Contains("appendChatLineReceived(strInitialMessage);", Page)
+        Assert.Contains("--bs-primary", Page)
+        Assert.Contains("btn-lg", Page)
+        Assert.DoesNotContain("%theme", Page)
+        Assert.DoesNotContain("%nameentered%", Page)
+    End Sub
+
 End Class
