@@ -213,7 +213,6 @@ Public Class clsQueuedMessageValidationRequest
 
     End Sub
 
-    <JsonIgnore()>
     Public ReadOnly Property FormHTML As String
         Get
             Try

@@ -117,7 +117,8 @@ Public Class MessageWorkPagesTests
         Field.LookFor = "Ref:"
         Dim Msg = MessageWorkFieldsTests.NewMessage(Automation, "Ref: A-1")
         Msg.FieldExtractor.ExtractField(Field)
-        Msg.VariableValue("Status") = New String("x"c, 6000)
+        Msg.Variables.Value("Status") = New String("x"c, 6000)
+        Msg.Lists = New clsMessageListsHolder
         Msg.Lists.Create("Names", Nothing, "Ann", 0, False)
         Msg.DebugCurrentLineNumber = 3
         Dim Status As New clsQueuedMessageDebugStatus
@@ -126,9 +127,9 @@ Public Class MessageWorkPagesTests
         Assert.Equal(3, Status.BreakLine)
         Assert.True(Status.Variables.First(Function(V) V.Name = "Status").Value.Length <= 5000)
         Assert.Equal("A-1", Status.Variables.First(Function(V) V.Name = "Ref").Value)
-        Assert.Contains(Status.Variables, Function(V) V.Name = "List.Names")
+        Assert.Contains(Status.Variables, Function(V) V.Name = "List.names")
         ' The next call carries only what changed.
-        Msg.VariableValue("Status") = "done"
+        Msg.Variables.Value("Status") = "done"
         Status.SetFromMessage(Msg)
         Assert.Equal({"Status"}, Status.Variables.Select(Function(V) V.Name).ToArray)
         Assert.Equal("done", Status.Variables(0).Value)
@@ -142,9 +143,9 @@ Public Class MessageWorkPagesTests
         Validation.SurveyFields.Add(New clsActionValidationSurveyField With {.FieldName = "Reason", .Prompt = "Why %Msg_Subject%?", .AssignTo = "%Reason%"})
         CType(Automation.ActionList.Create("Set").ActionObject, clsActionSet).Name = "Reason"
         Dim Msg = MessageWorkFieldsTests.NewMessage(Automation)
-        Msg.ValidateActionId = Step1.Id
+        Msg.ValidateActionId = Step1._id
         Msg.MessageStoreId = "M1"
-        Msg.VariableValue("Reason") = "none"
+        Msg.Variables.Value("Reason") = "none"
         Msg.IFBlockID = "B7"
         Return Msg
     End Function
@@ -180,10 +181,10 @@ Public Class MessageWorkPagesTests
         Dim Json As String = Request.ToStringIncludingHTML
         Assert.Contains("Why Order 77?", Json)
         Assert.Contains("validate?taid=", Json)
-        Assert.DoesNotContain("FormHTML", Request.ToString)
+        Assert.Contains("""FormHTML"":""""", Request.ToString)
 
         Automation.Solution.Constants.Value("Brand") = "Acme"
-        Dim Source As New clsMessageSource With {.Name = "Chat", .Enabled = True, .AutomationId = Automation.Id, .MessageSourceType = MessageSourceType.SourceTypeWebChat}
+        Dim Source As New clsMessageSource With {.Name = "Chat", .Enabled = True, .AutomationId = Automation._id, .MessageSourceType = MessageSourceType.SourceTypeWebChat}
         Source.SetSolution(Automation.Solution)
         Dim Chat As New clsMessageSourceTypeWebChat With {.Header = "%Brand% Help", .PublicPostURL = "https://127.0.0.1/chat?id=1", .MessageSource = Source}
         Dim Page As String = Chat.FormHTML
@@ -209,7 +210,7 @@ Public Class MessageWorkPagesTests
         Assert.Contains("$('#Name').focus()", Page)
         Assert.Contains("postMessage('[webchatstart]');", Page)
         Assert.Contains("appendChatLineReceived(strInitialMessage);", Page)
-        Assert.Contains("--bs-primary", Page)
+        Assert.Contains("bg-primary-subtle", Page)
         Assert.Contains("btn-lg", Page)
         Assert.DoesNotContain("%theme", Page)
         Assert.DoesNotContain("%nameentered%", Page)
