@@ -101,6 +101,7 @@ Public Class TextAnalysisTests
         Assert.Equal("SW1A 1AA", Sig.PostCode)
         Assert.Equal("United Kingdom", Sig.Country)
         Assert.Equal("www.examplewidgets.com", Sig.WebAddress)
+        Assert.Equal("Jane Smith|Sales Director|Example Widgets Ltd", $"{Sig.Name}|{Sig.Title}|{Sig.Company}")
     End Sub
 
 End Class

@@ -857,13 +857,13 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' Replaces the separators commonly used between words or parts (|, ;, /, \, •, ·, tab) with
+    ''' Replaces the separators commonly used between words or parts (|, ;, /, \, •, ·, tab, line break) with
     ''' the given separator (default a space).
     ''' </summary>
     <Extension>
     Public Function ReplaceCommonSeparators(Text As String, Optional Separator As String = " ") As String
         If String.IsNullOrEmpty(Text) Then Return ""
-        Return Regex.Replace(Text, "[|;/\\•·\t]|\s[-–—]\s", Separator)
+        Return Regex.Replace(Text, "\r\n|[|;/\\•·\t\r\n]|\s[-–—]\s", Separator)
     End Function
 #End Region
 
@@ -1114,10 +1114,13 @@ Public Module ExtensionMethods
         Return New String(Text.Where(Function(c) Not Char.IsWhiteSpace(c)).ToArray)
     End Function
 
+    ''' <summary>
+    ''' Keeps the letters and the spaces between words: the caller splits the result into words.
+    ''' </summary>
     <Extension>
     Public Function RemoveAllButLetters(Text As String) As String
         If String.IsNullOrEmpty(Text) Then Return ""
-        Return New String(Text.Where(Function(c) Char.IsLetter(c)).ToArray)
+        Return New String(Text.Where(Function(c) Char.IsLetter(c) OrElse Char.IsWhiteSpace(c)).ToArray)
     End Function
 
     ''' <summary>
