@@ -43,6 +43,19 @@ Public Class DatabaseTests
         End Using
     End Function
 
+    ' Runs a statement with named parameters and gives the rows it affected.
+    Private Function Execute(db As DatabaseType, sql As String, values As Dictionary(Of String, Object)) As Integer
+        Using conn As New UniConnection(Connection(db).ConnectionStringWithProvider)
+            conn.Open()
+            Using cmd As New UniCommand(sql, conn)
+                For Each v In values
+                    cmd.Parameters.Add(v.Key, v.Value)
+                Next
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Function
+
     Private Function Rows(db As DatabaseType, cmd As UniCommand) As List(Of Object())
         Dim result As New List(Of Object())
         Using conn As New UniConnection(Connection(db).ConnectionStringWithProvider)
@@ -253,15 +266,7 @@ Public Class DatabaseTests
         Assert.StartsWith("email", update.SelectColumnMappings)
         Dim values = New Dictionary(Of String, Object) From {{"@email", "a@example.com"}, {"@name", "Ann"}}
         For Each statement In {update.SQLInsertStatement, update.SQLUpdateStatement}
-            Using conn As New UniConnection(Connection(db).ConnectionStringWithProvider)
-                conn.Open()
-                Using cmd As New UniCommand(statement, conn)
-                    For Each v In values
-                        cmd.Parameters.Add(v.Key, v.Value)
-                    Next
-                    Assert.Equal(1, cmd.ExecuteNonQuery())
-                End Using
-            End Using
+            Assert.Equal(1, Execute(db, statement, values))
             values("@name") = "Anne"
         Next
         Dim find As New UniCommand(update.SQLSelectStatement, Nothing)
@@ -387,15 +392,7 @@ Public Class DatabaseTests
         Assert.Equal({"Email", "Name"}, tables.List.Single().Fields.Select(Function(f) f.Name))
         Dim values As New Dictionary(Of String, Object) From {{"@email", "a@example.com"}, {"@FullName", "Ann"}}
         For Each statement In {tables.InsertStatements, tables.UpdateStatements}
-            Using conn As New UniConnection(Connection(db).ConnectionStringWithProvider)
-                conn.Open()
-                Using cmd As New UniCommand(statement, conn)
-                    For Each v In values
-                        cmd.Parameters.Add(v.Key, v.Value)
-                    Next
-                    Assert.Equal(1, cmd.ExecuteNonQuery())
-                End Using
-            End Using
+            Assert.Equal(1, Execute(db, statement, values))
             values("@FullName") = "Anne"
         Next
         Dim find As New UniCommand(tables.SelectStatements, Nothing)

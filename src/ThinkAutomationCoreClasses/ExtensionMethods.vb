@@ -729,8 +729,7 @@ Public Module ExtensionMethods
 
     <Extension>
     Public Function URLDataDecode(Text As String) As String
-        If String.IsNullOrEmpty(Text) Then Return ""
-        Return Web.HttpUtility.UrlDecode(Text)
+        Return URLDecode(Text)
     End Function
 
     ''' <summary>
