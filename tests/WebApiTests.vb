@@ -10,13 +10,18 @@ Public Class StandInServerFixture
 
     Public Const FormAccount As String = "standinform"
     Public Const CosmosAccount As String = "standincosmos"
+    Public Const VaultName As String = "standinvault"
     Public ReadOnly Server As New StandIn.StandInServer()
 
     Public Sub New()
         Server.Start()
         Environment.SetEnvironmentVariable("CHILKAT_HOSTMAP", Server.HostMapSetting(
             "api.openai.com", "login.microsoftonline.com", "graph.microsoft.com", "api.twitter.com", "api.nuget.org",
-            "api.sendgrid.com", "api.vendor.example", $"{FormAccount}.cognitiveservices.azure.com", $"{CosmosAccount}.documents.azure.com"))
+            "api.sendgrid.com", "api.vendor.example", $"{FormAccount}.cognitiveservices.azure.com", $"{CosmosAccount}.documents.azure.com",
+            $"{VaultName}.vault.azure.net", "secretsmanager.us-east-1.amazonaws.com"))
+        ' The framework's HttpClient (the licence fallback to a fixed address) tunnels through this
+        ' proxy setting to the stand-in, which refuses.
+        Environment.SetEnvironmentVariable("https_proxy", Server.BaseUrl)
         If TGlobals.LocalSettings Is Nothing Then
             TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.Combine(Path.GetTempPath(), "WebApiTests")) With {.Settings = New clsSettings}
         End If
@@ -24,6 +29,7 @@ Public Class StandInServerFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("CHILKAT_HOSTMAP", Nothing)
+        Environment.SetEnvironmentVariable("https_proxy", Nothing)
         Server.Dispose()
         If Directory.Exists(Server.MailFolder) Then Directory.Delete(Server.MailFolder, True)
     End Sub
@@ -72,6 +78,32 @@ Public Class WebApiTests
         Server.RateLimitNext = 1
         Assert.Equal("", ai.Completion())
         Assert.Contains("Rate limit", ai.LastError)
+    End Sub
+
+    <Fact>
+    Public Sub CompletionWithFileSendsAnImageToChatAndAPdfToResponses()
+        Dim ai = OpenAI()
+        Dim folder = Path.Combine(Path.GetTempPath(), "AiFiles-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Try
+            IO.File.WriteAllBytes(Path.Combine(folder, "photo.png"), {137, 80, 78, 71, 13, 10, 26, 10})
+            ai.Prompt = "Describe the picture"
+            ai.PromptFile = Path.Combine(folder, "photo.png")
+            Assert.Equal("Describe the picture", ai.CompletionWithFile())
+            Assert.Contains(Server.Requests, Function(r) r = "POST /v1/chat/completions")
+
+            IO.File.WriteAllText(Path.Combine(folder, "invoice.pdf"), "%PDF-1.4" & vbLf & "%%EOF")
+            ai.Prompt = "Summarise the invoice"
+            ai.PromptFile = Path.Combine(folder, "invoice.pdf")
+            Assert.Equal("Summarise the invoice", ai.CompletionWithFile())
+            Assert.Contains(Server.Requests, Function(r) r = "POST /v1/responses")
+            Assert.True(ai.LastUsageCompletionTokens > 0)
+
+            ai.PromptFile = Path.Combine(folder, "missing.png")
+            Assert.EndsWith("missing.png does not exist.", ai.CompletionWithFile())
+        Finally
+            Directory.Delete(folder, True)
+        End Try
     End Sub
 
     <Fact>
@@ -246,6 +278,64 @@ Public Class WebApiTests
         Dim stats As New clsServerUsageStats With {.Instance = New clsServerUsageInstance With {.RegisteredUser = "Tester", .RegisteredEmail = "tester@contoso.example"}}
         Assert.False(stats.Send())
         Assert.Contains(Server.Requests, Function(r) r.StartsWith("POST /addmessage"))
+
+        ' Refused at the service, then at the fixed fallback address (reached through the proxy).
+        Dim instance As New clsServerUsageInstance With {.SerialNumber = "TA-0001", .RegisteredUser = "Tester"}
+        Assert.Equal("", instance.GetInstance())
+        Assert.Contains(Server.Requests, Function(r) r.StartsWith("GET /product/getinstance?") AndAlso r.Contains("Subject=TA-0001"))
+        Assert.False(instance.Send())
+        Assert.Contains(Server.Requests, Function(r) r.StartsWith("POST /product/receiveinstance"))
+        Assert.Contains(Server.Requests, Function(r) r.StartsWith("GET /product/receiveinstance?") AndAlso r.Contains("x-SerialNumber=TA-0001"))
+        Assert.Equal(2, Server.Requests.Where(Function(r) r = "CONNECT 203.0.113.10:443").Count())
+    End Sub
+
+    <Fact>
+    Public Sub KeyVaultSecretIsWrittenReadAndDeleted()
+        Dim Secret = Function() New clsSettingsSecret With {.KeyStoreType = 1, .AzureVaultName = StandInServerFixture.VaultName, .Service = "crm", .UserName = "vault"}
+        Secret().BootstrapCredentials = New clsSettingsSecretBoostrapCredentials With {.Azure_TenantId = "contoso", .Azure_ClientId = ClientId, .Azure_ClientSecret = "stand-in-secret"}
+        Secret().SecretServerSide = "v4ult-value"
+        Dim reader = Secret()
+        Assert.Equal("v4ult-value", reader.SecretServerSide)
+        Assert.Equal("", reader.LastError)
+        Secret().Delete()
+        Dim gone = Secret()
+        Assert.Equal("", gone.SecretServerSide)
+        Assert.Contains("SecretNotFound", gone.LastError)
+
+        ' A wrong client secret gets no token, so the vault is not reached.
+        Secret().BootstrapCredentials = New clsSettingsSecretBoostrapCredentials With {.Azure_TenantId = "contoso", .Azure_ClientId = ClientId, .Azure_ClientSecret = "wrong"}
+        Dim refused = Secret()
+        Assert.Equal("", refused.SecretServerSide)
+        Assert.Contains("invalid_client", refused.LastError)
+    End Sub
+
+    <Fact>
+    Public Sub AwsSecretIsStoredAndReadBySignedRequests()
+        Dim Secret = Function() New clsSettingsSecret With {.KeyStoreType = 2, .Service = "crm", .UserName = "aws"}
+        Secret().BootstrapCredentials = New clsSettingsSecretBoostrapCredentials With {.AWS_Region = "us-east-1", .AWS_AccessKey = "AKIASTANDIN000000001", .AWS_SecretKey = "stand-in-aws-secret"}
+        Secret().SecretServerSide = "first"
+        Secret().SecretServerSide = "second"
+        Assert.Equal("second", Secret().SecretServerSide)
+
+        ' A REST step signs its own request to the same service.
+        Dim Rest = Function(secretKey As String)
+                       Dim r As New clsHttpRest With {.URL = "https://secretsmanager.us-east-1.amazonaws.com/", .Verb = "POST", .ContentType = "application/x-amz-json-1.1",
+                           .PostBody = "{""SecretId"":""ThinkAutomation/crm/aws""}"}
+                       r.Addheader("X-Amz-Target", "secretsmanager.GetSecretValue")
+                       r.SetAWSAuth(New clsChilkatHttpAuth With {.AWS = True, .AWSAccessKey = "AKIASTANDIN000000001", .AWSSecretKey = secretKey, .AWSRegion = "US-East-1", .AWSService = "SecretsManager"})
+                       Return r
+                   End Function
+        Dim signed = Rest("stand-in-aws-secret")
+        Assert.Contains("""SecretString"":""second""", signed.SendRequest())
+        Assert.True(signed.LastStatusSuccess)
+        Dim wrong = Rest("not-the-key")
+        Assert.Contains("InvalidSignatureException", wrong.SendRequest())
+        Assert.Equal(403, wrong.LastStatus)
+
+        Secret().Delete()
+        Dim gone = Secret()
+        Assert.Equal("", gone.SecretServerSide)
+        Assert.Contains("ResourceNotFoundException", gone.LastError)
     End Sub
 
 End Class

@@ -225,7 +225,7 @@ Namespace Chilkat
                 Dim m = Mailboxes(msg.From)
                 Dim name = If(m.Count > 0, m(0).Name, "")
                 msg.From.Clear()
-                msg.From.Add(New MailboxAddress(name, value))
+                msg.From.Add(New MailboxAddress(name, If(value, "")))
             End Set
         End Property
 

@@ -221,7 +221,8 @@ Namespace Chilkat
 
         Private Function AwsCall(action As String, payload As JObject) As JObject
             Dim region = Boot("awsRegion")
-            Dim url As New Uri($"https://secretsmanager.{region}.amazonaws.com/")
+            ' Signed for the address the request goes to (a mapped host's, as Rest does).
+            Dim url As New Uri(HostMap.MapUrl($"https://secretsmanager.{region}.amazonaws.com/"))
             Dim body = Encoding.UTF8.GetBytes(payload.ToString(Newtonsoft.Json.Formatting.None))
             Dim headers As New Dictionary(Of String, String) From {{"Content-Type", "application/x-amz-json-1.1"}, {"X-Amz-Target", "secretsmanager." & action}}
             Dim auth As New AuthAws With {.AccessKey = Boot("awsAccessKey"), .SecretKey = Boot("awsSecretKey"), .Region = region, .ServiceName = "secretsmanager"}

@@ -10,6 +10,7 @@ Namespace StandIn
                 server.Start(port)
                 Console.WriteLine($"Stand-in server on {server.BaseUrl} (data {server.DataFolder}, mail {server.MailFolder})")
                 Console.WriteLine($"CHILKAT_HOSTMAP={server.HostMapSetting(KnownHosts)}")
+                Console.WriteLine($"https_proxy={server.BaseUrl}")
                 Console.ReadLine()
             End Using
         End Sub

@@ -1,6 +1,6 @@
 ' Stand-in for the outside web services the library calls (an OpenAI-compatible AI API, Microsoft
-' sign-in and Graph, Azure Form Recognizer and Cosmos DB, Twitter, NuGet, SendGrid and the vendor's
-' licence and usage service): one small HTTP/1.1 listener (TcpListener: Mono's HttpListener hangs
+' sign-in and Graph, Azure Form Recognizer, Cosmos DB and Key Vault, AWS Secrets Manager, Twitter,
+' NuGet, SendGrid and the vendor's licence and usage service): one small HTTP/1.1 listener (TcpListener: Mono's HttpListener hangs
 ' once a code-page encoding provider is registered in the process) on 127.0.0.1 at a free port, answering each
 ' service's paths from the request and the files of its data folder (directory.json, tweets.json,
 ' packages.json). The code's hosts reach it through Chilkat's host map (HostMapSetting).
@@ -38,6 +38,8 @@ Namespace StandIn
             services.Add(New GraphApi(Me, identity))
             services.Add(New FormRecognizer(Me))
             services.Add(New CosmosStore())
+            services.Add(New KeyVault(identity))
+            services.Add(New SecretsManager(Me))
             services.Add(New TwitterApi(Me))
             services.Add(New NugetFeed(Me))
             services.Add(New SendGridMail(Me))
