@@ -232,8 +232,9 @@ Public Class clsActionCustomSetting
             If IsGrid Then
                 ' GridColumns holds one row per grid column, read in the order
                 ' Name|Type|Picker|Choices.
-                Dim tbl As New clsTableData($"{GridColumns}", $"")
+                Dim tbl As New clsTableData()
                 tbl.FormatString = "Name|Type|Picker|Choices"
+                tbl.TableString = GridColumns
                 Dim sCol As String
                 Dim sbRet As New StringBuilder
 
@@ -272,8 +273,9 @@ Public Class clsActionCustomSetting
             ' Same parsing as GridColumnsCommaSeparated, but columns are joined with | and
             ' each type follows its name after a comma.
             If IsGrid Then
-                Dim tbl As New clsTableData($"{GridColumns}", $"")
+                Dim tbl As New clsTableData()
                 tbl.FormatString = "Name|Type|Picker|Choices" 'Name of the column
+                tbl.TableString = GridColumns
                 Dim sCol As String
                 Dim sbRet As New StringBuilder
 
@@ -304,8 +306,9 @@ Public Class clsActionCustomSetting
     Public ReadOnly Property GridColumnComboChoices As List(Of String)
         Get
             If IsGrid Then
-                Dim tbl As New clsTableData($"{GridColumns}", $"")
+                Dim tbl As New clsTableData()
                 tbl.FormatString = "Name|Type|Picker|Choices" 'Name of the column
+                tbl.TableString = GridColumns
                 Dim sColName As String
                 Dim sComboChoices As String
 

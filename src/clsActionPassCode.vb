@@ -146,14 +146,14 @@ Public Class clsActionPassCode
                 End Select
 
                 ' A CharType outside 0 to 5 leaves strRef empty, so with CharNumb above 0
-                ' Substring throws and the result is an empty string.
+                ' no re-pick is made, Substring throws and the result is an empty string.
                 iLen = strRef.Length - 1
                 For i = 1 To CharNumb
                     iNumb = NextRandom(0, iLen + 1)
 
                     ' Draws again until the index differs from the last one, so no character
                     ' appears twice in a row.
-                    If iNumb = iLast Then
+                    If iNumb = iLast AndAlso iLen > 0 Then
                         ' Re-pick the number
                         Do Until iNumb <> iLast
                             iNumb = NextRandom(0, iLen + 1)

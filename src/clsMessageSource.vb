@@ -1198,6 +1198,7 @@ Public Class clsMessageSource
                 ThisAutomation.ActionList.AddComment("")
                 ThisAutomation.ActionList.AddComment($"Add context from the local knowledge store collection {UseKnowledgeStoreCollection}")
                 objOpenAI = ThisAutomation.ActionList.Create(strAction_OpenAI).ActionObject
+                objOpenAI.Provider = LocalSettings.Settings.AIProviders.AIProviderDefault
                 objOpenAI.AddContext = True
                 objOpenAI.AddContextFromKB = True
                 objOpenAI.AddContextCollectionName = UseKnowledgeStoreCollection

@@ -160,13 +160,13 @@ Public Class clsServerMessageStoreConversationQuery
                     If ReturnAs = Enums.enumConversationDataReturnType.Json Then
                         AppendJson(arrcon, fromrec, torec, m)
                         If IsWebChat AndAlso Not String.IsNullOrEmpty(m.AutomationReturnValue) Then
-                            AppendJson(arrcon, BotName, fromrec, m)
+                            AppendJson(arrcon, BotName, fromrec, m, m.AutomationReturnValue)
                         End If
 
                     Else
                         sbData.Append(AppendMessage(ReturnAs, fromrec, torec, m, isreply))
                         If IsWebChat AndAlso Not String.IsNullOrEmpty(m.AutomationReturnValue) Then
-                            sbData.Append(AppendMessage(ReturnAs, BotName, fromrec, m, True))
+                            sbData.Append(AppendMessage(ReturnAs, BotName, fromrec, m, True, m.AutomationReturnValue))
                         End If
 
                     End If
@@ -193,11 +193,11 @@ Public Class clsServerMessageStoreConversationQuery
         End Get
     End Property
 
-    Private Sub AppendJson(ByVal A As Chilkat.JsonArray, FromName As String, ToName As String, Item As clsServerMessageStoreConversationItem)
+    Private Sub AppendJson(ByVal A As Chilkat.JsonArray, FromName As String, ToName As String, Item As clsServerMessageStoreConversationItem, Optional Body As String = Nothing)
         Try
             Dim ogeneric As New Chilkat.JsonObject()
 
-            Dim strBody As String = Item.Body.Trim()
+            Dim strBody As String = If(Body, Item.Body).Trim()
             If strBody = "[webchatstart]" Then Return
             If strBody.Contains("""Conversation"": [") Then Return
             If ContainsMarkDown(strBody) Then
@@ -217,9 +217,9 @@ Public Class clsServerMessageStoreConversationQuery
         End Try
     End Sub
 
-    Private Function AppendMessage(ReturnAs As Enums.enumConversationDataReturnType, FromName As String, ToName As String, Item As clsServerMessageStoreConversationItem, Optional IsReply As Boolean = False) As String
+    Private Function AppendMessage(ReturnAs As Enums.enumConversationDataReturnType, FromName As String, ToName As String, Item As clsServerMessageStoreConversationItem, Optional IsReply As Boolean = False, Optional Body As String = Nothing) As String
         Try
-            Dim strBody As String = Item.Body.Trim()
+            Dim strBody As String = If(Body, Item.Body).Trim()
             If strBody = "[webchatstart]" Then Return ""
             If strBody.Contains("""Conversation"": [") Then Return ""
             intCount += 1

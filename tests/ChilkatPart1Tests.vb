@@ -212,6 +212,19 @@ Public Class ChilkatPart1Tests
         Assert.Equal(2, Table.RowCount)
         Assert.Equal("No", Table.RowColString(1, 0))
         Assert.Equal("<Selected/>N", Table.RowColString(1, 1))
+
+        ' A grid setting: its columns (Name, Type, Picker, Choices) make the format its value is read with.
+        Dim Grid As New clsActionCustomSetting With {.Name = "Lines", .InputType = ActionSettingInputType.inputGrid,
+            .GridColumns = $"Code{vbTab}Text{vbTab}True{ChrW(27)}Qty{vbTab}Int{vbTab}{vbTab}Each|Box",
+            .Value = $"W1{vbTab}2{ChrW(27)}G9{vbTab}5{ChrW(27)}N3{vbTab}7"}
+        Assert.Equal("%Code,Qty", Grid.GridColumnsCommaSeparated)
+        Assert.Equal("Grid Edit (%Code,Qty)", Grid.InputTypeText)
+        Assert.Equal("%Code,Text|Qty,Int", Grid.GridFormatString)
+        Assert.Equal("Code,Text|Qty,Int", Grid.GridFormatString(True))
+        Assert.Equal({"Code=", "Qty=Each|Box"}, Grid.GridColumnComboChoices)
+        Dim Custom As New customActionDesignerSettings(New clsActionCustom With {.Settings = New List(Of clsActionCustomSetting) From {Grid}})
+        Assert.Equal(3, Custom.GetGridRows("Lines"))
+        Assert.Equal("7", Custom.GetGridRowColumnValue("Lines", 2, 1))
     End Sub
 
 End Class

@@ -490,7 +490,17 @@ Public Class DatabaseTests
         Dim json = Newtonsoft.Json.Linq.JObject.Parse(conversation(Enums.enumConversationDataReturnType.Json, True, "Helper"))("Conversation")
         Assert.Equal({"Ann>Support", "Helper>Ann", "Support>ann@example.com"}, json.Select(Function(j) $"{j("FromName")}>{j("ToName")}"))
         Assert.Equal(3, conversation.ItemsCount)
-        Assert.Contains("From:        **Helper**", conversation(Enums.enumConversationDataReturnType.MarkDown, True, "Helper"))
+        ' The bot's line carries the automation's return value, not the visitor's text again, in every form.
+        Assert.Equal("Yes, it is.", CStr(json(1)("Message")))
+        Dim md As String = conversation(Enums.enumConversationDataReturnType.MarkDown, True, "Helper")
+        Assert.Contains("From:        **Helper**", md)
+        Assert.Contains("Yes, it is.", md)
+        Assert.Contains("c1,Helper,Ann,2024-03-04 05:06:07,""Yes, it is."",a.pdf", conversation(Enums.enumConversationDataReturnType.Csv, True, "Helper"))
+        Dim chat As String = conversation(Enums.enumConversationDataReturnType.HTML, True, "Helper")
+        Assert.Contains("Yes, it is.", chat)
+        For Each Rendered In {md, chat}
+            Assert.Single(Rendered.Split({"Is 2 "}, StringSplitOptions.None).Skip(1))
+        Next
 
         conversation.Success = False
         conversation.ErrorMessage = "Not found"

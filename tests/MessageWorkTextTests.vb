@@ -73,6 +73,10 @@ Public Class MessageWorkTextTests
         Assert.Matches("^[0-9]{6}$", New clsActionPassCode With {.CharType = 3}.Create)
         Assert.Matches("^[a-z]{8}$", New clsActionPassCode With {.CharType = 0, .CharNumb = 8, .IncludeUpper = False}.Create)
         Assert.Matches("^[A-Z][a-z]+[0-9]{4}$", New clsActionPassCode With {.CharType = 4, .CharNumb = 4}.Create)
+        ' A type outside 0-5 has no characters and gives "" (on a task, so a hang fails the test).
+        Dim Unknown = Threading.Tasks.Task.Run(Function() New clsActionPassCode With {.CharType = 9, .CharNumb = 4}.Create)
+        Assert.True(Unknown.Wait(5000))
+        Assert.Equal("", Unknown.Result)
     End Sub
 
     <Fact>

@@ -98,6 +98,24 @@ Public Class ModelTemplatesTests
         Assert.Equal("%Classification%", AI.AssignTo)
         Assert.Equal("", Steps.MissingVariablesMessage)
         Assert.Equal("Return", Steps.List.Last.ClassName)
+
+        ' Template 0 replies from a knowledge store: each of its AI steps takes the default provider.
+        Dim Saved = TGlobals.LocalSettings.Settings.AIProviders
+        Try
+            TGlobals.LocalSettings.Settings.AIProviders = New clsSettingsAIProviders
+            Dim Provider As New clsSettingAIProvider With {.Provider = AIProviderType.OpenAI, .IsDefault = True, .EmbeddingsSize = 1536}
+            TGlobals.LocalSettings.Settings.AIProviders.Add(Provider)
+            Dim Reply = NewAutomation()
+            Call New clsMessageSource().CreateChatGPTAutomation(Reply, "Manuals", 0)
+            Dim AISteps = Reply.ActionList.List.Where(Function(A) A.ClassName = "OpenAI").Select(Function(A) CType(A.ActionObject, clsActionOpenAI)).ToList
+            Assert.Equal(3, AISteps.Count)
+            Assert.All(AISteps, Sub(S) Assert.Same(Provider, S.Provider))
+            Assert.Equal("Manuals", AISteps(1).AddContextCollectionName)
+            Assert.Equal(0.35, AISteps(1).AddContextSearchSimilartyThreshold, 3)
+            Assert.Equal("Return", Reply.ActionList.List.Last.ClassName)
+        Finally
+            TGlobals.LocalSettings.Settings.AIProviders = Saved
+        End Try
     End Sub
 
     <Fact>

@@ -208,10 +208,10 @@ Namespace Global.ThinkAutomationCoreClasses.Scripting
                 If Setting IsNot Nothing Then
                     If Setting.IsGrid Then
                         ' Parses the current value, including a pending script value, using the
-                        ' setting's own GridColumns as the format. A non-grid setting reports 0
+                        ' format made from the setting's GridColumns. A non-grid setting reports 0
                         ' rows.
                         Dim Table = New clsTableData("", "") With {
-                                    .FormatString = Setting.GridColumns,
+                                    .FormatString = Setting.GridFormatString(True),
                                     .TableString = GetValue(SettingName)
                                     }
                         Return Table.RowCount
@@ -235,7 +235,7 @@ Namespace Global.ThinkAutomationCoreClasses.Scripting
                 Dim Setting As clsActionCustomSetting = GetSetting(SettingName)
                 If Setting IsNot Nothing AndAlso Setting.IsGrid Then
                     Dim Table = New clsTableData("", "") With {
-                                .FormatString = Setting.GridColumns,
+                                .FormatString = Setting.GridFormatString(True),
                                 .TableString = GetValue(SettingName)
                                 }
                     ' An unknown setting or a non-grid setting returns "".
