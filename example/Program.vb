@@ -29,6 +29,10 @@ Module Program
         Console.WriteLine($"Registered edition:  {If(Local.RegisteredProEdition, "Professional", If(Local.RegisteredCommunityEdition, "Community", "none (unregistered)"))}")
 
         If args.Length > 1 Then
+            If Not IO.File.Exists(args(1)) Then
+                Console.Error.WriteLine($"Message file not found: {args(1)}")
+                Return 3
+            End If
             Dim Message As New clsMessage(Nothing, New clsAutomation)
             Message.Mime = IO.File.ReadAllText(args(1))
             Console.WriteLine($"Message from:        {Message.From.FirstFull}")

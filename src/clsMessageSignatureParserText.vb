@@ -41,9 +41,10 @@ Public Class clsMessageSignatureParserText
 
 	Public Property WebsiteMarkers As New List(Of String) From {"website", "web site", "web", "www", "url", "w"}
 
+	' Company-number labels go into a regex as they are: (?<!vat ) keeps the bare ones from matching "VAT Reg No:".
 	Public Property CompanyRegistrationMarkers As New List(Of String) From {
 		"company registration number", "company registration no", "company reg no", "company number",
-		"company no", "registered number", "registered no", "registration number", "registration no", "reg no", "crn"}
+		"company no", "registered number", "registered no", "(?<!vat )registration number", "(?<!vat )registration no", "(?<!vat )reg no", "crn"}
 
 	Public Property VatNumberMarkers As New List(Of String) From {
 		"vat registration number", "vat registration no", "vat reg no", "vat number", "vat no", "vat id", "vat", "tax id"}

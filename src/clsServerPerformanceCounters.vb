@@ -73,8 +73,8 @@ Public Class clsServerPerformanceCounters
             'Get the last CPU and RAM usage
             If IsActive Then
                 sngLastCPU = PerformanceCounterCPU.NextValue()
-                ' Example: 150 on 4 cores gives 37.5.
-                sngLastCPU = Math.Round(sngLastCPU / intProcessors, 1)
+                ' Example: 150 on 4 cores gives 37.5. Mono's counter reads 200 per busy core, not 100.
+                sngLastCPU = Math.Round(sngLastCPU / intProcessors / If(Type.GetType("Mono.Runtime") Is Nothing, 1, 2), 1)
                 intLastRAM = PerformanceCounterRam.NextValue
             End If
 

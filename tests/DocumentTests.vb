@@ -209,6 +209,15 @@ Public Class DocumentTests
         Assert.Equal(Tuple.Create("Fruit_Name", "String", "Apple"), Columns(0))
         Assert.Equal(Tuple.Create("Qty", "Int", "5"), Columns(1))
         Assert.Null(New clsDocumentExcelReadColumns().ReadColumns(MakeXlsx(), "Other"))
+        ' A heading row with no data row below it ends the search with no columns (on a task, so a hang fails).
+        Dim HeadingOnly = Path.Combine(Folder, "heading.xlsx")
+        Using Book As New XLWorkbook
+            Book.AddWorksheet("Data").Cell("A1").Value = "Fruit Name"
+            Book.SaveAs(HeadingOnly)
+        End Using
+        Dim Search = Threading.Tasks.Task.Run(Function() New clsDocumentExcelReadColumns().ReadColumns(HeadingOnly, "data", 1))
+        Assert.True(Search.Wait(60000))
+        Assert.Null(Search.Result)
     End Sub
 
     <Fact>
@@ -267,8 +276,15 @@ Public Class DocumentTests
         Assert.Contains("# Quarterly Report", Store.FileContent(MakeDocx()))
         Dim HtmlFile = Path.Combine(Folder, "page.html")
         File.WriteAllText(HtmlFile, "<html><head><title>Help</title></head><body><h2>Returns</h2><p>Within 30 days.</p></body></html>")
-        ' HTML counts as a text file and is taken as it is.
-        Assert.Contains("<h2>Returns</h2>", Store.FileContent(HtmlFile))
+        ' HTML and RTF files are converted, not taken as they are.
+        Dim Html = Store.FileContent(HtmlFile)
+        Assert.Contains("## Returns", Html)
+        Assert.DoesNotContain("<h2>", Html)
+        Dim RtfFile = Path.Combine(Folder, "note.rtf")
+        File.WriteAllText(RtfFile, Rtf)
+        Dim RtfText = Store.FileContent(RtfFile)
+        Assert.Contains("Hello from RTF", RtfText)
+        Assert.DoesNotContain("\rtf1", RtfText)
         Assert.Equal("", Store.FileContent(Path.Combine(Folder, "none.pdf")))
     End Sub
 
@@ -279,17 +295,15 @@ Public Class DocumentTests
         Dim Message As New clsMessage(Nothing, New clsAutomation)
         Dim Settings As New clsActionPDFConvert With {.ConvertTo = "png", .Resolution = "72"}
         Dim Files = New clsDocumentPDFToImage(Message).Rasterize(Settings, Options.SaveTo, Path.Combine(Folder, "out"))
-        ' One image per page, named after the PDF. The folder is joined with a backslash, which
-        ' Mono's managed file calls map but System.Drawing's saving does not, so the images are
-        ' found by listing the folder.
-        Assert.Equal({Path.Combine(Folder, "out") & "\letter.png"}, Files.ToArray)
+        ' One image per page, named after the PDF, in the output folder.
+        Dim Out = Path.Combine(Folder, "out")
+        Assert.Equal({Path.Combine(Out, "letter.png")}, Files.ToArray)
         ' A width, or TIFF settings, take the other renderer, which names the file as given.
         Dim Sized As New clsActionPDFConvert With {.ConvertTo = "tiff", .Resolution = "72", .Width = 300, .TiffCompression = "Lzw"}
-        Dim SizedFiles = New clsDocumentPDFToImage(Message).Rasterize(Sized, Options.SaveTo, Path.Combine(Folder, "out"), "scan.tiff")
-        Assert.Equal({Path.Combine(Folder, "out") & "\scan.tiff"}, SizedFiles.ToArray)
-        Dim Written = Directory.GetFiles(Folder).Select(Function(F) Path.GetFileName(F)).ToList
-        Assert.Contains("letter.png", Written)
-        Assert.Contains("scan.tiff", Written)
+        Dim SizedFiles = New clsDocumentPDFToImage(Message).Rasterize(Sized, Options.SaveTo, Out, "scan.tiff")
+        Assert.Equal({Path.Combine(Out, "scan.tiff")}, SizedFiles.ToArray)
+        Assert.Equal({"letter.png", "scan.tiff"}, Directory.GetFiles(Out).Select(Function(F) Path.GetFileName(F)).OrderBy(Function(F) F))
+        Assert.Equal(300, Drawing.Image.FromFile(SizedFiles(0)).Width)
         Assert.Empty(New clsDocumentPDFToImage(Message).Rasterize(Settings, Path.Combine(Folder, "none.pdf"), Folder))
     End Sub
 

@@ -53,7 +53,17 @@ Public Class GlobalsTests
         Assert.True(File.Exists(loader.SettingsFile))
         Assert.False(String.IsNullOrEmpty(settings._id))
         Assert.Equal("Admin", settings.DefaultUserName)
-        Assert.Contains(".markdown-body", settings.EmailCSS)
+        ' The default e-mail style reaches the page the library makes: the test e-mail carries it inline.
+        Dim previous = TGlobals.LocalSettings
+        local.Settings = settings
+        TGlobals.LocalSettings = local
+        Try
+            Dim body As String = New clsAutomationOutgoingMessage().TestEmailBody
+            Assert.Matches("<body style=""[^""]*font-family", body)
+            Assert.Matches("<h2[^>]* style=""[^""]*border-bottom", body)
+        Finally
+            TGlobals.LocalSettings = previous
+        End Try
 
         ' Zero values from JSON fall back to the defaults; a legacy OpenAI key becomes a provider.
         Dim other As New clsSettingsLoader(New clsThinkAutomationLocalSettings(NewDataFolder()))
@@ -114,11 +124,23 @@ Public Class GlobalsTests
     <Fact>
     Public Sub PerformanceCountersRefresh()
         Dim counters As New clsServerPerformanceCounters
+        Assert.True(counters.IsActive)
+        ' One busy thread for a second: the CPU share matches the process's own processor time.
+        Dim proc = Process.GetCurrentProcess
+        Dim before = proc.TotalProcessorTime
+        Dim clock = Stopwatch.StartNew
+        Dim spinner As New Threading.Thread(Sub()
+                                                Dim busy = Stopwatch.StartNew
+                                                Do While busy.ElapsedMilliseconds < 1000
+                                                Loop
+                                            End Sub)
+        spinner.Start()
+        spinner.Join()
         counters.Refresh()
-        If counters.IsActive Then
-            Assert.True(counters.CPUPercent >= 0)
-            Assert.True(counters.MemoryUsage > 0)
-        End If
+        proc.Refresh()
+        Dim share = (proc.TotalProcessorTime - before).TotalMilliseconds / clock.ElapsedMilliseconds / Environment.ProcessorCount * 100
+        Assert.InRange(counters.CPUPercent, share * 0.7, share * 1.3)
+        Assert.True(counters.MemoryUsage > 0)
     End Sub
 
     <Fact>

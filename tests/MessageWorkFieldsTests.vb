@@ -197,6 +197,9 @@ Public Class MessageWorkFieldsTests
         Dim Check = Function(IfValue As String, Op As IsOperatorType, IsValue As String) Msg.CheckThisCondition(New clsConditionLine With {.IfValue = IfValue, .IsOperator = Op, .IsValue = IsValue})
         ' "9" < "10" as numbers although not as text.
         Assert.True(Check("9", IsOperatorType.LessThan, "10"), "'9', IsOperatorType.LessThan, '10'")
+        ' Decimal numbers compare as numbers, not as dates such as 5 December.
+        Assert.True(Check("12.5", IsOperatorType.GreaterThanOrEqual, "12.5"), "'12.5' >= '12.5'")
+        Assert.True(Check("7.25", IsOperatorType.GreaterThan, "7.1"), "'7.25' > '7.1'")
         Assert.True(Check("Apple", IsOperatorType.EqualTo, "APPLE"), "'Apple', IsOperatorType.EqualTo, 'APPLE'")
         Assert.False(Check("Apple", IsOperatorType.NotEqualTo, "Apple"), "'Apple', IsOperatorType.NotEqualTo, 'Apple'")
         Assert.True(Check("2024-03-01", IsOperatorType.GreaterThan, "2024-02-28"), "'2024-03-01', IsOperatorType.GreaterThan, '2024-02-28'")

@@ -22,7 +22,8 @@ Public Class MessageWorkSourceTests
     Public Sub SourceFiltersBySenderPatternAndDate()
         Dim Source = NewSource(MessageWorkFieldsTests.NewAutomation())
         Assert.False(Source.IsMessageRestricted("not mime"))
-        Source.RestrictToFromAddress = "*@example.com;Boss@Corp.com"
+        ' Entries are separated by ";" or ",", with or without spaces after them.
+        Source.RestrictToFromAddress = "*@example.com; Boss@Corp.com"
         Assert.False(Source.IsMessageRestricted(Mime("Ann <ann@example.com>", "Mon, 4 Mar 2024 10:00:00 +0000")))
         Assert.False(Source.IsMessageRestricted(Mime("boss@corp.com", "Mon, 4 Mar 2024 10:00:00 +0000")))
         Assert.True(Source.IsMessageRestricted(Mime("x@other.com", "Mon, 4 Mar 2024 10:00:00 +0000")))

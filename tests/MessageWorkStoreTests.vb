@@ -54,6 +54,15 @@ Public Class MessageWorkStoreTests
         Query.ReturnAs = clsActionBuiltInStore.ReturnAsEnum.CSV
         Dim Csv As String() = Data.BuiltInStore(Query).AssignValue.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal({"name,qty", "Ann,3", "Bob,7"}, Csv)
+        ' A GROUP BY select list may have spaces after its commas.
+        Query = Store("SQL")
+        Query.SQL = "SELECT name, SUM(qty) FROM Orders GROUP BY name"
+        Query.ReturnAs = clsActionBuiltInStore.ReturnAsEnum.CSV
+        Dim Grouped = Data.BuiltInStore(Query)
+        Assert.Equal("", Grouped.ErrorMessage)
+        Assert.Equal({"name,qty", "Ann,3", "Bob,7"}, Grouped.AssignValue.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        ' The database is listed once, with no "-log" file left beside it.
+        Assert.Single(Data.GetDatabases.Where(Function(D) D.StartsWith(DbName)))
 
         Dim GetB = Store("Get")
         GetB.ExistingId = "b1"
@@ -153,6 +162,9 @@ Public Class MessageWorkStoreTests
         Assert.Equal("invoice AND ""o'brien""", New clsActionFTS With {.Key = "invoice and o'brien"}.MatchText)
         Assert.Equal("invoice OR paid", New clsActionFTS With {.Key = "invoice  or paid"}.MatchText)
         Assert.Equal("invoice", New clsActionFTS With {.Key = "invoice"}.MatchText)
+        ' A key already in single or double quotes is one phrase.
+        Assert.Equal("""late payment""", New clsActionFTS With {.Key = "'late payment'"}.MatchText)
+        Assert.Equal("""late payment""", New clsActionFTS With {.Key = """late  payment"""}.MatchText)
     End Sub
 
 End Class

@@ -248,6 +248,8 @@ Public Class ModelStoreTests
         Assert.Equal(Root, Solution.DocumentRootFromVirtualPath(""))
         Assert.Equal($"{Drive}In\", Solution.DocumentRootVirtualPath($"{Root}In"))
         Assert.Equal(Drive, Solution.DocumentRootVirtualPath(Root.ToUpper))
+        ' A sub-folder's virtual path maps back to the same folder.
+        Assert.Equal($"{Root}In\Old\", Solution.DocumentRootFromVirtualPath(Solution.DocumentRootVirtualPath($"{Root}In\Old")))
 
         Dim NewName = "Renamed" & Guid.NewGuid.ToString("N")
         Assert.True(Solution.RenameDocumentRoot(NewName))

@@ -39,7 +39,7 @@ Namespace My.Resources
             End Get
         End Property
 
-        ''' <summary>The github-markdown-css stylesheet (light), the default e-mail CSS.</summary>
+        ''' <summary>The default e-mail CSS (light): plain element rules for the page the Markdown template makes.</summary>
         Friend ReadOnly Property github As String
             Get
                 Return ResourceManager.GetString("github")

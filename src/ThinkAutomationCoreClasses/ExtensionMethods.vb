@@ -79,13 +79,14 @@ Public Module ExtensionMethods
 
     ''' <summary>
     ''' Date from text in the current culture, then in ISO/invariant form. Text that does not
-    ''' parse gives Date.MinValue (Nothing).
+    ''' parse, and a plain number such as "12.5", gives Date.MinValue (Nothing).
     ''' </summary>
     <Extension>
     Public Function DateFromString(Text As String) As Date
         If String.IsNullOrWhiteSpace(Text) Then Return Nothing
         Dim dteValue As Date
         Dim strText As String = Text.Trim
+        If Regex.IsMatch(strText, "^[+-]?\d+([.,]\d+)?$") Then Return Nothing
         If Date.TryParse(strText, CultureInfo.CurrentCulture, DateTimeStyles.AllowWhiteSpaces, dteValue) Then Return dteValue
         If Date.TryParse(strText, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, dteValue) Then Return dteValue
         Dim dtoValue As DateTimeOffset
@@ -468,12 +469,13 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' True when Start and End enclose the text (End defaults to Start).
+    ''' True when Start and End enclose the text. End defaults to Start, and "%" also stands
+    ''' for Start (IsEnclosed(key, "'", "%") is a key in single quotes).
     ''' </summary>
     <Extension>
     Public Function IsEnclosed(Text As String, EncloseStart As String, Optional EncloseEnd As String = "") As Boolean
         If String.IsNullOrEmpty(Text) OrElse String.IsNullOrEmpty(EncloseStart) Then Return False
-        If String.IsNullOrEmpty(EncloseEnd) Then EncloseEnd = EncloseStart
+        If String.IsNullOrEmpty(EncloseEnd) OrElse EncloseEnd = "%" Then EncloseEnd = EncloseStart
         Return Text.Length >= EncloseStart.Length + EncloseEnd.Length AndAlso Text.StartsWith(EncloseStart, StringComparison.Ordinal) AndAlso Text.EndsWith(EncloseEnd, StringComparison.Ordinal)
     End Function
 
@@ -628,8 +630,10 @@ Public Module ExtensionMethods
         Return $"{EncloseStart}{Text}{EncloseEnd}"
     End Function
 
+    ''' <summary>Encloses the text in double quotes; text already enclosed in them stays as it is.</summary>
     <Extension>
     Public Function EncloseInQuotes(Text As String) As String
+        If IsEnclosed(Text, """") Then Return Text
         Return $"""{Text}"""
     End Function
 
@@ -1323,11 +1327,11 @@ Public Module ExtensionMethods
 
 #Region "Split"
     ''' <summary>
-    ''' Splits on Separator. TrimItems trims each item and drops those left empty. Empty text gives
-    ''' an empty list.
+    ''' Splits on Separator. TrimItems (the default) trims each item and drops those left empty;
+    ''' False keeps the items as they are. Empty text gives an empty list.
     ''' </summary>
     <Extension>
-    Public Function SplitToList(Text As String, Separator As String, Optional TrimItems As Boolean = False) As List(Of String)
+    Public Function SplitToList(Text As String, Separator As String, Optional TrimItems As Boolean = True) As List(Of String)
         If String.IsNullOrEmpty(Text) Then Return New List(Of String)
         If String.IsNullOrEmpty(Separator) Then Return New List(Of String) From {Text}
         Dim items As List(Of String) = Text.Split({Separator}, StringSplitOptions.None).ToList
@@ -1365,11 +1369,11 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' Splits on Separator except inside double quotes; the quotes are kept. TrimItems trims
-    ''' items; RemoveBlanks drops empty ones.
+    ''' Splits on Separator except inside double quotes and trims the items. RemoveQuotes drops the
+    ''' double quotes (a quoted search phrase), else they are kept; RemoveBlanks drops empty items.
     ''' </summary>
     <Extension>
-    Public Function SplitToListExceptDoubleQuoted(Text As String, Separator As String, Optional TrimItems As Boolean = False, Optional RemoveBlanks As Boolean = False) As List(Of String)
+    Public Function SplitToListExceptDoubleQuoted(Text As String, Separator As String, Optional RemoveQuotes As Boolean = False, Optional RemoveBlanks As Boolean = False) As List(Of String)
         Dim items As New List(Of String)
         If String.IsNullOrEmpty(Text) Then Return items
         If String.IsNullOrEmpty(Separator) Then Separator = ","
@@ -1380,7 +1384,7 @@ Public Module ExtensionMethods
             Dim c As Char = Text(i)
             If c = """"c Then
                 blnQuoted = Not blnQuoted
-                sb.Append(c)
+                If Not RemoveQuotes Then sb.Append(c)
                 i += 1
             ElseIf Not blnQuoted AndAlso String.CompareOrdinal(Text, i, Separator, 0, Separator.Length) = 0 Then
                 items.Add(sb.ToString)
@@ -1392,14 +1396,14 @@ Public Module ExtensionMethods
             End If
         Loop
         items.Add(sb.ToString)
-        If TrimItems Then items = items.Select(Function(s) s.Trim).ToList
-        If RemoveBlanks Then items.RemoveAll(Function(s) s.Trim.Length = 0)
+        items = items.Select(Function(s) s.Trim).ToList
+        If RemoveBlanks Then items.RemoveAll(Function(s) s.Length = 0)
         Return items
     End Function
 
     ''' <summary>
     ''' Reads one CSV line: items split on Separator outside quotes, enclosing quotes removed and
-    ''' doubled quotes undone. Items are trimmed unless KeepSpaces.
+    ''' doubled quotes undone. Items are trimmed outside their quotes.
     ''' </summary>
     <Extension>
     Public Function SplitCSVToList(Text As String, Optional KeepSpaces As Boolean = False, Optional Separator As String = ",") As List(Of String)
@@ -1430,8 +1434,13 @@ Public Module ExtensionMethods
         Return $"{Text},{Value}"
     End Function
 
+    ''' <summary>
+    ''' Ends a folder path with "\", or with "/" when the path uses "/" and no "\" (a Unix path, which
+    ''' System.Drawing's native file calls take only with its own separator).
+    ''' </summary>
     <Extension>
     Public Function AppendBackSlashIfMissing(Text As String) As String
+        If Text IsNot Nothing AndAlso Text.Contains("/") AndAlso Not Text.Contains("\") Then Return AppendToEndIfCharMissing(Text, "/")
         Return AppendToEndIfCharMissing(Text, "\")
     End Function
 
@@ -2253,10 +2262,11 @@ Public Module ExtensionMethods
         Return $"{strExt.ToUpper} File"
     End Function
 
-    Private ReadOnly TextFileExtensions As String() = {"txt", "csv", "tsv", "json", "xml", "htm", "html", "md", "markdown", "log", "ini", "cfg", "conf", "config", "yaml", "yml", "sql", "bat", "cmd", "ps1", "vb", "cs", "js", "ts", "css", "vcf", "ics", "rtf", "eml"}
+    Private ReadOnly TextFileExtensions As String() = {"txt", "csv", "tsv", "json", "xml", "md", "markdown", "log", "ini", "cfg", "conf", "config", "yaml", "yml", "sql", "bat", "cmd", "ps1", "vb", "cs", "js", "ts", "css", "vcf", "ics"}
 
     ''' <summary>
-    ''' True for file names whose extension is a known text format.
+    ''' True for file names whose extension is a known plain-text format (HTML, RTF and e-mail files
+    ''' are documents that need converting).
     ''' </summary>
     <Extension>
     Public Function IsTextFile(FileName As String) As Boolean

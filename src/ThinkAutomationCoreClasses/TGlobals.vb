@@ -278,10 +278,10 @@ Namespace Global.ThinkAutomationCoreClasses
             Return strPath.Substring(0, intPos)
         End Function
 
-        ''' <summary>The root of a path, e.g. "C:\".</summary>
+        ''' <summary>The root of a path, e.g. "C:\"; a Unix root "/" is given as "\", as virtual paths use.</summary>
         Public Function DriveFromPath(FilePath As String) As String
             If String.IsNullOrEmpty(FilePath) Then Return ""
-            Return Path.GetPathRoot(FilePath)
+            Return Path.GetPathRoot(FilePath).Replace("/", "\")
         End Function
 
         ''' <summary>A number of seconds as "[n Days ]hh:mm:ss".</summary>

@@ -228,8 +228,10 @@ Namespace GemBox.Spreadsheet
                 Return Sheet.RowCount
             End Get
         End Property
+        ''' <summary>Any row of the sheet, with or without cells; an index past the last possible row (1,048,576 rows) throws.</summary>
         Default Public ReadOnly Property Item(index As Integer) As ExcelRow
             Get
+                If index < 0 OrElse index >= 1048576 Then Throw New ArgumentOutOfRangeException(NameOf(index))
                 Return New ExcelRow(Sheet, index)
             End Get
         End Property
