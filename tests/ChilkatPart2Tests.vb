@@ -21,6 +21,8 @@ Public Class ChilkatPart2Tests
         If TGlobals.LocalSettings Is Nothing Then
             TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Folder) With {.Settings = New clsSettings}
         End If
+        ' Another test class may have set local settings without server settings; Markdown mail reads its CSS there.
+        If TGlobals.LocalSettings.Settings Is Nothing Then TGlobals.LocalSettings.Settings = New clsSettings
     End Sub
 
     Private Shared Function Mime(ParamArray Lines As String()) As String
@@ -99,6 +101,35 @@ Public Class ChilkatPart2Tests
         Assert.Equal("c,d", Encoding.ASCII.GetString(Eml.GetAttachmentData(1)))
     End Sub
 
+    <Fact>
+    Public Sub QueueIntakeDropsOrUnzipsAttachmentsAsTheSourceSays()
+        Dim Zip As New MemoryStream
+        Using Archive As New IO.Compression.ZipArchive(Zip, IO.Compression.ZipArchiveMode.Create, True)
+            For Each Pair In {("a.txt", "alpha"), ("b.txt", "beta")}
+                Using Writer As New StreamWriter(Archive.CreateEntry(Pair.Item1).Open())
+                    Writer.Write(Pair.Item2)
+                End Using
+            Next
+        End Using
+        Dim Text = Mime("From: pat@example.org", "To: sales@contoso.example", "Subject: Files", "MIME-Version: 1.0",
+            "Content-Type: multipart/mixed; boundary=""m""", "", "--m", "Content-Type: text/plain", "", "Zipped.",
+            "--m", "Content-Type: application/zip; name=""files.zip""", "Content-Disposition: attachment; filename=""files.zip""",
+            "Content-Transfer-Encoding: base64", "", Convert.ToBase64String(Zip.ToArray), "--m--")
+        Dim Dropped As New clsQueuedMessageNew With {.Mime = Text}
+        Dim Detail = Dropped.MessageDetail(New clsMessageSource With {.DropAttachments = True})
+        Assert.False(Detail.Attachments)
+        Dim Eml As New Chilkat.Email
+        Assert.True(Eml.SetFromMimeText(Dropped.Mime))
+        Assert.Equal(0, Eml.NumAttachments)
+        Assert.Contains("Zipped.", Eml.GetPlainTextBody)
+        ' Unzipped: the zip's two files take its place, in the detail and in the stored MIME.
+        Dim Unzipped As New clsQueuedMessageNew With {.Mime = Text}
+        Assert.Equal("a.txt,b.txt", Unzipped.MessageDetail(New clsMessageSource With {.UnzipAttachments = True}).AttachmentNames)
+        Assert.True(Eml.SetFromMimeText(Unzipped.Mime))
+        Assert.Equal(2, Eml.NumAttachments)
+        Assert.Equal("beta", Encoding.ASCII.GetString(Eml.GetAttachmentData(1)))
+    End Sub
+
     Private Shared Function Outgoing() As clsAutomationOutgoingMessage
         Return New clsAutomationOutgoingMessage With {
             .SentFrom = "Sales <sales@contoso.example>", .SendTo = New clsMessageRecipients("pat@example.org"),
@@ -157,6 +188,33 @@ Public Class ChilkatPart2Tests
         Assert.Equal("Total 10", Encoding.ASCII.GetString(Convert.FromBase64String(CStr(Json("attachments")(0)("content")))))
         ' High importance goes out as X-Priority 1.
         Assert.Equal("1", CStr(Json("headers")("X-Priority")))
+    End Sub
+
+    <Fact>
+    Public Sub SendMessageStepFillsFieldsTurnsMarkdownIntoHtmlAndAttachesFiles()
+        Dim Incoming As New clsMessage(Nothing, New clsAutomation) With {.Subject = "Tom & Jerry", .From = New clsMessageRecipients("Pat <pat@example.org>")}
+        Dim Files = {Path.Combine(Folder, "note.txt"), Path.Combine(Folder, "data.csv")}
+        File.WriteAllText(Files(0), "Total 10") : File.WriteAllText(Files(1), "a,b")
+        Dim SendStep As New clsActionMessage With {.From = "sales@contoso.example", .SendTo = "%Msg_FromEmail%", .Subject = "RE: %Msg_Subject%",
+            .Body = "Thanks for **%Msg_Subject%**.", .Attachments = String.Join(",", Files)}
+        Dim Result = SendStep.CreateOutgoingMessage(Incoming)
+        Assert.True(Result.Success)
+        Dim Send = Result.ThisSend
+        Assert.Equal("RE: Tom & Jerry", Send.Subject)
+        Assert.Equal("pat@example.org", Send.SendTo.FirstAddress)
+        ' Markdown becomes a whole HTML page titled by the subject; the plain text is made from that page.
+        Assert.Contains("<title>RE: Tom &amp; Jerry</title>", Send.MessageHtml)
+        Assert.Contains("<p>Thanks for <strong>Tom &amp; Jerry</strong>.</p>", Send.MessageHtml)
+        Assert.Equal("Thanks for Tom & Jerry.", Send.MessagePlainText.Trim)
+        Assert.Equal({"note.txt", "data.csv"}, Send.Attachments.Select(Function(A) A.Filename))
+        Assert.Equal("a,b", Encoding.ASCII.GetString(Send.Attachments(1).Binary))
+        ' The HTML file form: fields in the file are HTML-encoded and the plain text comes from it.
+        SendStep.Body = ""
+        SendStep.HTMLFile = Path.Combine(Folder, "reply.htm")
+        File.WriteAllText(SendStep.HTMLFile, "<html><body><p>About %Msg_Subject%</p></body></html>")
+        Send = SendStep.CreateOutgoingMessage(Incoming).ThisSend
+        Assert.Contains("<p>About Tom &amp; Jerry</p>", Send.MessageHtml)
+        Assert.Equal("About Tom & Jerry", Send.MessagePlainText.Trim)
     End Sub
 
     ' The stored copy of IncomingMime as the message store query hands it to the web view.

@@ -231,4 +231,26 @@ Public Class ModelStepListTests
         Assert.Contains(">=<", Markup)
     End Sub
 
+    <Fact>
+    Public Sub DetailedDesignerViewNamesSourcesCallersAndSteps()
+        Dim Automation = NewAutomation()
+        AddStep(Automation.ActionList, "Comment")
+        Dim Source As New clsMessageSource With {.Name = "Inbox & Web", .AutomationId = Automation._id}
+        Automation.Solution.MessageSources.Add(Source)
+        Dim Office As New clsSolution With {.Name = "Office"}
+        Dim Caller = Office.Automations.CreateDefault
+        Caller.Name = "Remote"
+        CType(Caller.ActionList.Create("Call").ActionObject, clsActionCallAutomation).AutomationId = Automation._id
+        Dim Solutions As New clsSolutions
+        Solutions.Add(Automation.Solution)
+        Solutions.Add(Office)
+        Dim Xaml = Automation.XamlDetailed(Solutions)
+        ' Its sources, its callers (another solution's by solution and name), its own name and count, then its steps.
+        Assert.Contains("<TextBlock FontWeight=""Bold"" Margin=""5,0,0,0"">Inbox &amp; Web</TextBlock>", Xaml)
+        Assert.Contains("<TextBlock FontWeight=""Bold"">Office: Remote</TextBlock>", Xaml)
+        Assert.Contains("<TextBlock FontWeight=""Bold"">Steps: 1 Actions</TextBlock>", Xaml)
+        Assert.Contains(Automation.ActionList.Xaml, Xaml)
+        Assert.Equal(4, Xml.Linq.XElement.Parse(Xaml).Elements.Count)
+    End Sub
+
 End Class

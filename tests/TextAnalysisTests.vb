@@ -107,4 +107,15 @@ Public Class TextAnalysisTests
         Assert.Equal("Jane Smith|Sales Director|Example Widgets Ltd", $"{Sig.Name}|{Sig.Title}|{Sig.Company}")
     End Sub
 
+    <Fact>
+    Public Sub AddressOnlyParsingGivesTheCompanyAndAddressLines()
+        Dim Msg = NewMessage(String.Join(vbCrLf, {"Example Widgets Ltd", "10 High Street", "Camden", "London NW1 8AB", "United Kingdom"}))
+        Dim Sig = New clsSignatureParsing(Msg, New clsMessageSignatureParserText).ExtractAddressOnly
+        Assert.Equal("Example Widgets Ltd", Sig.Company)
+        Assert.Equal({"10 High Street", "Camden", "London NW1 8AB"}, Sig.Address)
+        Assert.Equal("NW1 8AB|United Kingdom", $"{Sig.PostCode}|{Sig.Country}")
+        ' The normalized form moves the post code and country to their own lines.
+        Assert.Equal(String.Join(Environment.NewLine, {"Example Widgets Ltd", "10 High Street", "Camden, London", "NW1 8AB", "United Kingdom", ""}), Sig.AddressNormalized)
+    End Sub
+
 End Class
