@@ -25,6 +25,7 @@ Public Class clsServerPerformanceCounters
     Public Property IsActive As Boolean
 #Region "Private Members"
     Private PerformanceCounterCPU As PerformanceCounter
+    Private PerformanceCounterCPUPrivileged As PerformanceCounter
     Private PerformanceCounterRam As PerformanceCounter
     Private sngLastCPU As Single
     Private intLastRAM As Long
@@ -47,13 +48,17 @@ Public Class clsServerPerformanceCounters
             End If
 
             'Initialize the performance counters
-            PerformanceCounterCPU = New PerformanceCounter("Process", "% Processor Time", ForProcessName, True)
+            ' Mono's "% Processor Time" reads twice the user time and leaves out the system time, so
+            ' there the user and privileged times are added.
+            PerformanceCounterCPU = New PerformanceCounter("Process", If(Type.GetType("Mono.Runtime") Is Nothing, "% Processor Time", "% User Time"), ForProcessName, True)
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then PerformanceCounterCPUPrivileged = New PerformanceCounter("Process", "% Privileged Time", ForProcessName, True)
             ' The private working set is read in bytes (Mono has only the whole working set).
             PerformanceCounterRam = New PerformanceCounter("Process", If(Type.GetType("Mono.Runtime") Is Nothing, "Working Set - Private", "Working Set"), ForProcessName, True)
             intProcessors = Environment.ProcessorCount
 
             'Ready for use
             PerformanceCounterCPU.NextValue()
+            PerformanceCounterCPUPrivileged?.NextValue()
             PerformanceCounterRam.NextValue()
             IsActive = True
 
@@ -72,9 +77,9 @@ Public Class clsServerPerformanceCounters
         Try
             'Get the last CPU and RAM usage
             If IsActive Then
-                sngLastCPU = PerformanceCounterCPU.NextValue()
-                ' Example: 150 on 4 cores gives 37.5. Mono's counter reads 200 per busy core, not 100.
-                sngLastCPU = Math.Round(sngLastCPU / intProcessors / If(Type.GetType("Mono.Runtime") Is Nothing, 1, 2), 1)
+                sngLastCPU = PerformanceCounterCPU.NextValue() + If(PerformanceCounterCPUPrivileged Is Nothing, 0, PerformanceCounterCPUPrivileged.NextValue())
+                ' Example: 150 on 4 cores gives 37.5.
+                sngLastCPU = Math.Round(sngLastCPU / intProcessors, 1)
                 intLastRAM = PerformanceCounterRam.NextValue
             End If
 
