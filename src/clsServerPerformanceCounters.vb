@@ -37,12 +37,13 @@ Public Class clsServerPerformanceCounters
     ''' </summary>
     Private Sub Setup()
         Try
+            Dim IsMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
             ''Get the current process if not specified
             If ForProcessName.Length = 0 Then
                 Dim currentProcess As Process = Process.GetCurrentProcess()
                 ' Process names carry no extension and several processes may share one name. The
                 ' instance named this way matches only one of them. Mono names them by process id.
-                ForProcessName = If(Type.GetType("Mono.Runtime") Is Nothing, currentProcess.ProcessName, currentProcess.Id.ToString)
+                ForProcessName = If(IsMono, currentProcess.Id.ToString, currentProcess.ProcessName)
             Else
                 ForProcessName = ForProcessName
             End If
@@ -50,10 +51,10 @@ Public Class clsServerPerformanceCounters
             'Initialize the performance counters
             ' Mono's "% Processor Time" reads twice the user time and leaves out the system time, so
             ' there the user and privileged times are added.
-            PerformanceCounterCPU = New PerformanceCounter("Process", If(Type.GetType("Mono.Runtime") Is Nothing, "% Processor Time", "% User Time"), ForProcessName, True)
-            If Type.GetType("Mono.Runtime") IsNot Nothing Then PerformanceCounterCPUPrivileged = New PerformanceCounter("Process", "% Privileged Time", ForProcessName, True)
+            PerformanceCounterCPU = New PerformanceCounter("Process", If(IsMono, "% User Time", "% Processor Time"), ForProcessName, True)
+            If IsMono Then PerformanceCounterCPUPrivileged = New PerformanceCounter("Process", "% Privileged Time", ForProcessName, True)
             ' The private working set is read in bytes (Mono has only the whole working set).
-            PerformanceCounterRam = New PerformanceCounter("Process", If(Type.GetType("Mono.Runtime") Is Nothing, "Working Set - Private", "Working Set"), ForProcessName, True)
+            PerformanceCounterRam = New PerformanceCounter("Process", If(IsMono, "Working Set", "Working Set - Private"), ForProcessName, True)
             intProcessors = Environment.ProcessorCount
 
             'Ready for use
