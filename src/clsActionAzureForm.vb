@@ -561,6 +561,8 @@ Public Class clsActionAzureForm
 									If iLine = iMaxTopPixel Then PageData(iPage).AppendLine(sCSV)
 									PageData(iPage).AppendLine(lStrings(iLine))
 								Next
+								' A table below the page's last text line follows the text.
+								If iMaxTopPixel >= lStrings.Count Then PageData(iPage).AppendLine(sCSV)
 							Else
 								PageData(iPage).AppendLine(sCSV)
 							End If

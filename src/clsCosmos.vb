@@ -363,7 +363,7 @@ Public Class clsCosmos
             Dim result As String = rest.FullRequestString("POST", $"/dbs/{DatabaseName}/colls/{ContainerName}/docs",
                                                           Document)
 
-            If rest.ResponseStatusCode = 201 Then
+            If rest.ResponseStatusCode = 200 OrElse rest.ResponseStatusCode = 201 Then
                 Dim json2 As New JsonObject
                 json2.Load(result)
                 Dim s As String = json2.StringOf("_self")

@@ -198,6 +198,14 @@ Public Class WebApiTests
         Finally
             IO.File.Delete(file)
         End Try
+        ' Layout results put a table in at its row: between the lines at 1.5 in, after the page's text below its last line.
+        Dim Layout = "{""analyzeResult"":{""readResults"":[{""page"":1,""unit"":""inch"",""lines"":[{""text"":""First line"",""boundingBox"":[1,1]},{""text"":""Second line"",""boundingBox"":[1,2]}]}]," &
+            """pageResults"":[{""page"":1,""tables"":[{""cells"":[{""rowIndex"":0,""columnIndex"":0,""text"":""Qty"",""boundingBox"":[1,TOP]},{""rowIndex"":0,""columnIndex"":1,""text"":""Item""}," &
+            "{""rowIndex"":1,""columnIndex"":0,""text"":""2""},{""rowIndex"":1,""columnIndex"":1,""text"":""Pens""}]}]}]}}"
+        Dim Between = form.Results(Layout.Replace("TOP", "1.5"))
+        Assert.True(Between.IndexOf("First line") < Between.IndexOf("Pens") AndAlso Between.IndexOf("Pens") < Between.IndexOf("Second line"), Between)
+        Dim Below = form.Results(Layout.Replace("TOP", "6"))
+        Assert.True(Below.IndexOf("Second line") < Below.IndexOf("Pens"), Below)
     End Sub
 
     <Fact>
@@ -218,10 +226,13 @@ Public Class WebApiTests
         Dim link = cosmos.Upsert(db, "items", "region", "{""region"":""north"",""qty"":2}")
         Assert.StartsWith($"https://{StandInServerFixture.CosmosAccount}.documents.azure.com/dbs/{db}/colls/items/docs/", link)
         cosmos.Upsert(db, "items", "region", "{""id"":""a1"",""region"":""south"",""qty"":5}")
+        ' Upserting a stored id replaces the document (200) and still returns its link.
+        Assert.StartsWith($"https://{StandInServerFixture.CosmosAccount}.documents.azure.com/dbs/{db}/colls/items/docs/", cosmos.Upsert(db, "items", "region", "{""id"":""a1"",""region"":""south"",""qty"":7}"))
 
         Dim found = cosmos.Query(db, "items", "SELECT * FROM c WHERE c.region = @region", New List(Of clsKeyValuePair) From {New clsKeyValuePair("@region", "south")})
         Assert.Equal("1", found.Name)
         Assert.Contains("""id"": ""a1""", found.Value)
+        Assert.Contains("""qty"": 7", found.Value)
         Assert.Equal("2", cosmos.Query(db, "items", "SELECT * FROM c", Nothing).Name)
     End Sub
 
