@@ -160,6 +160,11 @@ Public Class DocumentTests
         Assert.Single(Pages)
         Assert.StartsWith("<!DOCTYPE", Pages(0))
         Assert.Contains("Total due 42", Pages(0))
+        ' A page range open at its end, "3-", reads from page 3 to the last page.
+        Dim LongPdf = MakePdf(String.Concat(Enumerable.Range(1, 250).Select(Function(N) $"<p>Row {N:000}</p>")))
+        Dim FromThree = ToText(LongPdf, File.ReadAllBytes(LongPdf), Sub(O) O.PageRange = "3-")
+        Assert.Contains("Row 250", FromThree.OutputText)
+        Assert.DoesNotContain("Row 001", FromThree.OutputText)
     End Sub
 
     <Fact>
@@ -177,10 +182,9 @@ Public Class DocumentTests
 
     <Fact>
     Public Sub ExcelLookupReadsCellsRangesAndNamedRanges()
-        ' The look-up cleans the name like a file name, path separators included, so the book is
-        ' named relative to the working folder.
-        Dim Book = $"stock-{Guid.NewGuid:N}.xlsx"
-        MakeXlsx(Path.Combine(Environment.CurrentDirectory, Book))
+        ' The book is named by its full path, as a step's Excel-file setting names it.
+        Dim Book = Path.Combine(Path.GetTempPath, $"stock-{Guid.NewGuid:N}.xlsx")
+        MakeXlsx(Book)
         Dim Rows = {"Data" & vbTab & "B2" & vbTab & "%qty%", vbTab & "Fruits" & vbTab & "%fruits%", "Data" & vbTab & "A1:B{last}" & vbTab & "%all%",
                     "Data" & vbTab & "ZZ" & vbTab & "%bad%", "Nope" & vbTab & "A1" & vbTab & "%none%"}
         Dim Settings As New clsActionExcelLookup With {.ExcelFile = Book, .FieldAssignments = String.Join(ChrW(27), Rows)}
@@ -197,7 +201,7 @@ Public Class DocumentTests
         Assert.Equal("", Result.ReturnValues(3).Value)
         Assert.Contains(Result.Log, Function(L) L = "Error:Excel lookup failed. No Worksheet Nope")
         ' A missing workbook stops the lookup.
-        File.Delete(Path.Combine(Environment.CurrentDirectory, Book))
+        File.Delete(Book)
         Dim Missing = New clsDocumentExcelLookup().Lookup(New clsActionExcelLookup With {.ExcelFile = "none"})
         Assert.StartsWith("Cannot lookup from Excel. File ", Missing.ErrorMessage)
     End Sub

@@ -85,7 +85,7 @@ Public Class TextAnalysisTests
     Public Sub SignatureStartsAfterTheSignOffAndGivesTheContactDetails()
         Dim Msg = NewMessage(String.Join(vbCrLf, {"Hi,", "", "Please find the report attached.", "", "Kind regards", "",
             "Jane Smith", "Sales Director", "Example Widgets Ltd", "10 High Street, London SW1A 1AA",
-            "Tel: 020 7946 0000", "Mobile: 07700 900123", "www.examplewidgets.com", "VAT Reg No: GB 123 4567 89", "Reg No: 0123 4567"}))
+            "Tel: 01179460123", "Mobile: 07700 900123", "www.examplewidgets.com", "VAT Reg No: GB 123 4567 89", "Reg No: 01234567"}))
         Msg.Subject = "Report"
         Msg.From = New clsMessageRecipients("Jane Smith <jane.smith@examplewidgets.com>")
         Msg.ToAddress = New clsMessageRecipients("support@customer.org")
@@ -95,15 +95,15 @@ Public Class TextAnalysisTests
         ' "Kind regards" is the sign-off line, so the signature block starts below it.
         Assert.EndsWith("Kind regards", Sig.PreSignatureText.Trim)
         Assert.StartsWith("Jane Smith", Sig.Text)
-        ' Labelled phones by their markers, the UK post code by its pattern.
-        Assert.Equal("020 7946 0000", Sig.Phone)
+        ' Labelled phones by their markers, in one run of digits or in groups; the UK post code by its pattern.
+        Assert.Equal("01179460123", Sig.Phone)
         Assert.Equal("07700 900123", Sig.MobilePhone)
         Assert.Equal("SW1A 1AA", Sig.PostCode)
         Assert.Equal("United Kingdom", Sig.Country)
         Assert.Equal("www.examplewidgets.com", Sig.WebAddress)
         ' A VAT line gives the VAT number, not the company number.
         Assert.Equal("GB123456789", Sig.VatNumber)
-        Assert.Equal("0123 4567", Sig.CompanyNumber)
+        Assert.Equal("01234567", Sig.CompanyNumber)
         Assert.Equal("Jane Smith|Sales Director|Example Widgets Ltd", $"{Sig.Name}|{Sig.Title}|{Sig.Company}")
     End Sub
 

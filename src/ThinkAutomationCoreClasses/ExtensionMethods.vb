@@ -1216,11 +1216,17 @@ Public Module ExtensionMethods
 
     ''' <summary>
     ''' A file name made safe: invalid characters become Replacement, spaces too when RemoveSpaces,
-    ''' and the result is trimmed of dots and spaces at the ends.
+    ''' and the result is trimmed of dots and spaces at the ends. A full path (from a drive or root)
+    ''' keeps its folder and only its file name is cleaned, unless NameOnly cleans it all as a name.
     ''' </summary>
     <Extension>
-    Public Function PrepareFileName(Text As String, Optional Replacement As String = "_", Optional RemoveSpaces As Boolean = False, Optional KeepPathSeparators As Boolean = False) As String
-        Return RemoveInvalidFileNameChars(Text, Replacement, RemoveSpaces, KeepPathSeparators).Trim(" "c, "."c)
+    Public Function PrepareFileName(Text As String, Optional Replacement As String = "_", Optional RemoveSpaces As Boolean = False, Optional NameOnly As Boolean = False) As String
+        Dim strFolder As String = ""
+        If Not NameOnly AndAlso Text IsNot Nothing AndAlso Regex.IsMatch(Text, "^([A-Za-z]:)?[\\/]") Then
+            strFolder = Text.Substring(0, Text.LastIndexOfAny({"\"c, "/"c}) + 1)
+            Text = Text.Substring(strFolder.Length)
+        End If
+        Return strFolder & RemoveInvalidFileNameChars(Text, Replacement, RemoveSpaces).Trim(" "c, "."c)
     End Function
 #End Region
 
@@ -1327,11 +1333,20 @@ Public Module ExtensionMethods
 
 #Region "Split"
     ''' <summary>
-    ''' Splits on Separator. TrimItems (the default) trims each item and drops those left empty;
-    ''' False keeps the items as they are. Empty text gives an empty list.
+    ''' Splits on Separator and trims each item; blank items keep their place, so a page range
+    ''' "3-" gives "3" and "". Empty text gives an empty list.
     ''' </summary>
     <Extension>
-    Public Function SplitToList(Text As String, Separator As String, Optional TrimItems As Boolean = True) As List(Of String)
+    Public Function SplitToList(Text As String, Separator As String) As List(Of String)
+        Return SplitToListTrimmed(Text, Separator, False)
+    End Function
+
+    ''' <summary>
+    ''' Splits on Separator. TrimItems trims each item and drops those left empty; False keeps the
+    ''' items as they are. Empty text gives an empty list.
+    ''' </summary>
+    <Extension>
+    Public Function SplitToList(Text As String, Separator As String, TrimItems As Boolean) As List(Of String)
         If String.IsNullOrEmpty(Text) Then Return New List(Of String)
         If String.IsNullOrEmpty(Separator) Then Return New List(Of String) From {Text}
         Dim items As List(Of String) = Text.Split({Separator}, StringSplitOptions.None).ToList
@@ -1545,7 +1560,7 @@ Public Module ExtensionMethods
 
     Private Const EmailPattern As String = "[A-Za-z0-9!#$%&'*+/=?^_`{|}~-]+(?:\.[A-Za-z0-9!#$%&'*+/=?^_`{|}~-]+)*@(?:[A-Za-z0-9](?:[A-Za-z0-9-]*[A-Za-z0-9])?\.)+[A-Za-z]{2,}"
     Private Const URLPattern As String = "\b(?:(?:https?|ftp)://|www\.)[^\s<>""'()]+[^\s<>""'().,;:!?]"
-    Private Const PhonePattern As String = "(?<![\w+])(?:\+\d{1,3}[\s.-]?)?(?:\(\d{1,5}\)[\s.-]?)?\d{2,6}(?:[\s.-]\d{2,6}){1,4}(?!\w)"
+    Private Const PhonePattern As String = "(?<![\w+])(?:\+\d{1,3}[\s.-]?)?(?:\(\d{1,5}\)[\s.-]?)?(?:\d{2,6}(?:[\s.-]\d{2,6}){1,4}|\d{7,})(?!\w)"
 
     Private Function MatchesToList(Text As String, Pattern As String, Unique As Boolean) As List(Of String)
         Dim items As New List(Of String)
