@@ -14,13 +14,7 @@ Public Class MessageWorkPagesTests
 
     <Fact>
     Public Sub ScriptsReadAndWriteMessageValues()
-        Dim Automation = MessageWorkFieldsTests.NewAutomation()
-        CType(Automation.ActionList.Create("Set").ActionObject, clsActionSet).Name = "Status"
-        Dim Field = CType(Automation.ActionList.Create("ExtractField").ActionObject, clsActionExtractField)
-        Field.Name = "Ref"
-        Field.LookFor = "Ref:"
-        Dim Msg = MessageWorkFieldsTests.NewMessage(Automation, "Ref: A-1")
-        Msg.FieldExtractor.ExtractField(Field)
+        Dim Msg = MessageWithStatusAndRef()
         Dim Script As New currentMessage(Msg)
         Assert.Equal("A-1", Script.GetValue("%Ref%"))
         Assert.Equal("Order 77", Script.GetValue("Msg_Subject"))
@@ -110,13 +104,7 @@ Public Class MessageWorkPagesTests
 
     <Fact>
     Public Sub DebugStatusSendsOnlyValuesChangedSinceTheLastCall()
-        Dim Automation = MessageWorkFieldsTests.NewAutomation()
-        CType(Automation.ActionList.Create("Set").ActionObject, clsActionSet).Name = "Status"
-        Dim Field = CType(Automation.ActionList.Create("ExtractField").ActionObject, clsActionExtractField)
-        Field.Name = "Ref"
-        Field.LookFor = "Ref:"
-        Dim Msg = MessageWorkFieldsTests.NewMessage(Automation, "Ref: A-1")
-        Msg.FieldExtractor.ExtractField(Field)
+        Dim Msg = MessageWithStatusAndRef()
         Msg.Variables.Value("Status") = New String("x"c, 6000)
         Msg.Lists = New clsMessageListsHolder
         Msg.Lists.Create("Names", Nothing, "Ann", 0, False)
@@ -135,6 +123,18 @@ Public Class MessageWorkPagesTests
         Assert.Equal("done", Status.Variables(0).Value)
         Assert.Contains("""BreakLine"":3", Status.ToString)
     End Sub
+
+    ' A message whose automation sets the variable Status and extracts the field Ref as "A-1".
+    Private Shared Function MessageWithStatusAndRef() As clsMessage
+        Dim Automation = MessageWorkFieldsTests.NewAutomation()
+        CType(Automation.ActionList.Create("Set").ActionObject, clsActionSet).Name = "Status"
+        Dim Field = CType(Automation.ActionList.Create("ExtractField").ActionObject, clsActionExtractField)
+        Field.Name = "Ref"
+        Field.LookFor = "Ref:"
+        Dim Msg = MessageWorkFieldsTests.NewMessage(Automation, "Ref: A-1")
+        Msg.FieldExtractor.ExtractField(Field)
+        Return Msg
+    End Function
 
     Private Shared Function NewValidationMessage(Automation As clsAutomation) As clsMessage
         Dim Step1 = Automation.ActionList.Create("Validation")
