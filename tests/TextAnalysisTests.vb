@@ -79,6 +79,16 @@ Public Class TextAnalysisTests
         Assert.Equal("See the figures below.", Msg.BodyPlainTextLastReply)
         Msg = NewMessage("Agreed." & vbLf & "> Shall we go ahead?" & vbLf & ">" & vbLf)
         Assert.Equal("Agreed.", Msg.BodyPlainTextLastReply)
+
+        ' A forward keeps the whole text; new text after the quotation is the reply; "On ... wrote:" may wrap.
+        Dim Forward As String = String.Join(vbLf, {"Please process the attached invoice.", "---------- Forwarded message ---------",
+            "From: Ann Lee <ann@acme.test>", "Date: Mon, 3 Mar 2025", "Subject: Invoice", "To: ap@acme.test", "", "Invoice 5521."})
+        Assert.Equal(Forward, NewMessage(Forward).BodyPlainTextLastReply)
+        Dim Quote As String = "On 04/19/2011 07:10 AM, Ann Lee wrote:" & vbLf & ">" & vbLf & "> Test" & vbLf
+        Assert.Equal("Test reply", NewMessage(Quote & "Test reply").BodyPlainTextLastReply)
+        Assert.Equal("Test reply" & vbLf & "Regards, Ann", NewMessage("Test reply" & vbLf & Quote & "Regards, Ann").BodyPlainTextLastReply)
+        Assert.Equal("Test reply", NewMessage(String.Join(vbLf, {"Test reply", "On Nov 30, 2011, at 12:47 PM, Somebody <",
+            "x@somebody.domain.com>", "wrote:", "> Test"})).BodyPlainTextLastReply)
     End Sub
 
     <Fact>

@@ -1,7 +1,10 @@
 ' Stand-in for Talon's Quotations (the e-mail quotation parser is not served here): ExtractFromPlain keeps the
-' last reply of a plain-text message and drops what it quotes, by the rules of Talon's line marking: a
-' splitter line ("On ... wrote:", "-----Original Message-----", a From:/Sent: header block, "Begin forwarded
-' message:") cuts the message there, and a closing block of ">" lines with no new text after it is dropped.
+' last reply of a plain-text message and drops what it quotes, by the rules of Talon's line marking. Each line
+' is marked empty (e), quoted with ">" (m), forward (f), splitter (s: "On ... wrote:", also wrapped over up to
+' three lines, "-----Original Message-----", a From:/Sent: header block) or text (t). A message whose first
+' splitter is a forward is kept whole; a splitter followed by unmarked text cuts the message there; otherwise
+' the quotation (from the splitter to its last ">" line, or a closing block of ">" lines) is dropped and any new
+' text after it kept.
 Imports System.Text.RegularExpressions
 
 Namespace Talon
@@ -9,8 +12,9 @@ Namespace Talon
     Public NotInheritable Class Quotations
 
         Private Shared ReadOnly SplitterLine As New Regex(
-            "^\s*(-{2,}\s*(Original Message|Forwarded message|Reply message)\s*-{2,}|Begin forwarded message:|On\b.{0,300}\bwrote:)\s*$",
+            "^\s*(-{2,}\s*(Original Message|Reply message)\s*-{2,}|On\b.{0,300}\bwrote:)\s*$",
             RegexOptions.IgnoreCase)
+        Private Shared ReadOnly ForwardLine As New Regex("^\s*(-{2,}\s*Forwarded message\s*-{2,}|Begin forwarded message:)\s*$", RegexOptions.IgnoreCase)
         Private Shared ReadOnly FromHeader As New Regex("^\s*\*?(From|Von|De|Van)\*?:\s*\S", RegexOptions.IgnoreCase)
         Private Shared ReadOnly OtherHeader As New Regex("^\s*\*?(Sent|Date|To|Subject|Cc)\*?:", RegexOptions.IgnoreCase)
         Private Shared ReadOnly Underline As New Regex("^\s*_{20,}\s*$")
@@ -23,49 +27,64 @@ Namespace Talon
             Dim NewLine As String = If(msgBody.Contains(vbCrLf), vbCrLf, vbLf)
             Dim Lines As New List(Of String)(msgBody.Replace(vbCrLf, vbLf).Split(ChrW(10)))
 
-            Dim Cut As Integer = -1
-            For i As Integer = 0 To Lines.Count - 1
-                If IsSplitter(Lines, i) Then
-                    Cut = i
-                    ' An underline just above (Outlook) belongs to the splitter.
-                    If i > 0 AndAlso (Underline.IsMatch(Lines(i - 1))) Then Cut = i - 1
-                    Exit For
+            Dim Markers As New System.Text.StringBuilder
+            Dim i As Integer = 0
+            Do While i < Lines.Count
+                Dim Line As String = Lines(i).Trim
+                Dim Span As Integer = 0
+                If Line.Length = 0 Then
+                    Markers.Append("e"c)
+                ElseIf Line.StartsWith(">") Then
+                    Markers.Append("m"c)
+                ElseIf ForwardLine.IsMatch(Line) Then
+                    Markers.Append("f"c)
+                Else
+                    Span = SplitterSpan(Lines, i)
+                    If Span = 0 Then Markers.Append("t"c)
                 End If
-            Next
+                If Span > 0 Then
+                    ' An underline just above (Outlook) belongs to the splitter.
+                    If i > 0 AndAlso Underline.IsMatch(Lines(i - 1)) Then Markers(i - 1) = "s"c
+                    Markers.Append("s"c, Span)
+                    i += Span
+                Else
+                    i += 1
+                End If
+            Loop
 
-            If Cut = -1 Then
-                ' A quote block counts only when it closes the message.
-                Dim Last As Integer = Lines.Count - 1
-                Do While Last >= 0 AndAlso Lines(Last).Trim.Length = 0
-                    Last -= 1
-                Loop
-                If Last >= 0 AndAlso Lines(Last).TrimStart.StartsWith(">") Then
-                    Cut = Last
-                    Do While Cut > 0 AndAlso (Lines(Cut - 1).TrimStart.StartsWith(">") OrElse Lines(Cut - 1).Trim.Length = 0)
-                        Cut -= 1
-                    Loop
+            Dim Marks As String = Markers.ToString
+            If Not Regex.IsMatch(Marks, "^[te]*f") Then
+                Dim Quote As Match = Regex.Match(Marks, "s[se]*[tf]")
+                If Quote.Success Then
+                    Lines.RemoveRange(Quote.Index, Lines.Count - Quote.Index)
+                Else
+                    Quote = Regex.Match(Marks, "s(.*m)?|m[me]*$")
+                    If Quote.Success Then Lines.RemoveRange(Quote.Index, Quote.Length)
                 End If
             End If
-
-            If Cut >= 0 Then Lines.RemoveRange(Cut, Lines.Count - Cut)
             Return String.Join(NewLine, Lines).TrimEnd()
         End Function
 
         ''' <summary>
-        ''' A splitter line, or the start of one: "On ..." followed by a line ending in "wrote:", or a From:
-        ''' line with Sent:/Date:/To:/Subject: among the next four lines.
+        ''' The number of lines a splitter starting here takes: one for a splitter line or a From: line with
+        ''' Sent:/Date:/To:/Subject: among the next four lines, up to three for a wrapped "On ... wrote:"; 0 for none.
         ''' </summary>
-        Private Shared Function IsSplitter(Lines As List(Of String), i As Integer) As Boolean
+        Private Shared Function SplitterSpan(Lines As List(Of String), i As Integer) As Integer
             Dim Line As String = Lines(i)
-            If SplitterLine.IsMatch(Line) Then Return True
-            If i + 1 < Lines.Count AndAlso Line.TrimStart.StartsWith("On ", StringComparison.OrdinalIgnoreCase) AndAlso
-                SplitterLine.IsMatch(Line.TrimEnd & " " & Lines(i + 1).Trim) Then Return True
-            If FromHeader.IsMatch(Line) Then
-                For j As Integer = i + 1 To Math.Min(i + 4, Lines.Count - 1)
-                    If OtherHeader.IsMatch(Lines(j)) Then Return True
+            If SplitterLine.IsMatch(Line) Then Return 1
+            If Line.TrimStart.StartsWith("On ", StringComparison.OrdinalIgnoreCase) Then
+                Dim Joined As String = Line.TrimEnd
+                For n As Integer = 1 To Math.Min(2, Lines.Count - 1 - i)
+                    Joined &= " " & Lines(i + n).Trim
+                    If SplitterLine.IsMatch(Joined) Then Return n + 1
                 Next
             End If
-            Return False
+            If FromHeader.IsMatch(Line) Then
+                For j As Integer = i + 1 To Math.Min(i + 4, Lines.Count - 1)
+                    If OtherHeader.IsMatch(Lines(j)) Then Return 1
+                Next
+            End If
+            Return 0
         End Function
 
     End Class
