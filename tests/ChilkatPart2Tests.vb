@@ -66,6 +66,11 @@ Public Class ChilkatPart2Tests
         Assert.Equal(New Byte() {1, 2, 3, 4}, File.ReadAllBytes(Logo.Location))
         ' Not a delivery report.
         Assert.Equal("", Message.BounceType)
+
+        ' A static source's MIME has CRLF line ends, so %Msg_Text% is the text after the headers.
+        Message.Mime = New clsMessageSourceTypeStatic With {.AutoRunFrom = "ops@acme.test", .AutoRunTo = "bot@acme.test",
+            .AutoRunSubject = "Stock", .AutoRunBody = "Run the stock report" & vbCrLf & "for store 12"}.Mime
+        Assert.Equal("Run the stock report" & vbCrLf & "for store 12", Message.MessageText.TrimEnd)
     End Sub
 
     <Fact>

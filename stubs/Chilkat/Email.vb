@@ -20,6 +20,8 @@ Namespace Chilkat
         Private changed As Boolean = True
         Private charsetOverride As String = ""
         Private signingCert As Cert
+        ' MIME is written with CRLF line ends on every machine.
+        Friend Shared ReadOnly MimeFormat As New FormatOptions With {.NewLineFormat = NewLineFormat.Dos}
 
         Public Property OverwriteExisting As Boolean = True
         Public Property SendSigned As Boolean
@@ -157,7 +159,7 @@ Namespace Chilkat
             Dim m = ToMimeMessage()
             m.Prepare(EncodingConstraint.SevenBit)
             Using ms As New MemoryStream()
-                m.WriteTo(ms)
+                m.WriteTo(MimeFormat, ms)
                 Return ms.ToArray()
             End Using
         End Function

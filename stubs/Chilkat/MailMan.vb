@@ -94,7 +94,7 @@ Namespace Chilkat
                 Dim message = Render(email)
                 message.Prepare(EncodingConstraint.SevenBit)
                 Using ms As New MemoryStream()
-                    message.WriteTo(ms)
+                    message.WriteTo(Email.MimeFormat, ms)
                     Return Encoding.UTF8.GetString(ms.ToArray())
                 End Using
             Catch ex As Exception

@@ -88,7 +88,7 @@ Namespace Chilkat
             End If
             message.Prepare(EncodingConstraint.SevenBit)
             Using ms As New MemoryStream()
-                message.WriteTo(ms)
+                message.WriteTo(Email.MimeFormat, ms)
                 Return Encoding.UTF8.GetString(ms.ToArray())
             End Using
         End Function
