@@ -249,6 +249,12 @@ Public Class DocumentTests
         Assert.Equal("Order 77", Result.OutputSubject)
         Assert.Contains("Please ship order 77.", Result.OutputText)
         Assert.Contains("Attached delivery notes", Result.OutputText)
+        ' A UTF-8 quoted-printable body reads back whole from the .msg.
+        Outlook.SaveMessageFromMime(Mime().Replace("charset=us-ascii", "charset=utf-8" & vbCrLf & "Content-Transfer-Encoding: quoted-printable").Replace(
+            "Please ship order 77.", "Gr=C3=BC=C3=9Fe aus Z=C3=BCrich =E2=80=93 Rechnung 5521 =C3=BCber 1.250,00 =E2=82=AC."), MsgFile)
+        Dim Greeting As String = "Grüße aus Zürich – Rechnung 5521 über 1.250,00 €."
+        Assert.Contains(Greeting, New clsMessage(Nothing, New clsAutomation) With {.Mime = Outlook.GetMime(MsgFile)}.BodyPlainText)
+        Assert.Contains(Greeting.Replace("–", "-"), ToText("order.msg", File.ReadAllBytes(MsgFile)).OutputText)
         Dim EmlFile = Path.Combine(Folder, "order.eml")
         File.WriteAllText(EmlFile, Mime())
         Assert.Contains("Subject: Order 77", Outlook.GetMime(EmlFile))

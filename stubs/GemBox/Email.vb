@@ -75,6 +75,8 @@ Namespace GemBox.Email
         End Sub
 
         Public Sub Save(stream As Stream, format As MailMessageFormat)
+            ' 7-bit MIME: a body rebuilt from a .msg is encoded, so callers can read the MIME as ASCII.
+            Mime.Prepare(EncodingConstraint.SevenBit)
             If format = MailMessageFormat.Eml Then
                 Mime.WriteTo(stream)
                 Return
