@@ -168,6 +168,50 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub PdfFormDataListsEachNamedFieldWithItsValue()
+        ' A form with a text field, a check box, a radio group, a combo box and a parent field with two children.
+        Dim Objects As String() = {
+            "<< /Type /Catalog /Pages 2 0 R /AcroForm << /Fields [4 0 R 5 0 R 6 0 R 7 0 R 10 0 R] >> >>",
+            "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
+            "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 612 792] /Annots [4 0 R 5 0 R 8 0 R 9 0 R 10 0 R 11 0 R 12 0 R] >>",
+            "<< /Type /Annot /Subtype /Widget /Rect [10 700 200 720] /P 3 0 R /FT /Tx /T (CustomerName) /V (Ann Lee) >>",
+            "<< /Type /Annot /Subtype /Widget /Rect [10 670 30 690] /P 3 0 R /FT /Btn /T (Agree) /V /Yes /AS /Yes >>",
+            "<< /FT /Btn /Ff 49152 /T (Shipping) /V /Express /Kids [8 0 R 9 0 R] >>",
+            "<< /T (Address) /Kids [11 0 R 12 0 R] >>",
+            "<< /Type /Annot /Subtype /Widget /Rect [10 640 30 660] /P 3 0 R /Parent 6 0 R /AS /Off /AP << /N << /Standard 13 0 R /Off 13 0 R >> >> >>",
+            "<< /Type /Annot /Subtype /Widget /Rect [40 640 60 660] /P 3 0 R /Parent 6 0 R /AS /Express /AP << /N << /Express 13 0 R /Off 13 0 R >> >> >>",
+            "<< /Type /Annot /Subtype /Widget /Rect [10 610 200 630] /P 3 0 R /FT /Ch /Ff 131072 /T (Country) /Opt [(UK) (US)] /V (UK) >>",
+            "<< /Type /Annot /Subtype /Widget /Rect [10 580 200 600] /P 3 0 R /Parent 7 0 R /FT /Tx /T (Street) /V (1 Main St) >>",
+            "<< /Type /Annot /Subtype /Widget /Rect [10 550 200 570] /P 3 0 R /Parent 7 0 R /FT /Tx /T (City) /V (Leeds) >>",
+            "<< /Length 0 >>" & vbLf & "stream" & vbLf & vbLf & "endstream"}
+        Dim Pdf As New StringBuilder("%PDF-1.4" & vbLf)
+        Dim Offsets As New List(Of Integer)
+        For i = 0 To Objects.Length - 1
+            Offsets.Add(Pdf.Length)
+            Pdf.Append($"{i + 1} 0 obj" & vbLf & Objects(i) & vbLf & "endobj" & vbLf)
+        Next
+        Dim XrefAt = Pdf.Length
+        Pdf.Append($"xref" & vbLf & $"0 {Objects.Length + 1}" & vbLf & "0000000000 65535 f " & vbLf)
+        For Each Offset In Offsets
+            Pdf.Append(Offset.ToString("D10") & " 00000 n " & vbLf)
+        Next
+        Pdf.Append($"trailer << /Size {Objects.Length + 1} /Root 1 0 R >>" & vbLf & "startxref" & vbLf & XrefAt & vbLf & "%%EOF")
+        Dim Bytes = Encoding.ASCII.GetBytes(Pdf.ToString)
+
+        Dim AsText = ToText("form.pdf", Bytes, Sub(O) O.PDFFormData = True)
+        Assert.True(AsText.Success, AsText.ErrorMessage)
+        Dim Lines = AsText.OutputText.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal({"Agree: True", "City: Leeds", "Country: UK", "CustomerName: Ann Lee", "Shipping: Express", "Street: 1 Main St"},
+                     Lines.OrderBy(Function(L) L).ToArray)
+        Dim AsJson = Newtonsoft.Json.Linq.JObject.Parse(ToText("form.pdf", Bytes, Sub(O)
+                                                                                     O.PDFFormData = True
+                                                                                     O.PDFFormAsJson = True
+                                                                                 End Sub).OutputText)
+        Assert.True(CBool(AsJson("Agree")))
+        Assert.Equal("Express", CStr(AsJson("Shipping")))
+    End Sub
+
+    <Fact>
     Public Sub PasswordProtectedPdfNeedsItsPassword()
         Dim PdfFile = MakePdf("<p>Secret figures</p>", "pw1")
         Dim Bytes = File.ReadAllBytes(PdfFile)

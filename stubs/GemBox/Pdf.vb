@@ -468,7 +468,9 @@ Namespace GemBox.Pdf.Forms
             Dim Form As UglyToad.PdfPig.AcroForms.AcroForm = Nothing
             If Not Source.TryGetForm(Form) Then Return
             For Each Field In UglyToad.PdfPig.AcroForms.AcroFormExtensions.GetFields(Form)
-                If TypeOf Field Is UglyToad.PdfPig.AcroForms.Fields.AcroNonTerminalField Then Continue For
+                ' A radio group holds the value of its (nameless) buttons; other parents only name their children.
+                If TypeOf Field Is UglyToad.PdfPig.AcroForms.Fields.AcroNonTerminalField AndAlso Not TypeOf Field Is UglyToad.PdfPig.AcroForms.Fields.AcroRadioButtonsField Then Continue For
+                If String.IsNullOrEmpty(Field.Information?.PartialName) Then Continue For
                 Dim Item As New PdfField With {.Name = Field.Information?.PartialName}
                 Select Case Field.FieldType
                     Case UglyToad.PdfPig.AcroForms.Fields.AcroFieldType.Checkbox, UglyToad.PdfPig.AcroForms.Fields.AcroFieldType.Checkboxes
@@ -489,16 +491,19 @@ Namespace GemBox.Pdf.Forms
                 If TypeOf Field Is UglyToad.PdfPig.AcroForms.Fields.AcroCheckboxField Then
                     Item.Value = DirectCast(Field, UglyToad.PdfPig.AcroForms.Fields.AcroCheckboxField).IsChecked
                 Else
-                    Item.Value = UglyToad.PdfPig.AcroForms.AcroFormExtensions.GetFieldValue(Field)
+                    Item.Value = TokenText(Field, "V")
                 End If
-                Dim DefaultToken As UglyToad.PdfPig.Tokens.IToken = Nothing
-                If Field.Dictionary.TryGet(UglyToad.PdfPig.Tokens.NameToken.Create("DV"), DefaultToken) Then
-                    If TypeOf DefaultToken Is UglyToad.PdfPig.Tokens.StringToken Then Item.DefaultValue = DirectCast(DefaultToken, UglyToad.PdfPig.Tokens.StringToken).Data
-                    If TypeOf DefaultToken Is UglyToad.PdfPig.Tokens.NameToken Then Item.DefaultValue = DirectCast(DefaultToken, UglyToad.PdfPig.Tokens.NameToken).Data
-                End If
+                Item.DefaultValue = TokenText(Field, "DV")
                 Fields.Add(Item)
             Next
         End Sub
+
+        ''' <summary>The text of the field's entry (a string, or a name such as a radio group's choice); Nothing when it has none.</summary>
+        Private Shared Function TokenText(Field As UglyToad.PdfPig.AcroForms.Fields.AcroFieldBase, Key As String) As String
+            Dim Token As UglyToad.PdfPig.Tokens.IToken = Nothing
+            If Not Field.Dictionary.TryGet(UglyToad.PdfPig.Tokens.NameToken.Create(Key), Token) Then Return Nothing
+            Return TryCast(Token, UglyToad.PdfPig.Tokens.IDataToken(Of String))?.Data
+        End Function
     End Class
 
 End Namespace
