@@ -191,9 +191,9 @@ Public Class ChilkatPart1Tests
         Assert.Equal("", Holder.GetAll("Colours", 9))
         Assert.Equal("", Holder.GetAll("nope", 1))
 
-        ' Number lists give JSON numbers, and text that is no number is left out.
-        Holder.Create("Nums", Nothing, "3" & vbCrLf & "1.50" & vbCrLf & "x", 1, False)
-        Assert.Equal("[3,1.50]", Holder.GetAll("Nums", 1).Replace(vbCrLf, "").Replace(" ", ""))
+        ' Number lists give JSON numbers, group separators dropped, and text that is no number is left out.
+        Holder.Create("Nums", Nothing, "2,000" & vbCrLf & "1,250.00" & vbCrLf & "1.50" & vbCrLf & "x", 1, False)
+        Assert.Equal("[2000,1250.00,1.50]", Holder.GetAll("Nums", 1).Replace(vbCrLf, "").Replace(" ", ""))
     End Sub
 
     <Fact>

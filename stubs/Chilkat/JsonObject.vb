@@ -272,14 +272,14 @@ Namespace Chilkat
             Return 0
         End Function
 
-        ''' <summary>A JSON number from its text, kept as written (1.50 stays 1.50); Nothing when the text is no number.</summary>
+        ''' <summary>A JSON number from its text, kept as written (1.50 stays 1.50, group separators dropped: 1,234.50 is 1234.50); Nothing when the text is no number.</summary>
         Friend Function Number(Text As String) As JValue
             If String.IsNullOrWhiteSpace(Text) Then Return Nothing
             Text = Text.Trim
             Dim l As Long
-            If Long.TryParse(Text, NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, l) Then Return New JValue(l)
+            If Long.TryParse(Text, NumberStyles.AllowLeadingSign Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, l) Then Return New JValue(l)
             Dim d As Decimal
-            If Decimal.TryParse(Text, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return New JValue(d)
+            If Decimal.TryParse(Text, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, d) Then Return New JValue(d)
             Dim dbl As Double
             If Double.TryParse(Text, NumberStyles.Float, CultureInfo.InvariantCulture, dbl) AndAlso
                 Not Double.IsInfinity(dbl) Then Return New JValue(dbl)
