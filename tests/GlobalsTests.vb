@@ -80,6 +80,17 @@ Public Class GlobalsTests
         Dim reread As clsSettings = New clsSettingsLoader(local).Load
         Assert.Equal(3, reread.MaxProcessorTasks)
         Assert.Equal(settings._id, reread._id)
+
+        ' A plain default password is hashed once with a new salt, and both are kept on later loads.
+        reread.DefaultPassword = "Secret123"
+        reread.DefaultUserSalt = ""
+        Assert.True(loader.Save(reread))
+        Dim hashed As clsSettings = New clsSettingsLoader(local).Load
+        Assert.NotEqual("", hashed.DefaultUserSalt)
+        Assert.Equal(New clsHashPassword().HashPassword("Secret123", hashed.DefaultUserSalt), hashed.DefaultPassword)
+        Dim again As clsSettings = New clsSettingsLoader(local).Load
+        Assert.Equal(hashed.DefaultPassword, again.DefaultPassword)
+        Assert.Equal(hashed.DefaultUserSalt, again.DefaultUserSalt)
     End Sub
 
     <Fact>
