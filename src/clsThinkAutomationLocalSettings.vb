@@ -370,7 +370,7 @@ Public Class clsThinkAutomationLocalSettings
                     Try
                         Dim ri As New Globalization.RegionInfo(ci.Name)
                         If lst.Any(Function(x) x.iso3166alpha = ri.TwoLetterISORegionName) Then Continue For
-                        lst.Add(New clsCountry With {.Name = ri.EnglishName, .iso3166alpha = ri.TwoLetterISORegionName,
+                        lst.Add(New clsCountry With {.Name = ri.EnglishName.ToLower, .iso3166alpha = ri.TwoLetterISORegionName,
                                 .iso3166alpha3 = ri.ThreeLetterISORegionName, .currencycode = ri.ISOCurrencySymbol,
                                 .currencyname = ri.CurrencyEnglishName})
                     Catch

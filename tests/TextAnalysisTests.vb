@@ -126,6 +126,14 @@ Public Class TextAnalysisTests
         Assert.Equal("NW1 8AB|United Kingdom", $"{Sig.PostCode}|{Sig.Country}")
         ' The normalized form moves the post code and country to their own lines.
         Assert.Equal(String.Join(Environment.NewLine, {"Example Widgets Ltd", "10 High Street", "Camden, London", "NW1 8AB", "United Kingdom", ""}), Sig.AddressNormalized)
+
+        ' A last line naming the country keeps the parts its branch finds.
+        Sig = New clsSignatureParsing(NewMessage(String.Join(vbCrLf, {"Lakeside Foods Inc.", "2200 Harbor Drive, Suite 300",
+            "Chicago, IL 60616", "United States"})), New clsMessageSignatureParserText).ExtractAddressOnly
+        Assert.Equal("60616|Illinois|IL", $"{Sig.PostCode}|{Sig.State}|{Sig.StateCode}")
+        Sig = New clsSignatureParsing(NewMessage(String.Join(vbCrLf, {"Lakeside Foods Inc.", "100 King Street West",
+            "Toronto, ON M5X 1A9", "Canada"})), New clsMessageSignatureParserText).ExtractAddressOnly
+        Assert.Equal("M5X 1A9", Sig.PostCode)
     End Sub
 
 End Class
