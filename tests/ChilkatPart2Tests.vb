@@ -193,6 +193,11 @@ Public Class ChilkatPart2Tests
         Assert.Equal("Total 10", Encoding.ASCII.GetString(Convert.FromBase64String(CStr(Json("attachments")(0)("content")))))
         ' High importance goes out as X-Priority 1.
         Assert.Equal("1", CStr(Json("headers")("X-Priority")))
+        ' A sender with no display name has no name.
+        Message.SentFrom = "orders@acme.test"
+        Json = Newtonsoft.Json.Linq.JObject.Parse(Message.SendGridJson)
+        Assert.Equal("orders@acme.test", CStr(Json("from")("email")))
+        Assert.Null(Json("from")("name"))
     End Sub
 
     <Fact>

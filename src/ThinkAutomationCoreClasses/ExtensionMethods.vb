@@ -1678,15 +1678,15 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' The display name of "Name &lt;address&gt;" text without quotes; the text itself when it has no
-    ''' address part.
+    ''' The display name of "Name &lt;address&gt;" text without quotes; "" for an address with no display
+    ''' name; the text itself when it is no address (a chat bot's name).
     ''' </summary>
     <Extension>
     Public Function JustFriendlyNameFromEmailAddress(Text As String) As String
         If String.IsNullOrEmpty(Text) Then Return ""
         Dim i As Integer = Text.IndexOf("<")
         If i > 0 Then Return StripQuotes(Text.Substring(0, i).Trim)
-        If i = 0 Then Return JustEmailAddress(Text)
+        If i = 0 OrElse IsValidEmail(Text) Then Return ""
         Return Text.Trim
     End Function
 
