@@ -115,6 +115,14 @@ Public Class TextAnalysisTests
         Assert.Equal("GB123456789", Sig.VatNumber)
         Assert.Equal("01234567", Sig.CompanyNumber)
         Assert.Equal("Jane Smith|Sales Director|Example Widgets Ltd", $"{Sig.Name}|{Sig.Title}|{Sig.Company}")
+
+        ' A display name with a spaced dash holds the name, then the title.
+        Msg = NewMessage(String.Join(vbCrLf, {"Hi,", "", "The drawings are attached.", "", "Regards", "", "Peter Clarke",
+            "Northgate Engineering Ltd", "Tel: 0117 946 0123"}))
+        Msg.From = New clsMessageRecipients("""Peter Clarke - Operations Manager"" <peter.clarke@northgate-eng.co.uk>")
+        Msg.ToAddress = New clsMessageRecipients("support@customer.org")
+        Sig = New clsSignatureParsing(Msg, New clsMessageSignatureParserText).Extract
+        Assert.Equal("Peter Clarke|Operations Manager", $"{Sig.Name}|{Sig.Title}")
     End Sub
 
     <Fact>

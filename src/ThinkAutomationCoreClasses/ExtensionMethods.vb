@@ -860,11 +860,11 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' Replaces the separators commonly used between words or parts (|, ;, /, \, •, ·, tab, line break) with
-    ''' the given separator (default a space).
+    ''' Replaces the separators commonly used between words or parts (|, ;, /, \, •, ·, tab, line break, a
+    ''' spaced dash) with the given separator (default "|", so the parts can be split or cut there).
     ''' </summary>
     <Extension>
-    Public Function ReplaceCommonSeparators(Text As String, Optional Separator As String = " ") As String
+    Public Function ReplaceCommonSeparators(Text As String, Optional Separator As String = "|") As String
         If String.IsNullOrEmpty(Text) Then Return ""
         Return Regex.Replace(Text, "\r\n|[|;/\\•·\t\r\n]|\s[-–—]\s", Separator)
     End Function
