@@ -90,9 +90,12 @@ Public Class ChilkatPart1Tests
         ' The short row is padded to the widest one.
         Assert.Contains("| ink  | 10  |            |", Md)
 
-        Dim Html As String = Conv.HtmlTableFromCSV("name,qty" & vbCrLf & "pen,2")
+        ' E-mail addresses and web addresses become links.
+        Dim Html As String = Conv.HtmlTableFromCSV("Name,Email,Site" & vbCrLf & "Ann Smith,ann@acme.test,https://acme.test/a_b")
         Assert.Contains("<table>", Html)
-        Assert.Contains("<td>pen</td>", Html)
+        Assert.Contains("<td>Ann Smith</td>", Html)
+        Assert.Contains("<td><a href=""mailto:ann@acme.test"">ann@acme.test</a></td>", Html)
+        Assert.Contains("<td><a href=""https://acme.test/a_b"">https://acme.test/a_b</a></td>", Html)
 
         Dim Settings As New clsActionCSVToHtml With {.CSV = "name,qty" & vbCrLf & "pen,2", .UseBootStrap = True, .BootStrapColor = "Dark", .Title = "Stock"}
         Dim Page As String = Conv.HtmlTableFromCSVFormatted(Settings)

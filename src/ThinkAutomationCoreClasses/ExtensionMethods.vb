@@ -515,13 +515,14 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' True for an absolute http, https or ftp URL, or a host starting "www.".
+    ''' True for an absolute http, https or ftp URL, a host starting "www.", or a mailto: with a valid address.
     ''' </summary>
     <Extension>
     Public Function IsUrl(Text As String) As Boolean
         If String.IsNullOrWhiteSpace(Text) Then Return False
         Dim strText As String = Text.Trim
         If strText.Contains(" ") Then Return False
+        If strText.StartsWith("mailto:", StringComparison.OrdinalIgnoreCase) Then Return IsValidEmail(strText.Substring(7))
         If strText.StartsWith("www.", StringComparison.OrdinalIgnoreCase) Then strText = "http://" & strText
         Dim objUri As Uri = Nothing
         If Not Uri.TryCreate(strText, UriKind.Absolute, objUri) Then Return False
