@@ -101,6 +101,7 @@ Public Class GlobalsTests
         Assert.True(settings.InWhiteList("192.168.1.5"))
         Assert.True(settings.InWhiteList("127.0.0.1"))
         Assert.False(settings.InWhiteList("192.168.1.6"))
+        Assert.False(settings.InWhiteList("110.0.0.1"))
 
         ' Loopback and a bare "*" are never blacklisted.
         settings.BlackListIPAddresses = "127.0.0.1;*;8.8.*"

@@ -207,6 +207,9 @@ Public Class MessageWorkFieldsTests
         Assert.True(Check("2024-03-01 10:30", IsOperatorType.HourGreaterThan, "9"), "'2024-03-01 10:30', IsOperatorType.HourGreaterThan, '9'")
         Assert.True(Check("%Msg_Body%", IsOperatorType.Contains, "invoice"), "'%Msg_Body%', IsOperatorType.Contains, 'invoice'")
         Assert.True(Check("%Msg_Body%", IsOperatorType.ContainsRegex, "\d+"), "'%Msg_Body%', IsOperatorType.ContainsRegex, '\d+'")
+        ' Wildcards match anywhere in the text, as the plain text does.
+        Assert.True(Check("%Msg_Body%", IsOperatorType.Contains, "invoice ??"), "'%Msg_Body%' contains 'invoice ??'")
+        Assert.False(Check("%Msg_Body%", IsOperatorType.DoesNotContain, "22 att*"), "'%Msg_Body%' does not contain '22 att*'")
         Assert.True(Check("%Msg_Body%", IsOperatorType.StartsWith, "inv"), "'%Msg_Body%', IsOperatorType.StartsWith, 'inv'")
         Assert.True(Check("%Msg_Body%", IsOperatorType.LengthEqualTo, "19"), "'%Msg_Body%', IsOperatorType.LengthEqualTo, '19'")
         Assert.True(Check("  ", IsOperatorType.IsBlank, ""), "'  ', IsOperatorType.IsBlank, ''")

@@ -407,14 +407,16 @@ Public Module ExtensionMethods
     End Function
 
     ''' <summary>
-    ''' Matches the text against a pattern with * and ? wildcards, ignoring case. A pattern without
+    ''' True when the text contains the pattern, with * and ? wildcards, ignoring case. With WholeText
+    ''' a pattern with wildcards must match the whole text (a file or IP mask). A pattern without
     ''' wildcards matches when the text contains it.
     ''' </summary>
     <Extension>
-    Public Function ContainsWithWildCards(Text As String, Pattern As String) As Boolean
+    Public Function ContainsWithWildCards(Text As String, Pattern As String, Optional WholeText As Boolean = False) As Boolean
         If Text Is Nothing OrElse String.IsNullOrEmpty(Pattern) Then Return False
         If Not Pattern.Contains("*") AndAlso Not Pattern.Contains("?") Then Return ContainsCaseInsensitive(Text, Pattern)
-        Dim strRegex As String = "^" & Regex.Escape(Pattern).Replace("\*", ".*").Replace("\?", ".") & "$"
+        Dim strRegex As String = Regex.Escape(Pattern).Replace("\*", ".*").Replace("\?", ".")
+        If WholeText Then strRegex = "^" & strRegex & "$"
         Return Regex.IsMatch(Text, strRegex, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
     End Function
 
@@ -576,7 +578,7 @@ Public Module ExtensionMethods
             Next
             Return True
         End If
-        If Mask.Contains("*") OrElse Mask.Contains("?") Then Return ContainsWithWildCards(IP, Mask)
+        If Mask.Contains("*") OrElse Mask.Contains("?") Then Return ContainsWithWildCards(IP, Mask, True)
         Return String.Equals(IP, Mask, StringComparison.OrdinalIgnoreCase)
     End Function
 #End Region
@@ -2195,7 +2197,7 @@ Public Module ExtensionMethods
         If String.IsNullOrWhiteSpace(Mask) Then Return True
         Dim strName As String = NameFromPath(FileName)
         For Each strMask As String In SplitToList(Mask.Replace(",", ";"), ";", True)
-            If strMask = "*" OrElse strMask = "*.*" OrElse ContainsWithWildCards(strName, strMask) AndAlso (strMask.Contains("*") OrElse strMask.Contains("?") OrElse String.Equals(strName, strMask, StringComparison.OrdinalIgnoreCase)) Then Return True
+            If strMask = "*" OrElse strMask = "*.*" OrElse ContainsWithWildCards(strName, strMask, True) AndAlso (strMask.Contains("*") OrElse strMask.Contains("?") OrElse String.Equals(strName, strMask, StringComparison.OrdinalIgnoreCase)) Then Return True
         Next
         Return False
     End Function
