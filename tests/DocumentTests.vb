@@ -19,7 +19,7 @@ Public Class DocumentTests
     Private ReadOnly Folder As String
 
     Public Sub New()
-        If TGlobals.LocalSettings Is Nothing Then TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.Combine(Path.GetTempPath, "ta-tests-data"))
+        If TGlobals.LocalSettings Is Nothing Then TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.Combine(Path.GetTempPath, "ta-tests-data")) With {.Settings = New clsSettings}
         Folder = Path.Combine(Path.GetTempPath, "ta-doc-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Folder)
     End Sub

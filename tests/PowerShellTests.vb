@@ -9,7 +9,7 @@ Public Class PowerShellTests
     Private Shared ReadOnly NL As String = Environment.NewLine
 
     Private Shared Function Run(Settings As clsActionPowerShell) As clsPowerShellResult
-        If TGlobals.LocalSettings Is Nothing Then TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.GetTempPath())
+        If TGlobals.LocalSettings Is Nothing Then TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.GetTempPath()) With {.Settings = New clsSettings}
         Return New clsPowerShell().PowerShellExecute(Settings)
     End Function
 

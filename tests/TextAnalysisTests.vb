@@ -7,7 +7,7 @@ Imports Xunit
 Public Class TextAnalysisTests
 
     Private Shared Function NewMessage(Body As String) As clsMessage
-        If TGlobals.LocalSettings Is Nothing Then TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.GetTempPath())
+        If TGlobals.LocalSettings Is Nothing Then TGlobals.LocalSettings = New clsThinkAutomationLocalSettings(Path.GetTempPath()) With {.Settings = New clsSettings}
         Return New clsMessage(Nothing, New clsAutomation) With {.BodyPlainText = Body}
     End Function
 
