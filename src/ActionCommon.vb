@@ -271,11 +271,11 @@ Public Class clsActionBuiltInStore
     Default ReadOnly Property ConnectionString(DBName As String) As String
         Get
             ' For example, DBName "Orders" with Password "x" gives
-            ' "Filename=<store>Orders.db;Connection=shared;Password=x;", with "ReadOnly=true;"
+            ' "Filename=<store>Orders.db;Connection=shared;Password="x";", with "ReadOnly=true;"
             ' added when OpenReadOnly is set.
             Dim sRet As String = $"Filename={Me.DatabasePath(DBName)};Connection=shared;"
             If Not String.IsNullOrEmpty(Me.Password) Then
-                sRet &= $"Password={Me.Password};"
+                sRet &= $"Password=""{Me.Password.Replace("""", "\""")}"";"
             End If
             If Me.OpenReadOnly Then
                 sRet &= "ReadOnly=true;"
@@ -352,7 +352,11 @@ Public Class clsActionBuiltInStore
                         If Me.SQL.ContainsCaseInsensitive("insert ") Or
                            Me.SQL.ContainsCaseInsensitive("update ") Or
                            Me.SQL.ContainsCaseInsensitive("delete ") Or
-                           Me.SQL.ContainsCaseInsensitive("for update") Then
+                           Me.SQL.ContainsCaseInsensitive("for update") Or
+                           Me.SQL.ContainsCaseInsensitive("drop ") Or
+                           Me.SQL.ContainsCaseInsensitive("create ") Or
+                           Me.SQL.ContainsCaseInsensitive("rename ") Or
+                           Me.SQL.ContainsCaseInsensitive("into ") Then
                             Return False
                         End If
                         Return True
