@@ -273,13 +273,15 @@ Namespace Global.ThinkAutomationCoreClasses.Scripting
                 Dim Setting As clsActionCustomSetting = GetSetting(SettingName)
                 If Setting IsNot Nothing Then
                     ' Nothing is stored as "". The pending value and the changed flag are only set
-                    ' when the value differs from the stored Value.
+                    ' when the value differs from the stored Value; setting it back clears the flag.
                     If Value Is Nothing Then
                         Value = ""
                     End If
                     If Setting.Value <> Value Then
                         Setting.ScriptSetValue = Value
                         Setting.IsChanged = True
+                    Else
+                        Setting.IsChanged = False
                     End If
                 End If
             Catch
