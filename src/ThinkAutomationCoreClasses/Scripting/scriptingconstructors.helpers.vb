@@ -486,6 +486,7 @@ Namespace Global.ThinkAutomationCoreClasses.Scripting
                 ElseIf URL.ToLower.StartsWith("http://") Then
                     URL = URL.Substring(7)
                     SSL = False
+                    Port = 80
                 End If
                 'strip off any path
                 Dim intPos As Integer = URL.IndexOf("/")
