@@ -246,6 +246,7 @@ Public Class clsAction
                     strRaw = strRaw.Replace("SyntaxDescription", "SyntaxIfBlock")
                 End If
                 strRaw = SetDisabled(strRaw, "SyntaxDescription")
+                strRaw = SetDisabled(strRaw, "SyntaxText")
                 strRaw = SetDisabled(strRaw, "SyntaxComment")
                 strRaw = SetDisabled(strRaw, "SyntaxParam1")
                 strRaw = SetDisabled(strRaw, "SyntaxParam2")
