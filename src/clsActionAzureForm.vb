@@ -381,13 +381,13 @@ Public Class clsActionAzureForm
 
 					' Lines grows so that index Row exists, and missing rows in between become
 					' empty strings.
-					If Row > Rows Then
+					If Row >= Lines.Count Then
 						Rows = Row
 						For i As Integer = Lines.Count To Rows
 							Lines.Add("")
 						Next
 					End If
-					' Cols tracks the widest Col plus value length seen; Page pads every line to
+					' Cols tracks the widest line seen; Page pads every line to
 					' this width.
 					If Col + Value.Length > Cols Then
 						Cols = Col + Value.Length
@@ -400,9 +400,10 @@ Public Class clsActionAzureForm
 						sLine = sLine.PadRight(Col)
 					End If
 					If Col > 0 Then
-						If sLine.Substring(Col - 1, 1) <> " " Then sLine &= " "
+						If Not sLine.EndsWith(" ") Then sLine &= " "
 					End If
 					sLine &= Value
+					If sLine.Length > Cols Then Cols = sLine.Length
 					Lines(Row) = sLine
 
 				Catch : End Try
@@ -481,7 +482,7 @@ Public Class clsActionAzureForm
 					' Pages in the response are numbered from 1; the lists are indexed from 0.
 					iPage -= 1
 					jLines = jPage.ArrayOf("lines")
-					For ii = 0 To jLines.Size - 1
+					For ii = 0 To If(jLines Is Nothing, -1, jLines.Size - 1)
 						If Not Json.Contains($"#/readResults/{i}/lines/{ii}/") Then   'Skip lines that the results refer to by path
 							Dim jLine As Chilkat.JsonObject = jLines.ObjectAt(ii)
 							Dim jBox As Chilkat.JsonArray = jLine.ArrayOf("boundingBox")
@@ -545,7 +546,7 @@ Public Class clsActionAzureForm
 								jCSV.SetCell(iRow, iCol, sText)
 								If iRow = 0 And iCol = 0 Then
 									dY = jCell.ArrayOf("boundingBox").StringAt(1).DblFromString
-									dY = dY * 12
+									If jArrayReadResults.ObjectAt(iPage).StringOf("unit") = "pixel" Then dY = dY / 80 Else dY = dY * 12
 									dY = Math.Round(dY, 0, MidpointRounding.AwayFromZero)
 									iMaxTopPixel = CInt(dY)
 								End If
