@@ -100,6 +100,7 @@ Public Class clsActionDatabaseUpdateMulti
 							tdColumnsPrimaryKey.RowColString(intPrimaryKeyCount, 2) = tdColumns.RowColString(intRow, 2)
 							tdColumnsPrimaryKey.RowColString(intPrimaryKeyCount, 3) = tdColumns.RowColString(intRow, 3)
 							tdColumnsPrimaryKey.RowColString(intPrimaryKeyCount, 4) = tdColumns.RowColString(intRow, 4)
+							intPrimaryKeyCount += 1
 						End If
 
 						' If a later row has the same parameter name, its default replaces the

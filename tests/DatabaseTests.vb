@@ -264,6 +264,10 @@ Public Class DatabaseTests
         Assert.Equal(2, update.CreateSQLStatements("contacts", mappings))
         Assert.Equal("full name", update("@name"))
         Assert.StartsWith("email", update.SelectColumnMappings)
+        ' Every key column is kept, in order.
+        Dim bothKeys As New clsActionDatabaseUpdateMulti With {.Connection = Connection(db)}
+        Assert.Equal(2, bothKeys.CreateSQLStatements("contacts", mappings.Replace("false", "true")))
+        Assert.Matches("^email.*name", bothKeys.SelectColumnMappings)
         Dim values = New Dictionary(Of String, Object) From {{"@email", "a@example.com"}, {"@name", "Ann"}}
         For Each statement In {update.SQLInsertStatement, update.SQLUpdateStatement}
             Assert.Equal(1, Execute(db, statement, values))
