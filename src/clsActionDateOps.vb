@@ -114,6 +114,8 @@ Public Class clsActionDateOps
 
             Dim theResult As DateTime
             Dim ReturnData As String = ""
+            LogResult = ""
+            AssignResult = ""
 
             ' These assignments overwrite the stored properties, so a later ToString serializes
             ' the resolved values. "Use System" means the current culture, and an empty or "Use
@@ -299,8 +301,7 @@ Public Class clsActionDateOps
             End Select
 
         Catch ex As Exception
-            ' Errors are reported only through LogResult. AssignResult keeps whatever it held
-            ' before.
+            ' Errors are reported only through LogResult. AssignResult stays empty.
             LogResult = $"Error:{Err.Description}"
         End Try
     End Sub
