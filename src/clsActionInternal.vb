@@ -69,7 +69,8 @@ Public Class clsActionBuiltInStoreFiles
             Dim connString As String = $"Filename={DatabasePath(DBName)};Connection=shared;"
             ' The Password key is only added when a password is set.
             If Not String.IsNullOrEmpty(Password) Then
-                connString &= $"Password={Password};"
+                Dim quotedPassword As String = Password.Replace("""", "\""")
+                connString &= $"Password=""{quotedPassword}"";"
             End If
             ' The match ignores case, so "Download" and "download" both open the file read-only.
             ' Operations not listed here open it read-write.
