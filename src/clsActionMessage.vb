@@ -285,7 +285,7 @@ Public Class clsActionMessage
             ' HTML. Plain text then stays empty so it can be derived from that HTML later.
             If tHtml.Length = 0 Then
                 If Md.ContainsTag("html") And Md.ContainsTag("body") Then
-                    tHtml = Md : Md = ""
+                    tHtml = Me.Body : Md = ""
                 Else : Send.MessagePlainText = Md
                 End If
             Else : Send.MessagePlainText = Md
@@ -343,7 +343,7 @@ Public Class clsActionMessage
                     'Check to see if we need to convert CSS to inline styles
                     If Send.MessageHtml.ContainsCaseInsensitive("</style>") Then
                         Dim CSSInliner As New clsHTMLCSSInline
-                        Send.MessageHtml = CSSInliner(Send.MessageHtml, Me.HTMLFile)
+                        Send.MessageHtml = CSSInliner(Send.MessageHtml, tFilePath)
                     End If
                 End If
             End If
@@ -408,7 +408,11 @@ Public Class clsActionMessage
             mht.UseCids = True
             ' With UseCids, referenced images become related MIME parts. The HTML body is swapped
             ' for the rewritten one that points at them.
-            objEml.SetFromMimeText(mht.HtmlToEML(Result.ThisSend.MessageHtml))
+            Dim EmlText As String = mht.HtmlToEML(Result.ThisSend.MessageHtml)
+            If Not mht.LastMethodSuccess OrElse Not objEml.SetFromMimeText(EmlText) Then
+                EmailCreateError(Result, "EmbedImages", "Could not embed images")
+                Exit Sub
+            End If
             Result.ThisSend.MessageHtml = objEml.GetHtmlBody
             If objEml.NumRelatedItems > 0 Then
                 Result.ThisSend.EmbeddedItems = New List(Of clsAutomationOutgoingMessageAttachment)
