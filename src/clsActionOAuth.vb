@@ -256,12 +256,12 @@ Public Class clsActionOAuth
                         Dim objRequest As New Chilkat.HttpRequest
                         ' Client-credentials grant requesting the Graph default scope. This flow
                         ' returns no refresh token.
-                        objRequest.AddParam("client_secret", Me.ClientSecret)
-                        objRequest.AddParam("client_id", Me.ClientId)
+                        objRequest.AddParam("client_secret", SolutionReplace(Me.ClientSecret))
+                        objRequest.AddParam("client_id", SolutionReplace(Me.ClientId))
                         objRequest.AddParam("scope", "https://graph.microsoft.com/.default")
                         objRequest.AddParam("grant_type", "client_credentials")
-                        Dim objResponse As Chilkat.HttpResponse = objHttp.PostUrlEncoded(Me.TokenEndpoint, objRequest)
-                        If objHttp.LastMethodSuccess Then
+                        Dim objResponse As Chilkat.HttpResponse = objHttp.PostUrlEncoded(SolutionReplace(Me.TokenEndpoint), objRequest)
+                        If objHttp.LastMethodSuccess AndAlso objResponse IsNot Nothing AndAlso objResponse.StatusCode >= 200 AndAlso objResponse.StatusCode < 300 Then
                             strRefreshLastError = ""
                             TokenReceived(Nothing, objResponse.BodyStr)
                             IsDoneTrying = True
@@ -269,6 +269,7 @@ Public Class clsActionOAuth
                         Else
                             ' The response can be Nothing when the request fails before any reply.
                             strRefreshLastError = ExtractErrorResponse(Nothing, If(objResponse Is Nothing, "", objResponse.BodyStr))
+                            If strRefreshLastError.Length = 0 AndAlso objResponse IsNot Nothing Then strRefreshLastError = $"{objResponse.StatusCode} {objResponse.StatusText}".Trim
                             If strRefreshLastError.Length = 0 Then strRefreshLastError = objHttp.LastErrorText.ExtractChilkatError
                             If ShouldRetry(strRefreshLastError) = False Then
                                 IsDoneTrying = True
