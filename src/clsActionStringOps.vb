@@ -219,7 +219,7 @@ Public Class clsActionStringOps
                 ' An empty pattern or empty data returns an empty string, not the original Data.
                 Return ""
             Catch ex As Exception
-                Return ""
+                Return Data
             End Try
         End Get
     End Property

@@ -34,8 +34,8 @@ Public Class MessageWorkTextTests
         Assert.Equal("b-a" & vbCrLf & "cd", Ops.RegexReplace("(a)(b)", "abcd", "$2-$1<CRLF>", False, False))
         Assert.Equal("x x x", Ops.RegexReplace("\d", "1 2 3", "x", False, True))
         Assert.Equal("x 2 3", Ops.RegexReplace("\d", "1 2 3", "x", False, False))
-        ' A bad pattern gives "".
-        Assert.Equal("", Ops.RegexReplace("(", "abc", "x", False, True))
+        ' A bad pattern leaves the text as it was.
+        Assert.Equal("abc", Ops.RegexReplace("(", "abc", "x", False, True))
     End Sub
 
     <Fact>
