@@ -74,7 +74,7 @@ Public Class clsActionWebChatButton
                                 ' string literal, and HTML encoding lets its quotes sit inside
                                 ' the double-quoted onclick attribute.
                                 objHTML.AppendLine($"<button type=""button"" class=""btn btn-outline-{WebUtility.HtmlEncode(field.Mask.ToLower)} btn-sm mb-1 me-1"" onclick=""sendMessage({WebUtility.HtmlEncode(JsonConvert.SerializeObject(field.Prompt))})"";>")
-                                objHTML.AppendLine(field.FieldName)
+                                objHTML.AppendLine(HTMLEncode(field.FieldName))
                                 objHTML.AppendLine("</button>")
                             Case "Link"
                                 objHTML.AppendLine($"<a href=""{WebUtility.HtmlEncode(field.Prompt)}"" target=""_blank"" class=""btn btn-outline-{WebUtility.HtmlEncode(field.Mask.ToLower)} btn-sm mb-1 me-1"" role=""button"">{HTMLEncode(field.FieldName)}</a>")
