@@ -185,7 +185,7 @@ Public Class clsActionXeroContact
                 ' the Get list includes ContactID, UpdatedDateUTC, IsSupplier, IsCustomer,
                 ' Balances and HasAttachments.
                 Return "|Name|FirstName|LastName|EmailAddress|ContactID|ContactStatus|ContactNumber|AccountNumber|" & _
-                        "ContactStatus|SkypeUserName|BankAccountDetails|TaxNumber|AccountsReceivableTaxType|AccountsPayableTaxType|" & _
+                        "SkypeUserName|BankAccountDetails|TaxNumber|AccountsReceivableTaxType|AccountsPayableTaxType|" & _
                         $"{AddressFields("POBOX")}|{AddressFields("STREET")}|" & _
                         $"{PhoneFields("DEFAULT")}|{PhoneFields("DDI")}|{PhoneFields("MOBILE")}|{PhoneFields("FAX")}|" & _
                         "IsSupplier|IsCustomer|DefaultCurrency|UpdatedDateUTC|Website|" & _
