@@ -131,16 +131,33 @@ Public Class clsActions
                 Case Else : Exit Sub
             End Select
 
+            'blocks of the same kind nested inside are skipped (a Case block skips nested Select blocks)
+            Dim OpenName As String = ThisAction.ClassName.ToLower
+            Dim NestCloseName As String = CloseActionName
+            If CloseAction2Name.Length > 0 Then OpenName = "selectcase" : NestCloseName = "endselect"
+            Dim Depth As Integer
+
             'get all actions in if, case or loop block
             Dim C As Integer
 
             Dim TheseActions As New List(Of clsAction)
             For Each A In List
                 ' C tracks the list position. Collection starts at the block's first step and
-                ' stops after the first step whose name matches a close name, which is included.
+                ' stops at the first step after it, outside nested blocks, whose name matches a
+                ' close name. That step is included, except for a Case block.
                 If C >= I Then
+                    Dim N As String = A.ClassName.ToLower
+                    If C > I Then
+                        If N = OpenName Then
+                            Depth += 1
+                        ElseIf Depth > 0 Then
+                            If N = NestCloseName Then Depth -= 1
+                        ElseIf (N = CloseActionName) Or (N = CloseAction2Name) Then
+                            If CloseAction2Name.Length = 0 Then TheseActions.Add(A)
+                            Exit For
+                        End If
+                    End If
                     TheseActions.Add(A)
-                    If (A.ClassName.ToLower = CloseActionName) Or (A.ClassName.ToLower = CloseAction2Name) Then Exit For
                 End If
                 C += 1
             Next
@@ -803,7 +820,7 @@ Public Class clsActions
                         ' replies are rejected until the next NextLoop.
                         If AA.ObjectType = "Data Reader Row In" Then
                             InsideDataReaderRowNext = True
-                            Dim DataReaderFound As Boolean
+                            Dim DataReaderFound As Boolean = False
                             For Each DR As String In OpenDataReaderNames
                                 ' The reader name is compared trimmed and ignoring case against
                                 ' the DatabaseOpenReader names in the list.
@@ -891,7 +908,7 @@ Public Class clsActions
             Dim OpenElse As Integer = 0
             Dim OldLevel As Integer = List(N).IFBlockLevel
 
-            For I As Integer = N + 1 To List.Count - 1
+            For I As Integer = N To List.Count - 1
                 If List(I).IFBlockLevel = OldLevel Then
                     If List(I).ClassName = "Else" Then OpenElse += 1
                     If List(I).ClassName = "EndIf" Then Exit For
@@ -1191,7 +1208,7 @@ Public Class clsActions
                     End If
                 Next
 
-                Return Nothing
+                Return -1
             Catch ex As Exception
                 SystemError("clsActions.ExtractFieldIndex")
                 Return Nothing

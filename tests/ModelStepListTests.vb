@@ -66,6 +66,8 @@ Public Class ModelStepListTests
         Dim Steps = NewAutomation().ActionList
         Steps.AddComment("start")
         Dim TheIf = Steps.Create("If")
+        AddStep(Steps, "If")
+        AddStep(Steps, "EndIf")
         AddStep(Steps, "Set")
         AddStep(Steps, "Else")
         AddStep(Steps, "Set")
@@ -89,6 +91,18 @@ Public Class ModelStepListTests
 
         Steps.DeleteLogicalBlock(TheIf)
         Assert.Equal("Comment,Return,SelectCase,EndSelect", ClassNames(Steps))
+
+        ' A Case block goes up to the next Case; a second Else right after If fails the check.
+        Dim TheCase = Steps.Create("Case")
+        AddStep(Steps, "Set")
+        AddStep(Steps, "Case")
+        Steps.DeleteLogicalBlock(TheCase)
+        Assert.Equal("Comment,Return,SelectCase,EndSelect,Case", ClassNames(Steps))
+        AddStep(Steps, "If")
+        AddStep(Steps, "Else")
+        AddStep(Steps, "Else")
+        AddStep(Steps, "EndIf")
+        Assert.False(Steps.IFElseBlocksClosed)
     End Sub
 
     <Fact>
