@@ -252,13 +252,17 @@ Public Class clsAutomation
   End Property
 
   Dim lstVariableNames As List(Of String)
+  Dim blnVariableNamesExtracted As Boolean
   Dim lstVariables As List(Of clsActionSet)
 
 
   Public ReadOnly Property VariableNamesList(Optional IncludeExtractedFields As Boolean = True) As List(Of String)
     Get
       Try
-        If lstVariableNames Is Nothing Then lstVariableNames = ActionList.VariableNamesList(True, IncludeExtractedFields, False, False)
+        If lstVariableNames Is Nothing OrElse blnVariableNamesExtracted <> IncludeExtractedFields Then
+          lstVariableNames = ActionList.VariableNamesList(True, IncludeExtractedFields, False, False)
+          blnVariableNamesExtracted = IncludeExtractedFields
+        End If
         If lstVariableNames IsNot Nothing Then
           Return lstVariableNames
         Else
@@ -302,7 +306,7 @@ Public Class clsAutomation
         sb.AppendLine($"   <td>{ProcessInfo.MessagesQueued}</td>")
         sb.AppendLine($"   <td>{ProcessInfo.MessagesProcessing}</td>")
         sb.AppendLine($"   <td>{ProcessInfo.ErrorsCount}</td>")
-        sb.AppendLine($"   <td>{ProcessInfo.LastError}</td>")
+        sb.AppendLine($"   <td>{ProcessInfo.LastError?.HTMLEncode}</td>")
         sb.AppendLine("  </tr>")
         Return sb.ToString
       Catch
