@@ -678,10 +678,10 @@ Public Class clsAutomationOutgoingMessage
                Return Me.SendTo.Count
 
             Case 1 'cc
-               Return Me.CC.Count
+               Return If(Me.CC Is Nothing, 0, Me.CC.Count)
 
             Case 2 'bcc
-               Return Me.Bcc.Count
+               Return If(Me.Bcc Is Nothing, 0, Me.Bcc.Count)
 
             Case Else
                Return -3
