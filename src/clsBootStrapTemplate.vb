@@ -91,7 +91,7 @@ Public Class clsBootStrapTemplate
       If Not String.IsNullOrEmpty(Me.Current.StyleSheetLink) Then
         If Me.Current.StyleSheetLink.IsUrl Then
           If Not Me.Current.StyleSheetLink.StartsWith("https://") Then
-            Me.Current.StyleSheetLink = $"https://{Me.Current.StyleSheetLink}"
+            Me.Current.StyleSheetLink = $"https://{Me.Current.StyleSheetLink.TrimStartIfEqualTo("http://")}"
           End If
           Me.Current.Background = ""
           Me.Current.Foreground = ""
@@ -312,7 +312,7 @@ Public Class clsBootStrapTemplate
           Case Else
             strTemplate = strTemplate.Replace("%highlightjs%", $"{Me.HighlightJS}{vbCrLf}{My.Resources.ChatFormHighlightJSLight}")
         End Select
-        strTemplate = strTemplate.Replace("//%highlightall%", "if (message.indexOf(""<code>"" !== -1)){document.querySelectorAll('pre code').forEach((el) => {hljs.highlightElement(el);})}")
+        strTemplate = strTemplate.Replace("//%highlightall%", "if (message.indexOf(""<code>"") !== -1){document.querySelectorAll('pre code').forEach((el) => {hljs.highlightElement(el);})}")
       Else
         strTemplate = strTemplate.Replace("%highlightjs%", "")
         strTemplate = strTemplate.Replace("//%highlightall%", "")
@@ -716,9 +716,11 @@ Public Class clsBootStrapTemplate
 
         Dim strStyleSheet As String = ""
         If Not Me.Current.WrapNoStyles Then
-          If Current.WrapNoBootStrap Then strStyleSheet = DefaultStyleSheetNoneBootStrap
-        Else
-          strStyleSheet = Me.BootStrap
+          If Current.WrapNoBootStrap Then
+            strStyleSheet = DefaultStyleSheetNoneBootStrap
+          Else
+            strStyleSheet = Me.BootStrap
+          End If
         End If
         Dim sb As New StringBuilder
         With sb
@@ -1337,7 +1339,7 @@ Public Class clsBootStrapTemplate
         ' Order on submit: browser validation, then file checks, then captcha, then spinner and
         ' post. With captcha, validateCaptcha adds the spinner and posts only when a response
         ' exists.
-        If Me.Current.SurveyFieldsHasFileUpload Then sb.AppendLine("      if (validateUploads() === false) { return false }")
+        If Me.Current.SurveyFieldsHasFileUpload And Not Me.Current.IsValidation Then sb.AppendLine("      if (validateUploads() === false) { return false }")
         If Me.Current.CaptchaInclude Then
           sb.AppendLine("    validateCaptcha();")
         Else
@@ -1677,7 +1679,7 @@ Public Class clsBootStrapTemplate
       Dim strTemplate As String = $"{TGlobals.LocalSettings.ApplicationRoot}webformtemplatelogin.html".ReadFileToString
       If strTemplate.Length = 0 Then Return ""
       strTemplate = strTemplate.ReplaceCaseInsensitive("%solutionid%", Me.Current.LoginSolutionId)
-      strTemplate = strTemplate.ReplaceCaseInsensitive("%title%", Me.Current.Title.HTMLEncode)
+      strTemplate = strTemplate.ReplaceCaseInsensitive("%title%", Me.Current.Title)
       strTemplate = strTemplate.ReplaceCaseInsensitive("%loginurl%", Me.Current.LoginPostURL)
       Return strTemplate
 
