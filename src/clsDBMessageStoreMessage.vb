@@ -347,7 +347,7 @@ Public Class clsDBMessageStoreMessage
     ''' cached in BodyHtmlForWebPreview.
     ''' </summary>
     Private Function RenderAttachments() As String
-        If Me.Attachments Then
+        If Me.Attachments AndAlso Eml IsNot Nothing Then
             Dim sbHtml As New System.Text.StringBuilder
             sbHtml.AppendLine("              <tr>")
             sbHtml.AppendLine("                <td colspan=""2"">")
@@ -382,7 +382,7 @@ Public Class clsDBMessageStoreMessage
                 End If
                 'add in padding to html
                 If strHtml.ContainsCaseInsensitive("<html>") Then
-                    strHtml = strHtml.Replace("<html>", "<html style=""padding:20px;"">")
+                    strHtml = strHtml.ReplaceCaseInsensitive("<html>", "<html style=""padding:20px;"">")
                 Else
                     Dim intS As Integer = strHtml.IndexOf("<html ", StringComparison.OrdinalIgnoreCase)
                     If intS <> -1 Then
@@ -818,7 +818,11 @@ Public Class clsDBMessageStoreMessage
             If Not String.IsNullOrEmpty(Mime) Then
                 If Eml Is Nothing Then
                     Eml = New Chilkat.Email
-                    Return Eml.SetFromMimeText(Me.Mime)
+                    If Eml.SetFromMimeText(Me.Mime) Then
+                        Return True
+                    End If
+                    Eml = Nothing
+                    Return False
                 Else
                     Return True
                 End If
