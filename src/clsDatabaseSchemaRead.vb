@@ -86,7 +86,11 @@ Public Class clsDatabaseSchemaRead
 				strConnectionString = cn
 				Clear()
 				Select Case me_type
-					Case DatabaseType.SQLServer 
+					Case DatabaseType.SQLServer, DatabaseType.SQLServerAzure
+						ColNameTableCatalog = "TABLE_CATALOG"
+						ColNameTableSchema = "TABLE_SCHEMA"
+						ColNameTableName = "TABLE_NAME"
+						ColNameTableType = "TABLE_TYPE"
 						ColNameColumnName = "COLUMN_NAME"
 						ColNameColumnType = "DATA_TYPE"
 						ColNameColumnLength = "CHARACTER_MAXIMUM_LENGTH"
@@ -97,6 +101,7 @@ Public Class clsDatabaseSchemaRead
 						ColNameColumnScale = "NUMERIC_SCALE"
 						ColNameIndexName = "index_name"
 						ColNameIndexColumnName = "column_name"
+						ColNameIndexUnique = "Unique"
 					Case DatabaseType.MySQL, DatabaseType.Oracle
 						ColNameTableType = "Type"
 						ColNameTableCatalog = "Database"
@@ -113,6 +118,7 @@ Public Class clsDatabaseSchemaRead
 						ColNameColumnScale = "Scale"
 						ColNameIndexName = "Index"
 						ColNameIndexUnique = "IsUnique"
+						ColNameIndexColumnName = "Name"
 					Case DatabaseType.SQLite
 						ColNameTableType = "Type"
 						ColNameTableCatalog = "Catalog"
@@ -128,6 +134,7 @@ Public Class clsDatabaseSchemaRead
 						ColNameColumnScale = "NumericScale"
 						ColNameIndexName = "Name"
 						ColNameIndexUnique = "Unique"
+						ColNameIndexColumnName = "Name"
 					Case DatabaseType.PostgreSQL
 						ColNameTableType = "tabletype"
 						ColNameTableSchema = "schema"
@@ -143,6 +150,7 @@ Public Class clsDatabaseSchemaRead
 						ColNameColumnScale = "scale"
 						ColNameIndexName = "indexname"
 						ColNameIndexUnique = "isunique"
+						ColNameIndexColumnName = "Name"
 				End select
 				' Only the table list is read here; columns and indexes wait for GetTable.
 				GetTables(False)
@@ -472,7 +480,7 @@ Public Class clsDatabaseSchemaRead
                         Case DatabaseType.SQLServer, DatabaseType.SQLServerAzure
                             Dim com as UniCommand = Conn.CreateCommand
                             For each col in ThisTable.Columns
-                                com.CommandText=string.Format("SELECT columnproperty(object_id('{0}'),'{1}','IsIdentity')",ThisTable.Name.Replace("'", "''"),col.Name.Replace("'", "''"))
+                                com.CommandText=string.Format("SELECT columnproperty(object_id(QUOTENAME('{2}') + '.' + QUOTENAME('{0}')),'{1}','IsIdentity')",ThisTable.Name.Replace("'", "''"),col.Name.Replace("'", "''"),ThisTable.Schema.Replace("'", "''"))
                                 ' columnproperty gives 1 for an identity column and 0 otherwise. A
                                 ' NULL result reads as "" and leaves AutoInc False.
                                 IF com.ExecuteScalar.ToString() = "1" Then col.AutoInc = True
@@ -480,7 +488,7 @@ Public Class clsDatabaseSchemaRead
                         Case DatabaseType.MySQL
                             Dim com as UniCommand = Conn.CreateCommand
                             For each col in ThisTable.Columns
-                                com.CommandText=string.Format("SELECT EXTRA FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME='{0}' AND COLUMN_NAME='{1}';",ThisTable.Name.Replace("'", "''"),col.Name.Replace("'", "''"))
+                                com.CommandText=string.Format("SELECT EXTRA FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_SCHEMA='{2}' AND TABLE_NAME='{0}' AND COLUMN_NAME='{1}';",ThisTable.Name.Replace("'", "''"),col.Name.Replace("'", "''"),ThisTable.Catalog.Replace("'", "''"))
                                 ' EXTRA holds "auto_increment" for such columns, possibly beside
                                 ' other flags, hence the contains test.
                                 IF com.ExecuteScalar.ToString().ContainsCaseInsensitive("auto_increment") Then col.AutoInc = True
@@ -488,7 +496,7 @@ Public Class clsDatabaseSchemaRead
                         Case DatabaseType.PostgreSQL
                             Dim com as UniCommand = Conn.CreateCommand
                             For each col in ThisTable.Columns
-                                com.CommandText=string.Format("select is_identity from information_schema.columns where table_name='{0}' and column_name='{1}';",ThisTable.Name.Replace("'", "''"),col.Name.Replace("'", "''"))
+                                com.CommandText=string.Format("select is_identity from information_schema.columns where table_schema='{2}' and table_name='{0}' and column_name='{1}';",ThisTable.Name.Replace("'", "''"),col.Name.Replace("'", "''"),ThisTable.Schema.Replace("'", "''"))
                                 ' is_identity is YES or NO. The text is matched
                                 ' case-insensitively.
                                 IF com.ExecuteScalar.ToString().ContainsCaseInsensitive("yes") Then col.AutoInc = True
