@@ -82,9 +82,9 @@ Public Class clsDatabaseSchemaTable
                                 SBColumns.Append($"({Column.MaxLength})")
                             End If
                         ElseIf Column.DataType.DbTypeUsesPrecision And ForAIContext = False Then
-                            ' Both values must be positive, so a column with scale 0 gets no
-                            ' suffix.
-                            If Column.Precision > 0 And Column.Scale > 0 Then
+                            ' Precision must be positive and scale must not be negative, so a
+                            ' column with scale 0 still gets a suffix.
+                            If Column.Precision > 0 And Column.Scale >= 0 Then
                                 SBColumns.Append($"({Column.Precision},{Column.Scale})")
                             End If
                         End If
