@@ -44,6 +44,7 @@ Public Class clsDocumentExcelReadColumns
                 End If
 
                 Dim iMaxColumns As Integer = oSheet.CalculateMaxUsedColumns()
+                Dim iMaxRows As Integer = oSheet.Rows.Count
                 Dim oRow As GemBox.Spreadsheet.ExcelRow = Nothing
                 Dim oCell As GemBox.Spreadsheet.ExcelCell = Nothing
                 Dim nRow As Integer
@@ -78,14 +79,14 @@ Public Class clsDocumentExcelReadColumns
                             If oRow IsNot Nothing AndAlso oRow.AllocatedCells IsNot Nothing AndAlso (oRow.AllocatedCells.Count <= iMaxColumns And oRow.AllocatedCells.Count > 0) Then
                                 For Each oCell In oRow.AllocatedCells
                                     nColumnsFound += 1
-                                    sColumn = BlankStringIfNull(oCell.Value.ToString).Trim
+                                    sColumn = BlankStringIfNull(If(oCell.Value Is Nothing, "", oCell.Value.ToString)).Trim
                                     ' "Due Date" becomes "Due_Date".
                                     sColumn = sColumn.Replace(" ", "_")
                                     lHeadings.Add(sColumn)
                                 Next
                             End If
                             nRow += 1
-                        Loop While nColumnsFound <= 0
+                        Loop While nColumnsFound <= 0 AndAlso nRow < iMaxRows
                     End If
                     ' The data row search starts after the headings, or at row 0 when
                     ' HeaderRow is 0. Only the first row with allocated cells is returned.
@@ -113,7 +114,7 @@ Public Class clsDocumentExcelReadColumns
                                 If sColumn.Length = 0 Then
                                     sColumn = String.Format("Column{0}", nColumnsFound)
                                 End If
-                                If ReadFromCells Then
+                                If ReadFromCells AndAlso CellNames IsNot Nothing Then
                                     ' A row still counts as found here even if none of its
                                     ' columns are in CellNames.
                                     If CellNames.Contains(sColumn.ToLower) Then
@@ -126,7 +127,9 @@ Public Class clsDocumentExcelReadColumns
                             Next
                         End If
                         nRow += 1
-                    Loop While nColumnsFound <= 0
+                    Loop While nColumnsFound <= 0 AndAlso nRow < iMaxRows
+                    ' No heading or data row before the last used row gives Nothing.
+                    If nColumnsFound <= 0 Then Return Nothing
                 End If
                 Return oRes
             Catch
