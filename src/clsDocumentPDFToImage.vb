@@ -16,14 +16,15 @@ Public Class clsDocumentPDFToImage
 
     Public Sub New(ForMessage As clsMessage)
         EMessage = ForMessage
-        ' The list is created only here and both paths append to it, so a second Rasterize call on
-        ' the same instance also returns the files from earlier calls.
+        ' The list is created here and renewed at the start of each Rasterize call; both paths
+        ' append to it.
         PDFImageFiles = New List(Of String)
     End Sub
     'Task: PDF to Image
     'Returns the files created
     Public Function Rasterize(Settings As clsActionPDFConvert, PDFFile As String, OutputFolder As String, Optional OutputFile As String = "") As List(Of String)
         Try
+            PDFImageFiles = New List(Of String)
             PageRange = New clsDocumentPageRange(EMessage.ReplaceFieldNames(Settings.PageRange, False))
             PDFImageFormat = EMessage.ReplaceFieldNames(Settings.ConvertTo, False).ToLower
             PDFImageOutputFile = OutputFile
@@ -100,8 +101,11 @@ Public Class clsDocumentPDFToImage
                 ' This name is used as is for the single-file save. The per-page loop replaces it
                 ' for each page.
                 Dim OutputImageFile As String = $"{PDFImageOutputFolder}{PDFImageOutputFile}.{PDFImageFormat}"
-                ImageSaveOptions.DpiX = CDbl(Settings.Resolution)
-                ImageSaveOptions.DpiY = CDbl(Settings.Resolution)
+                Dim Dpi As Double
+                If Double.TryParse(Settings.Resolution, Dpi) AndAlso Dpi > 0 Then
+                    ImageSaveOptions.DpiX = Dpi
+                    ImageSaveOptions.DpiY = Dpi
+                End If
                 If Settings.Height > 0 Then
                     ImageSaveOptions.Height = Settings.Height
                 End If
