@@ -77,10 +77,10 @@ Public Class clsDocumentSaveAsPDF
         Try
             Dim converter = New HtmlToPdf()
 
-            ' When SaveTo is empty, FileName is split into its folder, which goes to SaveTo, and
-            ' its bare name, which goes back to FileName.
+            ' When SaveTo is empty, the full FileName path goes to SaveTo, and its bare name
+            ' goes back to FileName.
             If Settings.SaveTo.Length = 0 Then
-                Settings.SaveTo = DirectoryFromPath(Settings.FileName)
+                Settings.SaveTo = Settings.FileName
                 Settings.FileName = NameFromPath(Settings.FileName)
 
             End If
