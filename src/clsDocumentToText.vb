@@ -137,10 +137,13 @@ Public Class clsDocumentToText
                     MessageAppend.CleanUp()
                 Case "msg"
                     Dim Email As Chilkat.Email = New clsDocumentOutlookToEML().GetEMLBinary(Settings.InputContent)
-                    ' A .msg that cannot be converted leaves the Select with no error set, so
-                    ' Success still becomes True below and OutputText is whatever the caller
-                    ' passed in.
-                    If Email Is Nothing Then Exit Select
+                    ' A .msg that cannot be converted leaves the Select with an error set and
+                    ' empty output.
+                    If Email Is Nothing Then
+                        Settings.ErrorMessage = "Input document cannot be converted."
+                        Settings.OutputText = ""
+                        Exit Select
+                    End If
                     Dim MessageAppend As New clsMessageAppendTextAttachments()
                     MessageAppend.AppendText = True
                     MessageAppend.DropAttachmentsAfter = False
@@ -327,6 +330,7 @@ Public Class clsDocumentToText
             HTMLToMarkdownConvert.HTML = HTML
             HTMLToMarkdownConvert.IncludeImages = False
             HTMLToMarkdownConvert.BaseUrl = BaseURL
+            HTMLToMarkdownConvert.ForKnowledgeBase = False
             Return HTMLToMarkdownConvert.Convert
         Catch
             ' If Markdown conversion fails, the HTML falls back to plain text so that output is
