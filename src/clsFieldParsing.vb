@@ -538,7 +538,7 @@ Public Class clsFieldParsing
                 ElseIf .Until_TheseWords Then
                     'until other words
                     'may have multiple words to stop at
-                    EP = FindData(.UntilTheseWords, FP, False, True)
+                    EP = FindData(.UntilTheseWords, FP + 1, False, True)
                     If EP > 0 Then
                         If FP < ExtractingFrom.Length Then
                             ' EP is the 1-based start of the terminator, so EP - FP - 1 characters
@@ -574,7 +574,7 @@ Public Class clsFieldParsing
                     Dim StrTemp As String = ExtractingFrom.Substring(FP)
                     Dim StartingBlanks As Integer
                     StrTemp = StrTemp.TrimFirst(StartingBlanks)
-                    result.Data = StrTemp.Substring(0, .UntilThisManyChars)
+                    result.Data = StrTemp.Substring(0, Math.Min(.UntilThisManyChars, StrTemp.Length))
                     result.Pointer += StartingBlanks
 
                 ElseIf .Until_NextBlankLine Then
