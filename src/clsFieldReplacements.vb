@@ -537,13 +537,13 @@ Public Class clsFieldReplacements
                 ' Names are matched lower-case with their enclosing characters removed.
                 Select Case VarNameEnclosed.ToLower.RemoveEnclosings(ReplaceEncloseStart, ReplaceEncloseEnd)
                     Case "date"
-                        If EncodeType = 2 Then
+                        If EncodeType = 3 Then
                             strValue = Now.DateAndTimeStringJsonFormat
                         Else
                             strValue = Now.ToShortDateString
                         End If
                     Case "dateyesterday"
-                        If EncodeType = 2 Then
+                        If EncodeType = 3 Then
                             strValue = Now.AddDays(-1).DateAndTimeStringJsonFormat
                         Else
                             strValue = Now.AddDays(-1).ToShortDateString
@@ -555,13 +555,13 @@ Public Class clsFieldReplacements
                     Case "time"
                         strValue = Now.ToLongTimeString
                     Case "datetime", "now"
-                        If EncodeType = 2 Then
+                        If EncodeType = 3 Then
                             strValue = Now.DateAndTimeStringJsonFormat
                         Else
                             strValue = $"{Now.ToShortDateString} {Now.ToLongTimeString}"
                         End If
                     Case "datetimeutc", "nowutc"
-                        If EncodeType = 2 Then
+                        If EncodeType = 3 Then
                             strValue = Now.ToUniversalTime.DateAndTimeStringJsonFormat
                         Else
                             strValue = $"{Now.ToUniversalTime.ToShortDateString} {Now.ToUniversalTime.ToLongTimeString}"
