@@ -58,6 +58,7 @@ Public Class clsHTMLToMarkdown
             ' raw text differs from it, even if only in case.
             If value = strDropTags Then Exit Property
             strDropTags = value.ToLower.Trim
+            strDropClasses = ""
             Dim idx As Integer = strDropTags.IndexOf("[classes ")
             If idx <> -1 Then
                 ' "[classes " is nine characters, so this cut keeps the leading space, which the
@@ -648,12 +649,12 @@ Public Class clsHTMLToMarkdown
                 Text = Text.TrimEndIfEqualTo("]]>")
             End If
             Text = Text.Replace("&nbsp;", " ")
-            ' The order handles double-encoded spaces. "&amp;nbsp;" becomes "&;nbsp;", then
-            ' "&nbsp;", then a space.
-            Text = Text.Replace("&amp", "&")
+            ' The order handles double-encoded spaces. "&amp;nbsp;" becomes "&nbsp;", then a
+            ' space.
+            Text = Text.Replace("&amp;nbsp;", "&nbsp;")
             Text = Text.Replace(";nbsp", "nbsp")
             Text = Text.Replace("&nbsp;", " ")
-            Text = Text.Replace("&#160", " ")
+            Text = Text.Replace("&#160;", " ")
             Text = Text.Replace("&amp;nbsp;", " ")
             Text = Text.Replace(vbTab, "  ")
             Text = Text.HTMLDecode
@@ -707,7 +708,7 @@ Public Class clsHTMLToMarkdown
                     LinkHref = Line.Substring(idx + 6)
                     Dim idxEnd As Integer = LinkHref.IndexOf(""""c)
                     LinkHref = LinkHref.Substring(0, idxEnd)
-                    If String.IsNullOrEmpty(BaseURL) = False AndAlso LinkHref.StartsWith("http://") = False And LinkHref.StartsWith("https://") = False And LinkHref.StartsWith("www.") = False Then
+                    If String.IsNullOrEmpty(BaseURL) = False AndAlso LinkHref.StartsWith("http://") = False And LinkHref.StartsWith("https://") = False And LinkHref.StartsWith("www.") = False And LinkHref.StartsWith("mailto:") = False And LinkHref.StartsWith("#") = False Then
                         LinkHref = LinkHref.TrimStartIfEqualTo("/")
                         LinkHref = BaseURL.AppendForwardSlashIfMissing & LinkHref
                     End If
@@ -735,7 +736,7 @@ Public Class clsHTMLToMarkdown
                     Dim strAlt As String = ""
                     Dim idxEnd As Integer
                     Dim idx As Integer = Line.IndexOf("alt=")
-                    If idx > 0 Then
+                    If idx >= 0 Then
                         strAlt = Line.Substring(idx + 5)
                         idxEnd = strAlt.IndexOf(""""c)
                         strAlt = strAlt.Substring(0, idxEnd)
