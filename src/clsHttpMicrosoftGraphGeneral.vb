@@ -19,7 +19,7 @@ Public Class clsHttpMicrosoftGraphGeneral
                 Rest.AuthorizationToken = Authentication
                 ' SelectList becomes the $select query, e.g. "displayName,mail" gives
                 ' ?$select=displayName,mail.
-                Rest.URL = $"https://graph.microsoft.com/v1.0/users/{UserName}{IIf(SelectList.Length > 0, "?$select=" & SelectList, "")}"
+                Rest.URL = $"https://graph.microsoft.com/v1.0/users/{Uri.EscapeDataString(UserName)}{IIf(SelectList.Length > 0, "?$select=" & SelectList, "")}"
                 Dim strContent = Rest.SendRequest
                 ' An empty body fails whatever the status is. A body with a status other than
                 ' 200 also fails.
