@@ -194,7 +194,7 @@ Public Class clsHttpRequest
             Return strUploadFile
         End Get
         Set(value As String)
-            strUploadFile = value
+            strUploadFile = value.BlankStringIfNull
         End Set
     End Property
 
@@ -480,7 +480,7 @@ Public Class clsHttpRequest
             Return Nothing
         Finally
             ' Runs on every exit, including the AWS branch's early return. It clears headers,
-            ' query parameters, form variables, body, upload file and content type, so callers
+            ' query parameters, form variables, form files, body, upload file and content type, so callers
             ' must set them again before each send. Accept is not reset.
             DisconnectRest()
         End Try
@@ -671,6 +671,7 @@ Public Class clsHttpRequest
             ElseIf URL.ToLower.StartsWith("http://") Then
                 URL = URL.Substring(7)
                 SSL = False
+                Port = 80
             End If
             Dim i As Integer = URL.IndexOf("/")
             If i > 0 Then
@@ -709,6 +710,7 @@ Public Class clsHttpRequest
             If Not listHeaders Is Nothing Then listHeaders = Nothing
             If Not listQueryStringParams Is Nothing Then listQueryStringParams = Nothing
             If Not listFormVars Is Nothing Then listFormVars = Nothing
+            If Not listFormFiles Is Nothing Then listFormFiles = Nothing
             strPostBody = ""
             strUploadFile = ""
             strContentType = ""
