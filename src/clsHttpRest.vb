@@ -131,7 +131,7 @@ Public Class clsHttpRest
             Return strUploadFile
         End Get
         Set(value As String)
-            strUploadFile = value
+            strUploadFile = value.BlankStringIfNull
         End Set
     End Property
 
@@ -400,7 +400,10 @@ Public Class clsHttpRest
             If Not String.IsNullOrEmpty(Json) Then
 
                 Dim M = New Chilkat.JsonObject()
-                M.Load(Json)
+                If Not M.Load(Json) Then
+                    strLastHttpError = "Invalid JSON"
+                    Return Nothing
+                End If
 
                 ' A body with an "error" object whose "message" is not empty counts as a failure
                 ' even under a 2xx status; the message becomes LastError.
@@ -476,6 +479,7 @@ Public Class clsHttpRest
             ElseIf URL.ToLower.StartsWith("http://") Then
                 URL = URL.Substring(7)
                 SSL = False
+                Port = 80
             End If
 
             ' Check for path
