@@ -90,27 +90,29 @@ Public Class clsHttpOpenAIConversationsCache
             ' A null Id makes ContainsKey throw. The error is logged and 0 is returned.
             If Cache.ContainsKey(Id) Then
                 If Cache.TryGetValue(Id, Conversation) Then
-                    If RemoveAll = False Then
-                        Dim NewQueue As New List(Of clsHttpOpenAIConversationMessage)
-                        For Each Message In Conversation
-                            Dim isContext As Boolean = Message.isContext
-                            If Not isContext Then
-                                NewQueue.Add(Message)
-                            Else
-                                intReturn += 1
-                            End If
-                        Next
-                        ' The same list instance is refilled rather than replaced, so lists
-                        ' already handed out by GetAll see the change. The cache key stays even if
-                        ' the list ends up empty, and Purge removes it later.
-                        Conversation.Clear()
-                        For Each Message In NewQueue
-                            Conversation.Add(Message)
-                        Next
-                    Else
-                        intReturn = Conversation.Count
-                        Conversation.Clear()
-                    End If
+                    SyncLock Conversation
+                        If RemoveAll = False Then
+                            Dim NewQueue As New List(Of clsHttpOpenAIConversationMessage)
+                            For Each Message In Conversation
+                                Dim isContext As Boolean = Message.isContext
+                                If Not isContext Then
+                                    NewQueue.Add(Message)
+                                Else
+                                    intReturn += 1
+                                End If
+                            Next
+                            ' The same list instance is refilled rather than replaced, so lists
+                            ' already handed out by GetAll see the change. The cache key stays even if
+                            ' the list ends up empty, and Purge removes it later.
+                            Conversation.Clear()
+                            For Each Message In NewQueue
+                                Conversation.Add(Message)
+                            Next
+                        Else
+                            intReturn = Conversation.Count
+                            Conversation.Clear()
+                        End If
+                    End SyncLock
                     Return intReturn
                 End If
             End If
@@ -129,56 +131,58 @@ Public Class clsHttpOpenAIConversationsCache
                 Dim Conversation As List(Of clsHttpOpenAIConversationMessage) = Nothing
                 If Cache.ContainsKey(Id) = False Then
                     Conversation = New List(Of clsHttpOpenAIConversationMessage)
-                    Cache.TryAdd(Id, Conversation)
+                    Conversation = Cache.GetOrAdd(Id, Conversation)
                 Else
                     If Cache.TryGetValue(Id, Conversation) = False Then
                         Return False
                     End If
                 End If
 
-                ' Pruning runs before the duplicate check, so a context that was just pruned can
-                ' be added again straight away.
-                Prune(Conversation, MaxLines, MaxTokens)
-                Dim bolExists As Boolean
-                For Each thisContextMessage In Conversation
-                    If thisContextMessage.isContext Then
-                        ' Duplicates are matched on contextId, ignoring case and surrounding
-                        ' spaces.
-                        If thisContextMessage.contextId.ToLower.Trim = ContextId.ToLower.Trim Then
-                            bolExists = True
-                            Exit For
-                        End If
-                    End If
-                Next
-                If bolExists = False Then
-                    Message = Message.RemoveRepeatedBlankLines()
-                    Message = Message.Trim
-                    Message = Message.TrimEndIfEqualToRepeat("-")
-                    Message = Message.TrimStartIfEqualToRepeat("#")
-                    Message = Message.Trim
-
-                    ' The title is added only when the text is not exactly the ContextId (ignoring
-                    ' case) and does not already start with it. That StartsWith check is
-                    ' case-sensitive.
-                    If Not Message.ToLower = ContextId.ToLower Then
-                        If Not Message.StartsWith(ContextId) Then
-                            If AddTitleToContext(ContextId) Then
-                                Message = $"{ContextId.TrimStartIfEqualToRepeat("#")}{vbCrLf}{Message}"
+                SyncLock Conversation
+                    ' Pruning runs before the duplicate check, so a context that was just pruned can
+                    ' be added again straight away.
+                    Prune(Conversation, MaxLines, MaxTokens)
+                    Dim bolExists As Boolean
+                    For Each thisContextMessage In Conversation
+                        If thisContextMessage.isContext Then
+                            ' Duplicates are matched on contextId, ignoring case and surrounding
+                            ' spaces.
+                            If thisContextMessage.contextId.ToLower.Trim = ContextId.ToLower.Trim Then
+                                bolExists = True
+                                Exit For
                             End If
                         End If
-                    End If
-                    If Message.Length > 0 Then
-                        ' Context text is stored in response and message is left empty. GetText
-                        ' and ClearContext tell the two kinds of entry apart by isContext.
-                        Dim ctx As New clsHttpOpenAIConversationMessage With {.contextId = ContextId, .isContext = True, .isrequired = IsRequired, .response = Message, .tokens = Tokens}
-                        Conversation.Add(ctx)
-                    End If
-                    Prune(Conversation, MaxLines, MaxTokens)
+                    Next
+                    If bolExists = False Then
+                        Message = Message.RemoveRepeatedBlankLines()
+                        Message = Message.Trim
+                        Message = Message.TrimEndIfEqualToRepeat("-")
+                        Message = Message.TrimStartIfEqualToRepeat("#")
+                        Message = Message.Trim
 
-                    ' True is also returned when the cleanup left nothing to add. False means a
-                    ' blank argument, a duplicate ContextId, a failed lookup or an error.
-                    Return True
-                End If
+                        ' The title is added only when the text is not exactly the ContextId (ignoring
+                        ' case) and does not already start with it. That StartsWith check is
+                        ' case-sensitive.
+                        If Not Message.ToLower = ContextId.ToLower Then
+                            If Not Message.StartsWith(ContextId) Then
+                                If AddTitleToContext(ContextId) Then
+                                    Message = $"{ContextId.TrimStartIfEqualToRepeat("#")}{vbCrLf}{Message}"
+                                End If
+                            End If
+                        End If
+                        If Message.Length > 0 Then
+                            ' Context text is stored in response and message is left empty. GetText
+                            ' and ClearContext tell the two kinds of entry apart by isContext.
+                            Dim ctx As New clsHttpOpenAIConversationMessage With {.contextId = ContextId, .isContext = True, .isrequired = IsRequired, .response = Message, .tokens = Tokens}
+                            Conversation.Add(ctx)
+                        End If
+                        Prune(Conversation, MaxLines, MaxTokens)
+
+                        ' True is also returned when the cleanup left nothing to add. False means a
+                        ' blank argument, a duplicate ContextId, a failed lookup or an error.
+                        Return True
+                    End If
+                End SyncLock
             End If
 
             Return False
@@ -207,14 +211,21 @@ Public Class clsHttpOpenAIConversationsCache
                 Dim ThisMessage As New clsHttpOpenAIConversationMessage With {.message = Message.Trim, .response = Response.Trim, .tokens = (MessageTokens + ResponseTokens)}
                 Dim Conversation As List(Of clsHttpOpenAIConversationMessage) = Nothing
                 If Cache.TryGetValue(Id, Conversation) Then
-                    ' Pruning happens before the new entry is added, so afterwards the list can be
-                    ' one entry over MaxLines and above the token target.
-                    Prune(Conversation, MaxLines, MaxTokens)
-                    Conversation.Add(ThisMessage)
+                    SyncLock Conversation
+                        ' Pruning happens before the new entry is added, so afterwards the list can be
+                        ' one entry over MaxLines and above the token target.
+                        Prune(Conversation, MaxLines, MaxTokens)
+                        Conversation.Add(ThisMessage)
+                    End SyncLock
                 Else
                     Conversation = New List(Of clsHttpOpenAIConversationMessage)
                     Conversation.Add(ThisMessage)
-                    Cache.TryAdd(Id, Conversation)
+                    If Not Cache.TryAdd(Id, Conversation) AndAlso Cache.TryGetValue(Id, Conversation) Then
+                        SyncLock Conversation
+                            Prune(Conversation, MaxLines, MaxTokens)
+                            Conversation.Add(ThisMessage)
+                        End SyncLock
+                    End If
                 End If
             End If
         Catch ex As Exception
@@ -317,7 +328,9 @@ Public Class clsHttpOpenAIConversationsCache
                 Dim Conversation As List(Of clsHttpOpenAIConversationMessage) = Nothing
                 If Cache.TryGetValue(Id, Conversation) Then
                     If Conversation IsNot Nothing Then
-                        RemoveFirstNotRequired(Conversation)
+                        SyncLock Conversation
+                            RemoveFirstNotRequired(Conversation)
+                        End SyncLock
                     End If
                 End If
             End If
@@ -331,7 +344,9 @@ Public Class clsHttpOpenAIConversationsCache
             ' A null Id makes TryGetValue throw, and the error is silently ignored. The cache key
             ' is kept even after the list is emptied.
             If Cache.TryGetValue(Id, Conversation) Then
-                Conversation.Clear()
+                SyncLock Conversation
+                    Conversation.Clear()
+                End SyncLock
             End If
         Catch ex As Exception
 
@@ -345,11 +360,13 @@ Public Class clsHttpOpenAIConversationsCache
         Try
             Dim lstRemove As List(Of String) = Nothing
             For Each ThisQueue In Cache
-                RemoveOld(ThisQueue.Value)
-                If ThisQueue.Value.Count = 0 Then
-                    If lstRemove Is Nothing Then lstRemove = New List(Of String)
-                    lstRemove.Add(ThisQueue.Key)
-                End If
+                SyncLock ThisQueue.Value
+                    RemoveOld(ThisQueue.Value)
+                    If ThisQueue.Value.Count = 0 Then
+                        If lstRemove Is Nothing Then lstRemove = New List(Of String)
+                        lstRemove.Add(ThisQueue.Key)
+                    End If
+                End SyncLock
             Next
             If lstRemove IsNot Nothing Then
                 If lstRemove.Count > 0 Then
@@ -392,7 +409,9 @@ Public Class clsHttpOpenAIConversationsCache
                 If Not String.IsNullOrEmpty(Id) Then
                     Dim Conversation As List(Of clsHttpOpenAIConversationMessage) = Nothing
                     If Cache.TryGetValue(Id, Conversation) Then
-                        PruneToTokenLimit(Conversation, MaxTokens)
+                        SyncLock Conversation
+                            PruneToTokenLimit(Conversation, MaxTokens)
+                        End SyncLock
                         Return Conversation
                     Else
                         Return Nothing
@@ -415,7 +434,10 @@ Public Class clsHttpOpenAIConversationsCache
                 If Not String.IsNullOrEmpty(Id) Then
                     Dim Conversation As List(Of clsHttpOpenAIConversationMessage) = Nothing
                     If Cache.TryGetValue(Id, Conversation) Then
-                        PruneToTokenLimit(Conversation, MaxTokens)
+                        SyncLock Conversation
+                            PruneToTokenLimit(Conversation, MaxTokens)
+                            Conversation = New List(Of clsHttpOpenAIConversationMessage)(Conversation)
+                        End SyncLock
                         Dim sb As New Text.StringBuilder
                         For Each Message In Conversation
                             ' Only context that is not required is written here. Required context
@@ -483,6 +505,9 @@ Public Class clsHttpOpenAIConversationsCache
                     Dim strReturn As String = ""
                     Dim Conversation As List(Of clsHttpOpenAIConversationMessage) = Nothing
                     If Cache.TryGetValue(Id, Conversation) Then
+                        SyncLock Conversation
+                            Conversation = New List(Of clsHttpOpenAIConversationMessage)(Conversation)
+                        End SyncLock
                         ' Scans from the newest entry back and takes the first question entry no
                         ' older than 5 minutes.
                         For I As Integer = Conversation.Count - 1 To 0 Step -1
@@ -527,6 +552,9 @@ Public Class clsHttpOpenAIConversationsCache
                     Dim strReturn As String = ""
                     Dim Conversation As List(Of clsHttpOpenAIConversationMessage) = Nothing
                     If Cache.TryGetValue(Id, Conversation) Then
+                        SyncLock Conversation
+                            Conversation = New List(Of clsHttpOpenAIConversationMessage)(Conversation)
+                        End SyncLock
                         For I As Integer = Conversation.Count - 1 To 0 Step -1
                             Dim this = Conversation(I)
                             If this.isContext = False Then
