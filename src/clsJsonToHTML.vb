@@ -234,8 +234,8 @@ Public Class clsJsonToHTML
                     Dim strV, strK As String
                     Dim lstCells As New List(Of String)
                     Dim lstColumnDataTypes As New List(Of String)
-                    ' With no data rows, the result is empty.
-                    If intRows < 0 Then Return ""
+                    ' With no columns, the result is empty.
+                    If intColumns < 0 Then Return ""
                     CSVColumnLengths = New List(Of Integer)
                     Dim intCellLength, intLineLength As Integer
                     ' Alignment comes from the first data row only. A numeric cell gives "R", a
@@ -346,7 +346,7 @@ Public Class clsJsonToHTML
                     strTempResult.AppendLine("  ")
                     If intRows = -1 Then
                         strTempResult.AppendLine(sbTableSeps.ToString)
-                        strTempResult.AppendLine(sbHeaderNames.ToString)
+                        strTempResult.Append(sbHeaderNames.ToString)
                         strTempResult.Append(sbTableSeps.ToString)
                     Else
                         strTempResult.AppendLine(sbTableSeps.ToString)
@@ -590,7 +590,6 @@ Public Class clsJsonToHTML
         Try
             Dim sb As New Text.StringBuilder
             sb.AppendLine("<table>")
-            sb.AppendLine("<tbody>")
             sb.AppendLine("<thead>")
             sb.AppendLine("<tr>")
 
