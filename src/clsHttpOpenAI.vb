@@ -475,7 +475,7 @@ Public Class clsHttpOpenAI
                                                 End If
                                                 Dim strVector As String = ja.StringAt(intCtr)
                                                 builder.Append(strVector)
-                                                LastEmbeddingVectors.Add(CDbl(strVector))
+                                                LastEmbeddingVectors.Add(Double.Parse(strVector, System.Globalization.CultureInfo.InvariantCulture))
                                             Next
                                         Else
                                             Return Nothing

@@ -276,7 +276,7 @@ Public Class clsKnowledgeStoreCachedItem
             If Not String.IsNullOrEmpty(EmbeddingsCommaSeparated) Then
                 Embeddings = New List(Of Double)
                 For Each val As String In EmbeddingsCommaSeparated.Split(",")
-                    Embeddings.Add(Double.Parse(val))
+                    Embeddings.Add(Double.Parse(val, System.Globalization.CultureInfo.InvariantCulture))
                     intEmbeddingsCount += 1
                 Next
             Else
@@ -432,7 +432,7 @@ End Class
 ''' calls. It is limited to 1000 entries.
 ''' </summary>
 Public Class KnowledgeStoreSearchItemCache
-    Private Shared Cache As Concurrent.ConcurrentDictionary(Of String, clsKnowledgeStoreSearchCacheItem)
+    Private Shared Cache As New Concurrent.ConcurrentDictionary(Of String, clsKnowledgeStoreSearchCacheItem)
     Private Shared ReadOnly intMaxItems As Integer = 1000
 
     Public Shared Sub Update(TitleAndTextHash As String, ThisItem As clsKnowledgeStoreItem)
