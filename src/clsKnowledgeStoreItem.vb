@@ -67,6 +67,7 @@ Public Class clsKnowledgeStoreItem
         Dim boolVectorize As Boolean
         Try
 
+            strLastError = ""
             EmbeddingsProvider = TGlobals.LocalSettings.Settings.AIProviders.AIProviderForEmbeddings
             strContent = ContentToEmbed
             If Not EmbeddingsProvider Is Nothing Then boolVectorize = True
