@@ -226,7 +226,7 @@ Public Class clsKnowledgeStoreSearch
                                                 result.AddStringAt(-1, "Text", arr.StringOf("Text"))
                                                 result.AddStringAt(-1, "Tag", strTag)
                                                 result.AddIntAt(-1, "Tokens", intTokens)
-                                                result.AddNumberAt(-1, "Similarity", objParent.Similarity.ToString)
+                                                result.AddNumberAt(-1, "Similarity", objParent.Similarity.ToString(System.Globalization.CultureInfo.InvariantCulture))
                                                 arrResults.AddObjectCopyAt(-1, result)
                                                 intTotal += intTokens
                                                 intTotalLength += intTextLength
