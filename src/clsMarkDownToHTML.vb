@@ -250,7 +250,7 @@ Public Class clsMarkDownToHTML
                     If sLine = "</div>" Then
                         i -= 1
                     End If
-                    If sLine.EndsWith("</p>") Then
+                    If sLine.EndsWith("</p>") And sLine.StartsWith("<p>") = False Then
                         i -= 1
                     End If
                     If blnIsPreformat = True Then
