@@ -113,12 +113,13 @@ Public Class clsMarkdownContents
                             strOnlyHeading = strOnlyHeading.Replace("*", "").Trim
                         Else
                             strLineLevel = ""
+                            strOnlyHeading = ""
                         End If
                         ' The "Contents" heading line is dropped and objTopic is left unchanged,
                         ' so the lines under it join the previous topic.
                         If strOnlyHeading = "Contents" Then
                             ' Ignore
-                        ElseIf strLineLevel.Length <= AutoSplitHeadingLevel And AutoSplitHeadingLevel > 0 Then
+                        ElseIf strLineLevel.Length > 0 And strLineLevel.Length <= AutoSplitHeadingLevel And AutoSplitHeadingLevel > 0 Then
                             objTopic = New clsMarkdownContentsTopic(intCount)
                             objTopic.Heading = strOnlyHeading
                             ' Level is the length of the text before the first space, e.g. "###
@@ -193,7 +194,7 @@ Public Class clsMarkdownContents
     Private Function RemoveInternalLink(Line As String) As String
         Try
             ' Define the regex pattern to match the link syntax
-            Dim pattern As String = "\[(.*?)\]\([^)]+\)"
+            Dim pattern As String = "\[([^\]]*)\]\(#[^)]*\)"
             ' Define the replacement string (which uses the captured text from the original link text)
             Dim replacement As String = "$1"
             ' Use Regex.Replace to find and replace all matches in the input string
@@ -340,11 +341,12 @@ Public Class clsMarkdownContents
 
                 For Each strLine As String In objLines
                     ' Each line is expected as "* [Desc](link) : markdown". Substring(2) drops the
-                    ' "* " marker. A line too short for this throws, and the whole export then
-                    ' returns "".
+                    ' "* " marker. Lines too short for this, or without a link before " :", are
+                    ' skipped.
+                    If strLine.Length < 2 Then Continue For
                     strLine = strLine.Substring(2)
                     intPos = strLine.IndexOf(" :")
-                    If intPos > 0 Then
+                    If intPos > 0 AndAlso strLine.Substring(0, intPos).Contains("](") Then
                         strHTML = strLine.Substring(intPos + 2).Trim
                         strLine = strLine.Substring(0, intPos).Trim
                         intPos = strLine.IndexOf("]")
@@ -550,7 +552,7 @@ Public Class clsMarkdownContents
                 ' "send email", and "---" becomes " - ". Substring(1) drops the leading "#" or
                 ' "/". Example and getting-started links are returned unchanged.
                 Link = Link.Replace(AppHelpPage, "").Replace(SupportWikiLink, "").Replace("---", " | ").Replace("-", " ").Replace(" | ", " - ")
-                Link = Link.Substring(1)
+                If Link.StartsWith("#") OrElse Link.StartsWith("/") Then Link = Link.Substring(1)
             End If
             Return Link
         End Get
