@@ -547,7 +547,7 @@ Public Class clsMessage
                 'Margin
                 If Margin > 0 Then marginstring = $";margin:{Margin}px;"
 
-                Return $"<html><head><title>{Subject.HTMLEncode}</title></head><body style='font-family: Consolas, 'Courier New', Courier, monospace{marginstring}'>{BodyPlainText.PlainTextToHTML(False)}</body></html>"
+                Return $"<html><head><title>{Subject.HTMLEncode}</title></head><body style='font-family: Consolas, ""Courier New"", Courier, monospace{marginstring}'>{BodyPlainText.PlainTextToHTML(False)}</body></html>"
 
             Catch
                 Return ""
@@ -1084,8 +1084,8 @@ Public Class clsMessage
     End Function
     <JsonIgnore> ReadOnly Property BodyLinesCount As Integer
         Get
-            If strBodyLines Is Nothing And Me.BodyPlainText.Length > 0 Then
-                SplitBody()
+            If strBodyLines Is Nothing And Me.BodyPlainText.Length > 0 Then SplitBody()
+            If Not strBodyLines Is Nothing Then
                 Return strBodyLines.Count
             Else
                 Return 0
@@ -1868,7 +1868,7 @@ Public Class clsMessage
                 ' The original extension is added when the new name does not end with it: RenameTo
                 ' "x.txt" for "a.pdf" gives "x.txt.pdf".
                 If strNewFile.Length = 0 Then
-                    strNewFile = $"{OriginalFileName}{ext}"
+                    strNewFile = If(ext.Length > 0, $"{OriginalFileName}.{ext}", OriginalFileName)
                 ElseIf Not strNewFile.ToLower.EndsWith($".{ext.ToLower}") Then
                     strNewFile &= $".{ext}"
                 End If
