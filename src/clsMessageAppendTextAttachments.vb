@@ -164,7 +164,7 @@ Public Class clsMessageAppendTextAttachments
             If sb.Length > 0 Then
                 ' The new text is added to the existing plain body, with a CRLF between the
                 ' two when the body is non-empty.
-                Dim strBody As String = EML.GetPlainTextBody.NormalizeLineEndingsCrlf
+                Dim strBody As String = PlainTextBody.NormalizeLineEndingsCrlf
                 If String.IsNullOrEmpty(strBody) = True Then
                     strBody = ""
                 ElseIf strBody.Length > 0 Then
