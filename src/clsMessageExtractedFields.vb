@@ -1,5 +1,6 @@
 Imports System.Collections.Concurrent
 Imports System.Threading
+Imports System.Globalization
 Imports Newtonsoft.Json
 Imports LiteDB
 
@@ -49,8 +50,7 @@ Public Class clsMessageExtractedFields
             If Not Items.ContainsKey(ThisField.Name.ToLower) Then
                 If Items.TryAdd(ThisField.Name.ToLower, ThisField) Then
                     ' Indexes are given out in add order, starting at 0.
-                    ThisField.Index = intCount
-                    Interlocked.Increment(intCount)
+                    ThisField.Index = Interlocked.Increment(intCount) - 1
                     Return ThisField
                 Else
                     ' Another thread added the same name between the check and TryAdd.
@@ -78,7 +78,10 @@ Public Class clsMessageExtractedFields
             If Items.ContainsKey(FieldName.ToLower) Then
                 Dim tValue As clsMessageExtractedField = Nothing
                 If Items.TryRemove(FieldName.ToLower, tValue) Then
-                    ' Other fields keep their Index values after a removal.
+                    ' Fields added after the removed one move down one Index, so Indexes stay contiguous.
+                    For Each ThisKey As KeyValuePair(Of String, clsMessageExtractedField) In Items
+                        If ThisKey.Value.Index > tValue.Index Then ThisKey.Value.Index -= 1
+                    Next
                     Interlocked.Decrement(intCount)
                     If intCount < 0 Then intCount = 0
                     Return True
@@ -180,15 +183,16 @@ Public Class clsMessageExtractedFields
                         Case ExtractFieldType.TypeDateTime, ExtractFieldType.TypeDate
                             tJson.AddStringAt(-1, sFieldName, ThisField.Value.DateFromString.DateAndTimeStringJsonFormat)
                         Case ExtractFieldType.TypeDecimal
-                            tJson.AddNumberAt(-1, sFieldName, ThisField.Value.DecimalFromString.ToString)
+                            tJson.AddNumberAt(-1, sFieldName, ThisField.Value.DecimalFromString.ToString(CultureInfo.InvariantCulture))
                         Case ExtractFieldType.TypeSmallInt, ExtractFieldType.TypeInteger
                             tJson.AddNumberAt(-1, sFieldName, ThisField.Value.IntFromString.ToString)
                         Case ExtractFieldType.TypeSingle, ExtractFieldType.TypeDouble
-                            tJson.AddNumberAt(-1, sFieldName, ThisField.Value.DblFromString.ToString)
+                            tJson.AddNumberAt(-1, sFieldName, ThisField.Value.DblFromString.ToString(CultureInfo.InvariantCulture))
                         Case ExtractFieldType.TypeNumeric
+                            Dim decValue As Decimal
                             If ThisField.Value.Length > 0 Then
-                                If IsNumeric(ThisField.Value) Then
-                                    tJson.AddNumberAt(-1, sFieldName, ThisField.Value)
+                                If Decimal.TryParse(ThisField.Value, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, decValue) Then
+                                    tJson.AddNumberAt(-1, sFieldName, decValue.ToString(CultureInfo.InvariantCulture))
                                 Else
                                     tJson.AddNumberAt(-1, sFieldName, "0")
                                 End If
