@@ -85,7 +85,7 @@ Public Class clsMessageListActionHolder
     Public Function Insert(WithValues As clsTableData, Index As Integer) As Boolean
         Try
             If WithValues IsNot Nothing Then
-                Index = IndexNumber(Index)
+                Index = Math.Max(IndexNumber(Index), 0)
                 Dim MyValue As String
                 Dim MyList As New List(Of String)
                 For i As Integer = 0 To WithValues.RowCount - 1
