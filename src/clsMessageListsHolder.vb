@@ -20,7 +20,7 @@ Public Class clsMessageListsHolder
             Dim ThisList As clsMessageListActionHolder = GetList(Name)
             If ThisList Is Nothing Then
                 ThisList = New clsMessageListActionHolder(WithType, Unique)
-                Lists.TryAdd(Name, ThisList)
+                ThisList = Lists.GetOrAdd(Name, ThisList)
             Else
                 ' An existing list is cleared and reused, so it keeps the WithType and Unique it
                 ' was first created with.
@@ -28,8 +28,10 @@ Public Class clsMessageListsHolder
             End If
 
             ' Table values go in before the text lines, so they come first in the list.
-            ThisList.Append(WithValues)
-            If Not String.IsNullOrEmpty(WithLines) Then ThisList.AppendLines(WithLines)
+            If Not ThisList.Append(WithValues) OrElse (Not String.IsNullOrEmpty(WithLines) AndAlso Not ThisList.AppendLines(WithLines)) Then
+                LastError = ThisList.LastError
+                Return False
+            End If
             Return True
         Catch
             LastError = Err.Description
