@@ -14,6 +14,9 @@ Public Class clsMessageRecipient
             Try
                 If Name.Length > 0 And Email.Length > 0 Then
                     'both
+                    If Name.Contains(",") OrElse Name.Contains(";") Then
+                        Return String.Format("""{0}"" <{1}>", Name, Email)
+                    End If
                     Return String.Format("{0} <{1}>", Name, Email)
                 ElseIf Email.Length > 0 Then
                     'Email Only
@@ -380,13 +383,13 @@ Public Class clsMessageRecipients
             ' Each replacement works on the result of the one before and also matches the end of
             ' longer words. Colon-ended text not listed here stays in the prefix and so in the
             ' key.
+            Prefix = Prefix.Replace("tr:", "")
             Prefix = Prefix.Replace("r:", "")
             Prefix = Prefix.Replace("ref:", "")
             Prefix = Prefix.Replace("res:", "")
             Prefix = Prefix.Replace("rv:", "")
             Prefix = Prefix.Replace("sv:", "")   'Swedish
             Prefix = Prefix.Replace("fyi:", "")
-            Prefix = Prefix.Replace("tr:", "")
             Prefix = Prefix.Replace("wg:", "")
 
             Prefix = Prefix.Replace("enc:", "")
