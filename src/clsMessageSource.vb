@@ -599,7 +599,7 @@ Public Class clsMessageSource
                 StringOutput.AppendLine(String.Format("   <td>{0}</td>", ProcessInfo.MessagesToday))
                 StringOutput.AppendLine(String.Format("   <td>{0}</td>", ProcessInfo.BytesReceived.FormatFileSize))
                 StringOutput.AppendLine(String.Format("   <td>{0}</td>", ProcessInfo.ErrorsCount))
-                StringOutput.AppendLine(String.Format("   <td>{0}</td>", ProcessInfo.LastError))
+                StringOutput.AppendLine(String.Format("   <td>{0}</td>", ProcessInfo.LastError.HTMLEncode))
                 StringOutput.AppendLine("  </tr>")
                 Return StringOutput.ToString
             Catch
