@@ -11,6 +11,7 @@ Public Class clsAutomationProcessInfo
 	Private intErrors As Long
 	Private intTotal As Long
 	Private intUpdated As Long
+	Private intUpdatedSeen As Long
 
 	Public Property LastError As String = ""
 
@@ -125,12 +126,13 @@ Public Class clsAutomationProcessInfo
 	End Property
 
 	''' <summary>
-	''' True while any change has been counted since the last reset. Setting False clears the
-	''' count to 0; setting True adds one change.
+	''' True while any change has been counted since the last reset. Setting False removes the
+	''' changes seen by the last read; setting True adds one change.
 	''' </summary>
 	Public Property MessageStatsUpdated() As Boolean
 		Get
-			If intUpdated > 0 Then
+			intUpdatedSeen = intUpdated
+			If intUpdatedSeen > 0 Then
 				Return True
 			Else
 				Return False
@@ -138,7 +140,7 @@ Public Class clsAutomationProcessInfo
 		End Get
 		Set(ByVal value As Boolean)
 			If value = False Then
-				Threading.Interlocked.Exchange(intUpdated, 0)
+				Threading.Interlocked.Add(intUpdated, -Threading.Interlocked.Exchange(intUpdatedSeen, 0))
 			Else
 				Threading.Interlocked.Increment(intUpdated)
 			End If

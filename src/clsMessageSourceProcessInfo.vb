@@ -118,19 +118,21 @@ Public Class clsMessageSourceProcessInfo
     Public Property MessageStatsUpdated As Boolean
         Get
             ' True after any change since the last reset.
-            If intUpdated > 0 Then Return True Else Return False
+            intUpdatedSeen = intUpdated
+            If intUpdatedSeen > 0 Then Return True Else Return False
         End Get
         Set(value As Boolean)
             If Not value Then
-                ' False resets the change count. True adds one change, so the next poll reports an
-                ' update.
-                Interlocked.Exchange(intUpdated, 0)
+                ' False removes the changes seen by the last poll. True adds one change, so the next
+                ' poll reports an update.
+                Interlocked.Add(intUpdated, -Interlocked.Exchange(intUpdatedSeen, 0))
             Else
                 Interlocked.Increment(intUpdated)
             End If
         End Set
     End Property
     Private intUpdated As Integer
+    Private intUpdatedSeen As Integer
 
     ''' <summary>
     ''' Clear zeroes the counters but marks them updated, so the zeroed values still get published.

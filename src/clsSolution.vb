@@ -109,13 +109,14 @@ Public Class clsSolution
 
     ''' <summary>
     ''' This works as a counter rather than a flag. Each True set increments it atomically and False
-    ''' resets it to zero, so concurrent writers can't lose a True. The getter reports True while
+    ''' removes the changes seen by the last read, so concurrent writers can't lose a True. The getter reports True while
     ''' the count is above zero.
     ''' </summary>
     <JsonIgnore, BsonIgnore>
     Public Property MessageStatsUpdated As Boolean
         Get
-            If intUpdated > 0 Then
+            intUpdatedSeen = intUpdated
+            If intUpdatedSeen > 0 Then
                 Return True
             Else
                 Return False
@@ -125,11 +126,12 @@ Public Class clsSolution
             If value = True Then
                 Threading.Interlocked.Increment(intUpdated)
             Else
-                Threading.Interlocked.Exchange(intUpdated, 0)
+                Threading.Interlocked.Add(intUpdated, -Threading.Interlocked.Exchange(intUpdatedSeen, 0))
             End If
         End Set
     End Property
     Private intUpdated As Long
+    Private intUpdatedSeen As Long
 
     <Browsable(False)>
     <JsonIgnore, BsonIgnore>
