@@ -234,7 +234,7 @@ Public Class clsMessageSourceTypeGraphDelta
                 Case GraphDeltaResource.ChatMessages
                     Dim ExtractAction As clsActionExtractField = ExtractedField(ThisAutomation, "id", "id")
                     ExtractAction.HelperMessage = SampleTeamsJson
-                    Call ExtractedField(ThisAutomation, "messagetype", "messageType")
+                    Call ExtractedField(ThisAutomation, "messageType", "messageType")
                     Call ExtractedField(ThisAutomation, "createdDateTime", "createdDateTime", True)
                     Call ExtractedField(ThisAutomation, "lastModifiedDateTime", "lastModifiedDateTime", True)
                     Call ExtractedField(ThisAutomation, "deletedDateTime", "deletedDateTime", True)
