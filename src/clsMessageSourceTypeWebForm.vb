@@ -270,8 +270,8 @@ Public Class clsMessageSourceTypeWebForm
                 strAfterId = objA._id
             End If
 
-            ' First is cleared after the first survey field whatever its type, so only that
-            ' field can carry the sample JSON.
+            ' First is cleared after the first extracted survey field, so only that field can
+            ' carry the sample JSON.
             Dim First As Boolean = True
             For Each loopF In SurveyFields
                 ' Label and File fields have no extractable value. This test is
@@ -283,8 +283,8 @@ Public Class clsMessageSourceTypeWebForm
                         ' the next field goes after the last one that succeeded.
                         strAfterId = objF._id
                     End If
+                    First = False
                 End If
-                First = False
             Next
 
             ' These steps are added only for a new automation, so re-running does not add
