@@ -166,6 +166,7 @@ Public Class clsMetaPackager
             Next
         Catch ex As Exception
             ExportError("LoadMessageSources")
+            Throw
         End Try
     End Sub
     Private Sub LoadAutomations(ByVal DB As LiteDatabase, ByVal ThisSolution As clsSolution)
@@ -181,6 +182,7 @@ Public Class clsMetaPackager
 
         Catch ex As Exception
             ExportError("LoadAutomations")
+            Throw
         End Try
     End Sub
     Private Function SaveSolution(ByVal ThisSolution As clsSolution, Optional CollectionName As String = "Solutions") As Boolean
