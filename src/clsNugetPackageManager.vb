@@ -70,7 +70,10 @@ Public Class clsNugetPackageManager
         Get
             Try
                 strLastError = ""
-                If Not String.IsNullOrEmpty(SourceUrl) Then strSourceUrl = SourceUrl
+                If Not String.IsNullOrEmpty(SourceUrl) AndAlso SourceUrl <> strSourceUrl Then
+                    strSourceUrl = SourceUrl
+                    EndPoints = Nothing
+                End If
                 Dim strSearchQueryService As String = GetEndPointURL("SearchQueryService")
                 If strSearchQueryService.Length = 0 Then
                     strLastError = "No endpoint"
