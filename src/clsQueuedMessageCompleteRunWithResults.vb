@@ -69,7 +69,7 @@ Public Class clsQueuedMessageCompleteRunWithResults
                     Else
                         'Dependent on content type and size restrictions as to whether we return or not a full file path
                         If fileOK AndAlso Me.AutomationSuccess AndAlso Me.AutomationReturnValue.Trim.CheckFileExists Then
-                            Dim path = Me.AutomationReturnValue
+                            Dim path = Me.AutomationReturnValue.Trim
                             If path.GetFileLen() > maxLength Then
                                 ' Content type is left unchanged, so the message goes out with
                                 ' the prior type.
