@@ -134,7 +134,7 @@ Public Class clsQueuedMessageNew
                     ' Attachments are kept when text attachments are to be appended to the body.
                     If ThisMessageSource.DropAttachments And Not ThisMessageSource.AppendTextAttachmentsToBody Then .DropAttachments() : NeedsUpdate = True
                 End If
-                If .NumAttachments > 0 Or .NumRelatedItems > 0 Then NeedsUpdate = .ApplyFixups("FixRelated")
+                If .NumAttachments > 0 Or .NumRelatedItems > 0 Then NeedsUpdate = .ApplyFixups("FixRelated") OrElse NeedsUpdate
                 For A = 0 To .NumAttachments - 1
                     Name = BlankStringIfNull(.GetAttachmentFilename(A))
                     ct = BlankStringIfNull(.GetAttachmentContentType(A))
@@ -143,6 +143,7 @@ Public Class clsQueuedMessageNew
                         ' and then the original entry is removed.
                         .AddDataAttachment2(Name, .GetAttachmentData(A), "application/pdf")
                         .DropSingleAttachment(A)
+                        A -= 1
                         NeedsUpdate = True
                     End If
                 Next
