@@ -186,6 +186,17 @@ Public Class clsServerAPIPaths
                 Try
                     ' Invalid JSON leaves an empty collection rather than failing construction.
                     Me.Paths = JsonConvert.DeserializeObject(Of ConcurrentDictionary(Of String, clsServerAPIPath))(json)
+                    ' Loaded paths are rebuilt with the collection's local flag.
+                    For Each Key As String In Me.Paths.Keys
+                        Dim Loaded As clsServerAPIPath = Me.Paths(Key)
+                        Dim APIPath As New clsServerAPIPath(blnLocal)
+                        APIPath.InstanceId = Loaded.InstanceId
+                        APIPath.MessageSourceId = Loaded.MessageSourceId
+                        APIPath.Path = Loaded.Path
+                        APIPath.PageName = Loaded.PageName
+                        APIPath.DateCreated = Loaded.DateCreated
+                        Me.Paths(Key) = APIPath
+                    Next
                 Catch
                     Me.Paths = New ConcurrentDictionary(Of String, clsServerAPIPath)
                 End Try
