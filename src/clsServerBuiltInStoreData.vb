@@ -730,10 +730,13 @@ Public Class clsServerBuiltInStoreData
                         End If
                     End If
                 Next
-                ' String.Replace swaps every occurrence of the original select-list text
-                ' anywhere in the statement, not only in the select list. The rebuilt list is
-                ' joined with "," and no spaces.
-                If rewrite Then SQL = SQL.Replace(fromSelect, String.Join(",", columnNames))
+                ' Only the original select-list text just before the first " from " is
+                ' replaced. The rebuilt list is joined with "," and no spaces.
+                If rewrite Then
+                    Dim fromPos As Integer = SQL.IndexOf(" from ", StringComparison.OrdinalIgnoreCase)
+                    Dim listPos As Integer = SQL.LastIndexOf(fromSelect, fromPos - 1)
+                    If listPos <> -1 Then SQL = String.Concat(SQL.Substring(0, listPos), String.Join(",", columnNames), SQL.Substring(listPos + fromSelect.Length))
+                End If
             End If
 
             Return SQL
@@ -879,6 +882,7 @@ Public Class clsServerBuiltInStoreData
                             If Not IsLocal Then KillFile(Settings.LocalPath)
                         Catch
                             Result.ErrorMessage = $"Save file to embedded database {Settings.NameAndCollection} failed. {Err.Description}"
+                            If Not IsLocal Then KillFile(Settings.LocalPath)
                         End Try
                     Case "getbinary" 'internal use only for agent store picture transfers
                         If Settings.StorePath.Length > 0 Then
