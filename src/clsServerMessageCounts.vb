@@ -9,25 +9,30 @@ Public Class clsServerMessageCounts
     Private Class clsServerMessageCountItem
         Public Property AutomationId As String
         Public Property FolderId As String
-        Public Property Count As Long
+        Private _Count As Long
+        Public ReadOnly Property Count As Long
+            Get
+                Return Interlocked.Read(_Count)
+            End Get
+        End Property
         Private intChanges As Long
         Public Sub Increment()
-            Interlocked.Increment(Count)
+            Interlocked.Increment(_Count)
             Interlocked.Increment(intChanges)
         End Sub
         Public Sub SetValue(Amount As Long)
-            Interlocked.Exchange(Count, Amount)
+            Interlocked.Exchange(_Count, Amount)
             Interlocked.Increment(intChanges)
         End Sub
         Public Sub Add(Amount As Long)
-            Interlocked.Add(Count, Amount)
+            Interlocked.Add(_Count, Amount)
             Interlocked.Increment(intChanges)
         End Sub
         Public Sub Subtract(Amount As Long)
-            Interlocked.Add(Count, 0 - Amount)
+            Interlocked.Add(_Count, 0 - Amount)
             Interlocked.Increment(intChanges)
             ' Clamps after subtracting, so a count of 3 minus 5 ends at 0 rather than -2.
-            If Interlocked.Read(Count) < 0 Then Interlocked.Exchange(Count, 0)
+            If Interlocked.Read(_Count) < 0 Then Interlocked.Exchange(_Count, 0)
         End Sub
         ''' <summary>
         ''' True after any change, even setting the same value again.
@@ -99,8 +104,7 @@ Public Class clsServerMessageCounts
                 i = New clsServerMessageCountItem
                 i.AutomationId = AutomationId
                 i.FolderId = FolderId
-                i.SetValue(0)
-                Ids.TryAdd(AutomationId & FolderId, i)
+                Ids.GetOrAdd(AutomationId & FolderId, i).SetValue(0)
             End If
         Catch
             TGlobals.SystemError("clsServerMessageCounts.Clear", "")
@@ -129,8 +133,7 @@ Public Class clsServerMessageCounts
                 i = New clsServerMessageCountItem
                 i.AutomationId = AutomationId
                 i.FolderId = FolderId
-                i.SetValue(value)
-                Ids.TryAdd(AutomationId & FolderId, i)
+                Ids.GetOrAdd(AutomationId & FolderId, i).SetValue(value)
             End If
         End Set
     End Property
@@ -153,8 +156,7 @@ Public Class clsServerMessageCounts
                 j = New clsServerMessageCountItem
                 j.AutomationId = AutomationId
                 j.FolderId = ToFolderId
-                j.SetValue(Messages)
-                Ids.TryAdd(AutomationId & ToFolderId, j)
+                Ids.GetOrAdd(AutomationId & ToFolderId, j).Add(Messages)
             End If
         Catch
             TGlobals.SystemError("clsServerMessageCounts.Move", "")
@@ -171,8 +173,7 @@ Public Class clsServerMessageCounts
                 i = New clsServerMessageCountItem
                 i.AutomationId = AutomationId
                 i.FolderId = FolderId
-                i.Increment()
-                Ids.TryAdd(AutomationId & FolderId, i)
+                Ids.GetOrAdd(AutomationId & FolderId, i).Increment()
             End If
         Catch
             TGlobals.SystemError("clsServerMessageCounts.Increment", "")
