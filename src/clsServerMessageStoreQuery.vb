@@ -217,8 +217,10 @@ Public Class clsServerMessageStoreQuery
             If Count > 0 Then
                 ' For example, 2500 rows at 1000 per page gives 2 + 1 = 3 pages. A Count of zero
                 ' or less gives 0.
-                Dim i As Integer = Count \ RowsPerPage
-                Return i + 1
+                Dim intRows As Integer = If(RowsPerPage > 0, RowsPerPage, 1000)
+                Dim i As Integer = Count \ intRows
+                If Count Mod intRows > 0 Then i += 1
+                Return i
             Else
                 Return 0
             End If
@@ -372,6 +374,7 @@ Public Class clsServerMessageStoreQuery
                     End If
                 Next
             End If
+            If wstrCMD.Length = 0 Then wstrCMD.Append("1=1")
             ' Count and delete statements get no ordering or paging, so a delete removes every
             ' matching row.
             If Not IsCount And Not IsDelete Then
@@ -423,7 +426,7 @@ Public Class clsServerMessageStoreQuery
             If SelectedFromDate <> Nothing Or SelectedToDate <> Nothing Then
                 If SelectedFromDate = Nothing Then SelectedFromDate = #1/1/1900#
                 If SelectedToDate = Nothing Then SelectedToDate = #12/31/2200#
-                If FromDate = SelectedFromDate And ToDate = SelectedToDate Then Return False
+                If FromDate = SelectedFromDate.Date And ToDate = SelectedToDate.EndOfDay Then Return False
                 FromDate = SelectedFromDate.Date
                 ToDate = SelectedToDate.EndOfDay
                 Return True
