@@ -150,7 +150,9 @@ Public Class clsServerMessageStoreSearchQuery
                 Return False
 
             ElseIf SearchText.ContainsCaseInsensitive("<script") Or
+                   SearchSubject.ContainsCaseInsensitive("<script") Or
                    SearchFromAddress.ContainsCaseInsensitive("<script") Or
+                   SearchToAddress.ContainsCaseInsensitive("<script") Or
                    SearchTextReturnValue.ContainsCaseInsensitive("<script") Then
                 Return False
 
