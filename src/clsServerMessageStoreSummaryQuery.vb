@@ -42,7 +42,7 @@ Public Class clsServerMessageStoreSummaryQuery
 			Dim TrueFalse As String
 
 			SQLText.Append("SELECT MessageSize,AutomationId,AutomationSuccess,AutomationDate,AutomationExecutionTime ")
-			SQLText.Append("FROM MessageStore WHERE ")
+			SQLText.Append("FROM MessageStore ")
 
 			If Not String.IsNullOrEmpty(SolutionId) Then
 				SQLWhere.Append("SolutionId=@SolutionId")
@@ -87,7 +87,7 @@ Public Class clsServerMessageStoreSummaryQuery
 				SQLWhere.Append($"(Subject {TrueFalse} @SearchText OR SentFrom {TrueFalse} @SearchText OR SentTo {TrueFalse} @SearchText OR AutomationReturnValue {TrueFalse} @SearchText)")
 			End If
 
-			SQLText.Append(SQLWhere.ToString)
+			If SQLWhere.Length > 0 Then SQLText.Append("WHERE " & SQLWhere.ToString)
 			SQLText.Append(" ORDER BY Id")
 
 			Return SQLText.ToString
