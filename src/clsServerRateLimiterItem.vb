@@ -24,7 +24,9 @@ Public Class clsServerRateLimiterItem
     ''' and 11:00:00 fall in different windows, so all three counts restart at 1.
     ''' </summary>
     Public Sub Increment()
+        SyncLock objLock
         Try
+            Dim dtePrevious As Date = dteLastRequest
             dteLastRequest = Now
             intThisHour = dteLastRequest.Hour
             intThisMinute = dteLastRequest.Minute
@@ -50,7 +52,7 @@ Public Class clsServerRateLimiterItem
                 Interlocked.Exchange(lngLastMinuteRequests, 1) 
             End If
 
-            If intThisSecond = intLastSecond Then
+            If intThisSecond = intLastSecond AndAlso dteLastRequest.Subtract(dtePrevious).TotalSeconds < 1 Then
                 'The second is the same, increment the second count
                 Interlocked.Increment(lngLastSecondRequests) 
             Else
@@ -61,6 +63,7 @@ Public Class clsServerRateLimiterItem
         Catch
 
         End Try
+        End SyncLock
 
     End Sub
     Public ReadOnly Property LastHourRequests As Long
@@ -105,5 +108,6 @@ Public Class clsServerRateLimiterItem
     Private intThisHour As Integer
     Private intThisMinute As Integer
     Private intThisSecond As Integer
+    Private ReadOnly objLock As New Object
 #End Region
 End Class
