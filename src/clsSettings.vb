@@ -929,8 +929,9 @@ Public Class clsSettings
 	<LiteDB.BsonIgnoreAttribute> <Newtonsoft.Json.JsonIgnoreAttribute> Public ReadOnly Property TimeForDailyMaintenance As Boolean
 		Get
 			Try
-				intHour = Microsoft.VisualBasic.Now.Hour
-				intMinute = Microsoft.VisualBasic.Now.Minute
+				Dim dteNow As DateTime = Microsoft.VisualBasic.Now
+				Dim intHour As Integer = dteNow.Hour
+				Dim intMinute As Integer = dteNow.Minute
 				
 				If Me.dteDailyMaintenceTimes IsNot Nothing Then
 					For Each dteTime As DateTime In Me.dteDailyMaintenceTimes
