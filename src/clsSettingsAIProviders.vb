@@ -376,7 +376,7 @@ Public Class clsSettingAIProvider
     End Function
     ''' <summary>
     ''' The name match is case-insensitive. An unknown name on OpenAI, Grok or Gemini returns the
-    ''' provider default model rather than the requested name, and appends it to Models. Other
+    ''' provider default model rather than the requested name, and appends it to Models if absent. Other
     ''' providers get a new 128000-token model with the requested name that is not added to the
     ''' list.
     ''' </summary>
@@ -391,15 +391,15 @@ Public Class clsSettingAIProvider
                 Select Case Provider
                     Case AIProviderType.OpenAI
                         Dim data = OpenAIDefaultModel
-                        Models.Add(data)
+                        If Not Models.Exists(Function(m) m.Name.ToLower = data.Name.ToLower) Then Models.Add(data)
                         Return data
                     Case AIProviderType.Grok
                         Dim data = GrokAIDefaultModel
-                        Models.Add(data)
+                        If Not Models.Exists(Function(m) m.Name.ToLower = data.Name.ToLower) Then Models.Add(data)
                         Return data
                     Case AIProviderType.Gemini
                         Dim data = GeminiDefaultModel
-                        Models.Add(data)
+                        If Not Models.Exists(Function(m) m.Name.ToLower = data.Name.ToLower) Then Models.Add(data)
                         Return data
                     Case Else
                         Dim data As New clsSettingsAIModel
@@ -517,7 +517,7 @@ Public Class clsSettingAIProvider
                 If Not res.EndsWith("/v1/") Then res += "v1/"
                 Return res
             Catch
-                Return EndPoint
+                Return ""
             End Try
         End Get
     End Property
