@@ -144,12 +144,16 @@ Public Class clsSettingsSecret
 						json.UpdateString("tenant_id", value.Azure_TenantId)
 						json.UpdateString("client_id", value.Azure_ClientId)
 						json.UpdateString("client_secret", value.Azure_ClientSecret)
-						secrets.UpdateSecretJson(AzureBootStrap, json)
+						If secrets.UpdateSecretJson(AzureBootStrap, json) = False Then
+							strLastError = secrets.LastErrorText.ExtractChilkatError
+						End If
 					Case 2
 						json.UpdateString("awsRegion", value.AWS_Region)
 						json.UpdateString("awsAccessKey", value.AWS_AccessKey)
 						json.UpdateString("awsSecretKey", value.AWS_SecretKey)
-						secrets.UpdateSecretJson(AWSBootStrap, json)
+						If secrets.UpdateSecretJson(AWSBootStrap, json) = False Then
+							strLastError = secrets.LastErrorText.ExtractChilkatError
+						End If
 				End Select
 			Catch
 				strLastError = Err.Description
@@ -259,6 +263,8 @@ Public Class clsSettingsSecret
 			If secrets IsNot Nothing Then
 				If secrets.DeleteSecret(Json) = False Then
 					strLastError = secrets.LastErrorText.ExtractChilkatError
+				Else
+					SecureStringSecret = Nothing
 				End If
 			End If
 		Catch
