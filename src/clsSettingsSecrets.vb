@@ -176,7 +176,7 @@ Public Class clsSettingsSecrets
                     For Each S In L
                         Dim CurrentSecret = SecretForName(S.Name)
                         If CurrentSecret IsNot Nothing Then
-                            SolvedSecrets.Add(S.Name)
+                            SolvedSecrets.Add(CurrentSecret.Name)
                             CurrentSecret.SecretServerSide = S.Value
                         End If
                     Next
