@@ -261,7 +261,7 @@ Public Class clsSignatureParsing
 			End If
 
 			If intPos <> -1 Then
-				BodyPlainText = BodyPlainText.Substring(0, intPos - 1)
+				BodyPlainText = BodyPlainText.Substring(0, intPos)
 			End If
 
 			Dim strHold As String
@@ -1441,7 +1441,7 @@ Public Class clsSignatureParsing
 				If Not blnJustAddress Then blnInvalid = IsIgnoreBlockForNameOrAddress(Block)
 				If Not blnInvalid Then
 					strCompanyName = TrimToCompanySuffex(Block)
-					strCompanyName = TrimAfterCompanyPrefixPhrases(Block)
+					strCompanyName = TrimAfterCompanyPrefixPhrases(strCompanyName)
 
 					Tokens = Tokenize(strCompanyName)
 
@@ -1774,7 +1774,7 @@ Public Class clsSignatureParsing
 
 			intAddress = PostList.Count - 1
 
-			If Signature.Country.Length = 0 Or Signature.State.Length = 0 Then
+			If (Signature.Country.Length = 0 Or Signature.State.Length = 0) AndAlso PostList.Count > 0 Then
 				'Loop from the end and search for country or state
 				intAddress = PostList.Count - 1
 				' Walks the comma-separated parts from the last one back, looking for a
@@ -1835,7 +1835,7 @@ Public Class clsSignatureParsing
 					End If
 					intAddress -= 1
 
-				Loop Until intAddress = 0 Or intAddressFound > 0
+				Loop Until intAddress <= 0 Or intAddressFound > 0
 
 
 				' Parts after the one holding the country or state are dropped. Example: six
@@ -1845,7 +1845,7 @@ Public Class clsSignatureParsing
 					PostList(intAddressFound) = strLine
 					Dim intDiff = PostList.Count - 1
 					intAddressFound += 1
-					If intAddressFound < intDiff Then
+					If intAddressFound <= intDiff Then
 						Dim intDiff2 = intDiff - intAddressFound
 						PostList.RemoveRange(intAddressFound, intDiff2 + 1)
 					End If
@@ -1862,7 +1862,7 @@ Public Class clsSignatureParsing
 
 			PostAddress = New List(Of String)
 
-			If intAddress = 0 Then Exit Sub
+			If intAddress <= 0 Then Exit Sub
 			blnTrimBlank = True
 
 			' Second pass, again from the end. Lines are collected until one holds a word that
@@ -3010,8 +3010,8 @@ Public Class clsSignatureParsing
 			' line breaks. The marker text must not occur in real mail.
 			Dim FooterHtml As String = BodyHtml.Replace("<br>", strHold)
 
-			If FooterHtml.Contains("<br/>") Then FooterHtml = BodyHtml.Replace("<br/>", strHold)
-			If FooterHtml.Contains("<br />") Then FooterHtml = BodyHtml.Replace("<br />", strHold)
+			If FooterHtml.Contains("<br/>") Then FooterHtml = FooterHtml.Replace("<br/>", strHold)
+			If FooterHtml.Contains("<br />") Then FooterHtml = FooterHtml.Replace("<br />", strHold)
 
 			strHTML = FooterHtml.HTMLToXML(False, False, True, "", True, False)
 
