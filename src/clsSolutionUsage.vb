@@ -22,35 +22,24 @@ Public Class clsSolutionUsage
     Public Property LastError As String = ""
 
     Public Sub IncMessagesIn()
-        Dim x As Integer = Me.MessagesIn
-        Interlocked.Increment(x)
-        Me.MessagesIn = x
+        Interlocked.Increment(_MessagesIn)
         Me.MessagesInLast = Now.ToUniversalTime
     End Sub
 
     Public Sub IncMessagesCompleted()
-        Dim x As Integer = Me.MessagesCompleted
-        Interlocked.Increment(x)
-        Me.MessagesCompleted = x
+        Interlocked.Increment(_MessagesCompleted)
         Me.MessagesCompletedLast = Now.ToUniversalTime
     End Sub
     Public Sub IncMessagesFailed()
-        Dim x As Integer = Me.MessagesFailed
-        Interlocked.Increment(x)
-        Me.MessagesFailed = x
+        Interlocked.Increment(_MessagesFailed)
         Me.MessagesFailedLast = Now.ToUniversalTime
     End Sub
     Public Sub IncMessageStoreWebView()
-        Dim x As Integer = Me.WebMessageStoreViewCount
-        Interlocked.Increment(x)
-        Me.WebMessageStoreViewCount = x
-
+        Interlocked.Increment(_WebMessageStoreViewCount)
     End Sub
     Public Sub IncBytesReceived(ByVal Bytes As Long)
-        Dim x As Long = Me.BytesIn
         ' A negative Bytes lowers the total.
-        Interlocked.Add(x, Bytes)
-        Me.BytesIn = x
+        Interlocked.Add(_BytesIn, Bytes)
     End Sub
 
     Public Sub New()
