@@ -1,6 +1,6 @@
 Imports Newtonsoft.Json
 ''' <summary>
-''' Holds a string only in encrypted form. SecureValue is the serialized member.
+''' Holds a string only in encrypted form. SecureValue is the name of the serialized member.
 ''' </summary>
 Public Class clsStringSecure
     Private strValue As String = ""
@@ -8,6 +8,7 @@ Public Class clsStringSecure
     ''' The setter takes plain text and stores ciphertext. The getter returns that ciphertext, so
     ''' reading SecureValue does not give back what was assigned.
     ''' </summary>
+    <JsonIgnore>
     Public Property SecureValue As String
         Get
             Return strValue
@@ -18,6 +19,16 @@ Public Class clsStringSecure
             Else
                 strValue = ""
             End If
+        End Set
+    End Property
+
+    <JsonProperty("SecureValue")>
+    Private Property SecureValueStored As String
+        Get
+            Return strValue
+        End Get
+        Set(value As String)
+            strValue = If(value, "")
         End Set
     End Property
 
