@@ -212,11 +212,18 @@ Public Class clsTextFilter
                         InSequence = True
                         cc += [cchar]
                     Case Else
-                        If InSequence Then Exit For
+                        If InSequence Then
+                            If cc.Length > 13 AndAlso TrimCreditCard(cc).Length < 14 Then
+                                cc = ""
+                                InSequence = False
+                            Else
+                                Exit For
+                            End If
+                        End If
                 End Select
             Next
-            ' A run of 14 or more characters holding fewer than 14 digits comes back empty, which
-            ' ends the scan in CreditCardRemove.
+            ' A run of 14 or more characters holding fewer than 14 digits is skipped and the search
+            ' goes on; if it is the last run, the result comes back empty.
             If cc.Length > 13 Then
                 If TrimCreditCard(cc).Length < 14 Then cc = ""
             End If
