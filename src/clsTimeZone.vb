@@ -31,15 +31,15 @@ Public Class clsTimeZone
             Dim systemTimeZones As System.Collections.ObjectModel.ReadOnlyCollection(Of TimeZoneInfo) = TimeZoneInfo.GetSystemTimeZones()
 
             For Each tzInfo As TimeZoneInfo In systemTimeZones
-                If RemoveTZBrackets(tzInfo.StandardName) = Name Then Return CInt(tzInfo.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
-                If RemoveTZBrackets(tzInfo.DisplayName) = Name Then Return CInt(tzInfo.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
-                If RemoveTZBrackets(tzInfo.Id) = Name Then Return CInt(tzInfo.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
+                If RemoveTZBrackets(tzInfo.StandardName) = Name Then Return CInt(tzInfo.BaseUtcOffset.TotalMinutes)
+                If RemoveTZBrackets(tzInfo.DisplayName) = Name Then Return CInt(tzInfo.BaseUtcOffset.TotalMinutes)
+                If RemoveTZBrackets(tzInfo.Id) = Name Then Return CInt(tzInfo.BaseUtcOffset.TotalMinutes)
             Next
 
             For Each tzInfo As TimeZoneInfo In systemTimeZones
-                If tzInfo.StandardName.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then Return CInt(tzInfo.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
-                If tzInfo.DisplayName.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then Return CInt(tzInfo.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
-                If tzInfo.Id.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then Return CInt(tzInfo.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
+                If tzInfo.StandardName.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then Return CInt(tzInfo.BaseUtcOffset.TotalMinutes)
+                If tzInfo.DisplayName.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then Return CInt(tzInfo.BaseUtcOffset.TotalMinutes)
+                If tzInfo.Id.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then Return CInt(tzInfo.BaseUtcOffset.TotalMinutes)
             Next
             Return GetTimeZoneOffsetFromFile(Name)
         Catch
