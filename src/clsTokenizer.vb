@@ -479,20 +479,24 @@ Public Class clsTokenizer
             Next
 
             'Return list ordered by score or by sentence
-            If SortByCount Then
-                ' Order By is stable, so sentences with equal scores keep their order in the
-                ' text.
-                sentenceScores = (From x In sentenceScores Distinct Order By x.Score Descending).ToList
-            Else
-                sentenceScores = (From x In sentenceScores Distinct Order By x.Sentence).ToList
-            End If
+            ' Order By is stable, so sentences with equal scores keep their order in the
+            ' text.
+            Dim ranked As List(Of clsTokenizerScoredSentence) = (From x In sentenceScores Distinct Order By x.Score Descending).ToList
             Dim result As New List(Of String)
             Dim lim As Integer
             ' Return the top sentences
             If topX <= 0 Then
-                lim = sentenceScores.Count
+                lim = ranked.Count
             Else
-                lim = Math.Min(topX, sentenceScores.Count)
+                lim = Math.Min(topX, ranked.Count)
+            End If
+            Dim topScored As List(Of clsTokenizerScoredSentence) = ranked.Take(lim).ToList
+            If SortByCount Then
+                sentenceScores = topScored
+            ElseIf SortByWord Then
+                sentenceScores = (From x In topScored Order By x.Sentence).ToList
+            Else
+                sentenceScores = sentenceScores.Intersect(topScored).ToList
             End If
 
 
