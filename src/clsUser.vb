@@ -171,10 +171,10 @@ Public Class clsUser
                 ' check passwords
                 If value.Length < 5 OrElse value.Substring(0, 5) <> "4096:" Then
                     ' A value without the "4096:" prefix clears any pending reset. A value with
-                    ' the prefix leaves RequiresPasswordReset as it was. Both branches set
-                    ' PasswordHashed.
+                    ' the prefix leaves RequiresPasswordReset as it was. Only a value with the
+                    ' prefix is flagged as hashed.
                     RequiresPasswordReset = False
-                    PasswordHashed = True
+                    PasswordHashed = False
                 Else
                     PasswordHashed = True
                 End If
