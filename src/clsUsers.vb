@@ -3,6 +3,7 @@ Imports Newtonsoft.Json
 Public Class clsUsers
 
    Dim _Items As Concurrent.ConcurrentDictionary(Of String, clsUser)
+   Private ReadOnly _AddLock As New Object
    Public Property Items As Concurrent.ConcurrentDictionary(Of String, clsUser)
       Get
          Return _Items
@@ -32,14 +33,16 @@ Public Class clsUsers
    Public Function Add(ThisItem As clsUser) As clsUser
       Try
          ' Add a user to our collection
-         If IsValid(ThisItem) = False Then Return Nothing
-         ' The map is keyed by _id, so a second user with an existing id is refused even when its
-         ' name is new.
-         If Items.TryAdd(ThisItem._id, ThisItem) Then
-            Return ThisItem
-         Else
-            Return Nothing
-         End If
+         SyncLock _AddLock
+            If IsValid(ThisItem) = False Then Return Nothing
+            ' The map is keyed by _id, so a second user with an existing id is refused even when its
+            ' name is new.
+            If Items.TryAdd(ThisItem._id, ThisItem) Then
+               Return ThisItem
+            Else
+               Return Nothing
+            End If
+         End SyncLock
       Catch ex As Exception
          SystemError("colUsers.Add", "")
          Return Nothing
