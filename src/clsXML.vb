@@ -151,7 +151,7 @@ Public Class clsXML
                 Case 2  'our ascii start
                     Data = UDecode(Data)
                 Case Else
-                    Data = XMLEntityDecode(Data)
+                    Return XMLEntityDecode(Data.Replace("&apos;", "'").Replace("&#1A;", Chr(26)))
             End Select
             If Data.Contains("&") Then
                 Data = Data.Replace("&apos;", "'")
