@@ -262,7 +262,9 @@ Public Class clsLogging
       intLogPending += 1
       ' Above 1000 buffered lines, the write happens at once on the caller's thread.
       If intLogPending > 1000 Then SavePendingLog()
-      strLogPending.AppendLine($"{NowString} {Message.TrimBlanks}")
+      SyncLock strLogPending
+        strLogPending.AppendLine($"{NowString} {Message.TrimBlanks}")
+      End SyncLock
       If Not LogFlushTimer.Enabled Then LogFlushTimer.Start()
       blnLogAdding = False
       AddToLog = True
@@ -294,9 +296,9 @@ Public Class clsLogging
     Try
       If srDBG IsNot Nothing Then
         srDBG.Close()
-        ' The writer is reopened in append mode, so AddToDebugLog still has a writer after an idle
-        ' close.
-        srDBG = System.IO.File.AppendText(DDFPath & strDBGLogFileName)
+        ' The writer is released, and AddToDebugLog reopens it in append mode on the next write
+        ' after an idle close.
+        srDBG = Nothing
       End If
     Catch
     End Try
@@ -324,10 +326,12 @@ Public Class clsLogging
   Private Function SavePendingLog() As Boolean
     Try
       If blnLogInited Then
-        If strLogPending.Length > 0 Then
-          System.IO.File.AppendAllText(PSLLog, strLogPending.ToString)
-        End If
-        strLogPending.Clear()
+        SyncLock strLogPending
+          If strLogPending.Length > 0 Then
+            System.IO.File.AppendAllText(PSLLog, strLogPending.ToString)
+          End If
+          strLogPending.Clear()
+        End SyncLock
       End If
       intLogPending = 0
       SavePendingLog = True
