@@ -34,6 +34,9 @@ Public Class ChilkatPart1Tests
         ' Dropped tags leave nothing behind.
         Assert.DoesNotContain("Menu link", Md)
         Assert.DoesNotContain("Copyright", Md)
+        ' Entities are decoded once, and mail links keep their own address.
+        Assert.Equal("Tom & Jerry", New clsHTMLToMarkdown With {.HTML = "<html><body><p>Tom &amp; Jerry</p></body></html>"}.Convert)
+        Assert.Contains("[mail](mailto:x@y.com)", New clsHTMLToMarkdown With {.BaseURL = "https://example.com", .HTML = "<html><body><p><a href=""mailto:x@y.com"">mail</a></p></body></html>"}.Convert)
     End Sub
 
     <Fact>
@@ -89,6 +92,10 @@ Public Class ChilkatPart1Tests
         Assert.Contains("| pen  | 2   | blue, fine |", Md)
         ' The short row is padded to the widest one.
         Assert.Contains("| ink  | 10  |            |", Md)
+        ' A table with only its header row is kept, with the free text around it.
+        Dim HeaderOnly As String = Conv.MarkdownFromCSV("Intro" & vbCrLf & "name,qty" & vbCrLf & "After")
+        Assert.Contains("| name | qty |", HeaderOnly)
+        Assert.Contains("After", HeaderOnly)
 
         ' E-mail addresses and web addresses become links.
         Dim Html As String = Conv.HtmlTableFromCSV("Name,Email,Site" & vbCrLf & "Ann Smith,ann@acme.test,https://acme.test/a_b")
@@ -152,6 +159,7 @@ Public Class ChilkatPart1Tests
         Writer.Append("Café & <Bar>", "Name")
         Writer.Append(42, "Count")
         Writer.Append(True, "Active")
+        Writer.Append("a &lt; b", "Raw")
         Dim Xml As String = Writer.GetXML()
         ' Non-ASCII text is written as hex character references, markup characters as entities.
         Assert.Contains("<Name>Caf&#xE9; &amp; &lt;Bar&gt;</Name>", Xml)
@@ -166,6 +174,10 @@ Public Class ChilkatPart1Tests
         Assert.Equal(42, Count)
         Assert.True(Reader.Extract(Active, "Active"))
         Assert.True(Active)
+        ' Text that looks like an entity is decoded once, back to what was written.
+        Dim Raw As String = ""
+        Assert.True(Reader.Extract(Raw, "Raw"))
+        Assert.Equal("a &lt; b", Raw)
         Assert.False(Reader.Extract(Name, "Missing"))
     End Sub
 
@@ -197,6 +209,12 @@ Public Class ChilkatPart1Tests
         ' Number lists give JSON numbers, group separators dropped, and text that is no number is left out.
         Holder.Create("Nums", Nothing, "2,000" & vbCrLf & "1,250.00" & vbCrLf & "1.50" & vbCrLf & "x", 1, False)
         Assert.Equal("[2000,1250.00,1.50]", Holder.GetAll("Nums", 1).Replace(vbCrLf, "").Replace(" ", ""))
+        ' Values inserted into an empty list are stored.
+        Dim Row As New clsTableData With {.FormatString = "Item"}
+        Row.TableString = "pear"
+        Assert.True(Holder.Create("Fruit", Nothing, "", 0, True))
+        Assert.True(Holder.Insert("Fruit", 1, Row))
+        Assert.Equal(1, Holder.GetCount("Fruit"))
     End Sub
 
     <Fact>

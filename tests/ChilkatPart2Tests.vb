@@ -446,7 +446,15 @@ Public Class ChilkatPart2Tests
         ' A new object reads it from the store, which keeps no plain text.
         Assert.Equal("s3cret", New clsSettingsSecret With {.Service = "crm", .UserName = "api"}.SecretServerSide)
         Assert.DoesNotContain("s3cret", File.ReadAllText(Path.Combine(Data.DataPath, "secrets.json")))
+        ' Setting the values by name ignores case and keeps the secret.
+        Dim Secrets As New clsSettingsSecrets
+        Secrets.Add(New clsSettingsSecret With {.Name = "CrmKey", .Service = "crm", .UserName = "api"})
+        Secrets.ValuesListJson = "[{""Name"":""crmkey"",""Value"":""n3w""}]"
+        Assert.Equal(1, Secrets.Count)
+        Assert.Equal("n3w", New clsSettingsSecret With {.Service = "crm", .UserName = "api"}.SecretServerSide)
         Secret.Delete()
+        ' The deleted secret is no longer returned from the object's cache.
+        Assert.Equal("", Secret.SecretServerSide)
         Dim Gone As New clsSettingsSecret With {.Service = "crm", .UserName = "api"}
         Assert.Equal("", Gone.SecretServerSide)
         Assert.NotEqual("", Gone.LastError)

@@ -305,6 +305,8 @@ Public Class DatabaseTests
         CreateMessageStore(db)
         Dim query As New clsServerMessageStoreQuery With {.SolutionId = "sol1", .SearchText = "INVOICE"}
         query.SetFromToDate(#2024-01-01#, #2024-01-03#)
+        ' The same dates again are no change.
+        Assert.False(query.SetFromToDate(#2024-01-01#, #2024-01-03#))
         Dim select1 As New UniCommand(query.SQLStatement(storeType, False), Nothing)
         select1.Parameters.Add("@SolutionId", query.SolutionId)
         select1.Parameters.Add("@FromDate", query.FromDate)
@@ -320,6 +322,9 @@ Public Class DatabaseTests
         count.Parameters.Add("@ToDate", query.ToDate)
         query.AddSearchParameters(count)
         Assert.Equal(2, Convert.ToInt32(Rows(db, count).Single()(0)))
+        ' Two rows make two pages of one row, or one page of two.
+        Assert.Equal(2, New clsServerMessageStoreQuery With {.Count = 2, .RowsPerPage = 1}.PageCount)
+        Assert.Equal(1, New clsServerMessageStoreQuery With {.Count = 2, .RowsPerPage = 2}.PageCount)
 
         ' Paging: one row per page, the second page holds the second-newest message.
         Dim paged As New clsServerMessageStoreQuery With {.SolutionId = "sol1", .RowsPerPage = 1, .PageNumber = 2}
@@ -333,6 +338,9 @@ Public Class DatabaseTests
         sum.Parameters.Add("@SolutionId", summary.SolutionId)
         sum.Parameters.Add("@SearchText", summary.SearchTextWithPercents)
         Assert.Equal({120, 50}, Rows(db, sum).Select(Function(r) Convert.ToInt32(r(0))))
+        ' With no criteria the summary reads every row.
+        Dim everything As New UniCommand(New clsServerMessageStoreSummaryQuery().SQLStatement(storeType), Nothing)
+        Assert.Equal(3, Rows(db, everything).Count)
     End Sub
 
     <Fact>

@@ -155,6 +155,11 @@ Public Class DocumentTests
         Dim Other = Path.Combine(Folder, "other.pdf")
         Assert.True(New clsDocumentPDFToHTML().HTMLToPDF("<p>Second file</p>", Other))
         Assert.Contains("Second file", ToText(Other, File.ReadAllBytes(Other)).OutputText)
+        ' Saving by file name alone writes that file.
+        Dim ByName As New clsDocumentSaveAsPDFOptions With {.RenderHTML = True, .Html = "<p>Named</p>", .FileName = Path.Combine(Folder, "named.pdf")}
+        Call New clsDocumentSaveAsPDF().Save(ByName)
+        Assert.True(ByName.Success, ByName.Result)
+        Assert.True(File.Exists(Path.Combine(Folder, "named.pdf")))
         ' PDF to HTML gives one page holding the text.
         Dim Pages = New clsDocumentPDFToHTML().PDFToHTML(PdfFile)
         Assert.Single(Pages)
@@ -257,6 +262,8 @@ Public Class DocumentTests
         Assert.Equal(Tuple.Create("Fruit_Name", "String", "Apple"), Columns(0))
         Assert.Equal(Tuple.Create("Qty", "Int", "5"), Columns(1))
         Assert.Null(New clsDocumentExcelReadColumns().ReadColumns(MakeXlsx(), "Other"))
+        ' Reading from cells with no names given keeps every column.
+        Assert.Equal(2, New clsDocumentExcelReadColumns().ReadColumns(MakeXlsx(), "data", 1, True).Count)
         ' A heading row with no data row below it ends the search with no columns (on a task, so a hang fails).
         Dim HeadingOnly = Path.Combine(Folder, "heading.xlsx")
         Using Book As New XLWorkbook
@@ -317,6 +324,11 @@ Public Class DocumentTests
         Assert.EndsWith("<EndPage>", Body.Trim)
         Assert.True(Append.Changed)
         Assert.DoesNotContain("report.docx", Append.Mime)
+        ' An HTML-only message keeps its body text in front of the attachment text.
+        Dim Html As New clsMessageAppendTextAttachments With {.AppendText = True}
+        Html.Mime = Mime().Replace("text/plain; charset=us-ascii" & vbCrLf & vbCrLf & "Please ship order 77.", "text/html; charset=us-ascii" & vbCrLf & vbCrLf & "<p>Please ship order 77.</p>")
+        Assert.Contains("Please ship order 77.", Html.PlainTextBody)
+        Assert.Contains("Attached delivery notes", Html.PlainTextBody)
         ' Without AppendText nothing is converted or changed.
         Dim Plain As New clsMessageAppendTextAttachments
         Plain.Mime = Mime()

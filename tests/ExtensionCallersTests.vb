@@ -70,6 +70,11 @@ Public Class ExtensionCallersTests
         other.SecureValue = "p@ss word"
         Assert.NotEqual(secure.SecureValue, other.SecureValue)
         Assert.Equal("p@ss word", other.StringValue)
+
+        ' Its JSON reads back to the same ciphertext and text.
+        Dim copy = Newtonsoft.Json.JsonConvert.DeserializeObject(Of clsStringSecure)(secure.ToString())
+        Assert.Equal(secure.SecureValue, copy.SecureValue)
+        Assert.Equal("p@ss word", copy.StringValue)
     End Sub
 
     <Fact>
@@ -134,6 +139,10 @@ Public Class ExtensionCallersTests
         Assert.Same(rec.Items(1), rec("JOHN@"))
         Assert.True(rec.Items(0).IsValidEmailAddress)
         Assert.False(rec.Items(2).IsValidEmailAddress)
+        ' The joined list reads back as the same recipients.
+        Dim Again As New clsMessageRecipients(rec.Data)
+        Assert.Equal(4, Again.Count)
+        Assert.Equal("Doe, John", Again.Items(1).Name)
     End Sub
 
     <Fact>

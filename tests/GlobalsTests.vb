@@ -161,6 +161,9 @@ Public Class GlobalsTests
         Assert.Equal(0, tz.GetTimeZoneBaseUtcOffsetMins("UTC"))
         ' Windows ids unknown to the system come from the TimeZones resource.
         Assert.Equal(330, tz.GetTimeZoneBaseUtcOffsetMins("Sri Lanka Standard Time"))
+        ' The base offset leaves daylight saving out, whatever the date; one of the two is always in it.
+        Assert.Equal(-480, tz.GetTimeZoneBaseUtcOffsetMins("America/Los_Angeles"))
+        Assert.Equal(600, tz.GetTimeZoneBaseUtcOffsetMins("Australia/Sydney"))
         Assert.NotEqual("", tz.GetTimeZoneFromUtcOffsetMins(345))
     End Sub
 
@@ -172,6 +175,8 @@ Public Class GlobalsTests
         Dim masked As String = filter.ProfanityRemove("what the fuck is this")
         Assert.Equal("what the fuck is this".Length, masked.Length)
         Assert.DoesNotContain("fuck", masked)
+        ' A run of spaced single digits before the card does not stop the search.
+        Assert.Equal("ref 1 2 3 4 5 6 7 8 then 4111 **** **** ****", filter.CreditCardRemove("ref 1 2 3 4 5 6 7 8 then 4111 1111 1111 1111"))
     End Sub
 
     <Fact>

@@ -82,6 +82,26 @@ Public Class MessageWorkFieldsTests
         Assert.Equal(Newtonsoft.Json.Linq.JTokenType.Integer, Exported("OrderNo").Type)
         Assert.Equal(1234.57D, CDec(Exported("Total")))
         Assert.Equal("John Smith", CStr(Exported("Customer")))
+        ' After a removal the export still holds every other field.
+        Assert.True(Msg.ExtractedFields.Remove("Note"))
+        Dim Trimmed = Newtonsoft.Json.Linq.JObject.Parse(Msg.ExtractedFields.Json)
+        Assert.Null(Trimmed("Note"))
+        Assert.Equal("42", CStr(Trimmed("Amount")))
+
+        ' A terminator found after the start ends the value there; a count past the end takes what is left.
+        Dim Ref = AddField(Automation, "Ref")
+        Ref.LookFor = "Ref:"
+        Ref.Until_EndOfLine = False
+        Ref.Until_TheseWords = True
+        Ref.UntilTheseWords = ":"
+        Dim Pin = AddField(Automation, "Pin")
+        Pin.LookFor = "Pin "
+        Pin.Until_EndOfLine = False
+        Pin.Until_ThisMany = True
+        Pin.UntilThisManyChars = 10
+        Dim Msg2 = NewMessage(Automation, "Ref: 123: rest" & vbCrLf & "Pin ab")
+        Assert.Equal("123", Msg2.FieldExtractor.ExtractField(Ref).Value)
+        Assert.Equal("ab", Msg2.FieldExtractor.ExtractField(Pin).Value)
     End Sub
 
     <Fact>
@@ -103,6 +123,11 @@ Public Class MessageWorkFieldsTests
         ' Columns 3 up to (not including) 8 of lines 2 and 3, each trimmed.
         Assert.Equal("ABCDE" & Environment.NewLine & "abc", Msg.FieldExtractor.ExtractField(Range).Value)
         Assert.Equal("Order 77", Msg.FieldExtractor.ExtractField(Subject).Value)
+        ' A rename to a folder keeps the original name with its extension.
+        Assert.Equal("a.pdf", Msg.ReplaceFieldNamesFileName("a.pdf", "C:\out\"))
+        ' The line count stays right on every read, not only the first.
+        Assert.Equal(4, Msg.BodyLinesCount)
+        Assert.Equal(4, Msg.BodyLinesCount)
 
         Msg.BodyPlainText = "{""customer"":{""address"":{""city"":""Leeds""}},""items"":[{""sku"":""A1""},{""sku"":""B2""}]}"
         Assert.Equal("Leeds", Msg.FieldExtractor.ExtractField(City).Value)

@@ -61,6 +61,13 @@ Public Class MessageWorkStoreTests
         Dim Grouped = Data.BuiltInStore(Query)
         Assert.Equal("", Grouped.ErrorMessage)
         Assert.Equal({"name,qty", "Ann,3", "Bob,7"}, Grouped.AssignValue.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        ' Only the select list is rewritten, not the GROUP BY column of the same name.
+        Query = Store("SQL")
+        Query.SQL = "SELECT name FROM Orders GROUP BY name"
+        Query.ReturnAs = clsActionBuiltInStore.ReturnAsEnum.CSV
+        Dim Names = Data.BuiltInStore(Query)
+        Assert.Equal("", Names.ErrorMessage)
+        Assert.Equal({"name", "Ann", "Bob"}, Names.AssignValue.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))
         ' The database is listed once, with no "-log" file left beside it.
         Assert.Single(Data.GetDatabases.Where(Function(D) D.StartsWith(DbName)))
 

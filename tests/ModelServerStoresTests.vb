@@ -55,6 +55,7 @@ Public Class ModelServerStoresTests
 
         Dim Reloaded As New clsServerAPIPaths(True)
         Assert.Equal("source1", Reloaded($"{Key}/orders").MessageSourceId)
+        Assert.Equal("addmessage?taid=source1", Reloaded($"{Key}/orders").TAPath)
         Assert.Equal("form", Reloaded($"{Key}/forms").PageName)
         Reloaded.DeleteMessageSource("source1")
         Assert.Null(Reloaded($"{Key}/orders"))

@@ -61,6 +61,11 @@ Public Class ModelSettingsTests
         Assert.Same(Grok.Model, Grok.ModelForName("GROK-3-MINI"))
         ' An unknown model on a listed provider gives the provider default.
         Assert.Equal("grok-3-mini", Grok.ModelForName("grok-9").Name)
+        ' Asking again does not add the default model to the list a second time.
+        Assert.Equal("grok-3-mini", Grok.ModelForName("grok-9").Name)
+        Assert.Equal({"grok-3-mini", "grok-3"}, Grok.Models.Select(Function(M) M.Name))
+        ' An Optima address too short to hold a port gives no end point.
+        Assert.Equal("", New clsSettingAIProvider With {.Provider = AIProviderType.Optima, .OptimaEndpoint = "http"}.EndPoint)
         Assert.Contains("Grok (xAI) [grok-3-mini]", Grok.ActionDescription)
         Grok.Moderated = True
         Assert.Contains("(Moderated)", Grok.ActionDescription)

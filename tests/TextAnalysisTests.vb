@@ -142,6 +142,10 @@ Public Class TextAnalysisTests
         Sig = New clsSignatureParsing(NewMessage(String.Join(vbCrLf, {"Lakeside Foods Inc.", "100 King Street West",
             "Toronto, ON M5X 1A9", "Canada"})), New clsMessageSignatureParserText).ExtractAddressOnly
         Assert.Equal("M5X 1A9", Sig.PostCode)
+        ' Parts after the country are not address lines.
+        Sig = New clsSignatureParsing(NewMessage(String.Join(vbCrLf, {"Example Widgets Ltd", "10 High Street", "London",
+            "United Kingdom", "Open Monday"})), New clsMessageSignatureParserText).ExtractAddressOnly
+        Assert.Equal({"10 High Street", "London"}, Sig.Address)
     End Sub
 
 End Class
