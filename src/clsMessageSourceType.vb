@@ -1,134 +1,110 @@
-Imports LiteDB
 Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
 
-Public Class clsMessageSourceTypeHttp
+''' <summary>
+''' Describes one message source type. The schedule settings below are worked out from Number alone,
+''' so they are never saved to JSON or LiteDB and are always current after loading.
+''' </summary>
+Public Class clsMessageSourceType
+    Public Property Number As MessageSourceType
+    Public Property Name As String
+    Public Property Description As String
+    Public Property Icon As String
 
-    Public Property Url As String = ""
-    Public Property CustomHeaders As String = ""
-    Public Property Follow As Boolean = True
-    Public Property Auth As New clsAuthType
-    Public Property Clean As Integer
-    Public Property Fail As Integer
-
-End Class
-
-Public Class clsMessageSourceTypeStatic
-
-    Public Property AutoRunSubject As String = ""
-    Public Property AutoRunBody As String = ""
-    Public Property AutoRunFrom As String = ""
-    Public Property AutoRunTo As String = ""
-    ''' <summary>
-    ''' Built on demand from the AutoRun fields and never stored.
-    ''' </summary>
-    <BsonIgnore>
-    <JsonIgnore>
-    Public ReadOnly Property Mime As String
+    <Newtonsoft.Json.JsonIgnore>
+    <LiteDB.BsonIgnoreAttribute>
+    Public ReadOnly Property UsesSchedule As Boolean
         Get
-            Try
-                Dim _NewEmail = New Chilkat.Email
-                ' AutoRunTo is passed through clsMessageRecipient to get the separate Name and
-                ' Email that AddTo needs.
-                Dim _ThisRecipient As New clsMessageRecipient With {.FullAddress = AutoRunTo}
-                With _NewEmail
-                    .FromAddress = AutoRunFrom
-                    .Body = AutoRunBody
-                    .Subject = AutoRunSubject
-                    .AddTo(_ThisRecipient.Name, _ThisRecipient.Email)
-                    ' Headers Chilkat adds on its own are removed so the MIME carries the fields
-                    ' set above.
-                    .RemoveHeaderField("Message-ID")
-                    .RemoveHeaderField("CKX-Bounce-Address")
-                    Return .GetMime
-                End With
-            Catch ex As Exception
-                ' Any failure while building the message gives an empty string.
-                Return ""
-            End Try
+            ' Any type not listed here, including values added to the enum later, counts as
+            ' scheduled through Case Else. Add new non-polled types explicitly.
+            Select Case Number
+                Case MessageSourceType.SourceTypeNone
+                    Return False
+                Case MessageSourceType.SourceTypeAzureQueue
+                    Return True
+                Case MessageSourceType.SourceTypeEmailExchange
+                    Return True
+                Case MessageSourceType.SourceTypeEmailImap
+                    Return True
+                Case MessageSourceType.SourceTypeEmailOffice365
+                    Return True
+                Case MessageSourceType.SourceTypeEmailPop3
+                    Return True
+                Case MessageSourceType.SourceTypeFilePickup
+                    Return False
+                Case MessageSourceType.SourceTypeGmail
+                    Return True
+                Case MessageSourceType.SourceTypeHttp
+                    Return True
+                Case MessageSourceType.SourceTypeDatabasePull
+                    Return True
+                Case MessageSourceType.SourceTypeStaticScheduled
+                    Return True
+                Case MessageSourceType.SourceTypeMicrosoftGraphDelta
+                    Return True
+                Case MessageSourceType.SourceTypeTwitter
+                    Return True
+                Case MessageSourceType.SourceTypeSendGrid
+                    Return False
+                Case MessageSourceType.SourceTypeMongo
+                    Return True
+                Case MessageSourceType.SourceTypeTwilio
+                    Return False
+                Case MessageSourceType.SourceTypeAmazonS3
+                    Return True
+                Case MessageSourceType.SourceTypeDynamicsOData
+                    Return True
+                Case MessageSourceType.SourceTypeWebForm
+                    Return False
+                Case MessageSourceType.SourceTypeTeamsWebHook
+                    Return False
+                Case MessageSourceType.SourceTypeSMTP
+                    Return False
+                Case MessageSourceType.SourceTypeALL
+                    Return True
+                Case MessageSourceType.SourceTypeWebChat
+                    Return False
+                Case Else
+                    Return True
+            End Select
         End Get
     End Property
-End Class
 
-Public Class clsMessageSourceTypeTwilio
-    Public Property DefaultResponse As String = ""
-    Public Property SID As String = ""
-    Public Property Token As String = ""
-
-    ''' <summary>
-    ''' Sample webhook payload shown as helper text. Its keys match the fields extracted below.
-    ''' </summary>
-    Private ReadOnly Property SampleJson As String
+    <Newtonsoft.Json.JsonIgnore>
+    <LiteDB.BsonIgnoreAttribute>
+    Public ReadOnly Property MinimumScheduleSeconds As Integer
         Get
-            Return "{ " & vbLf &
-                "  ""from"": ""+447700900001""," & vbLf &
-                "  ""fromCountry"": ""GB""," & vbLf &
-                "  ""fromCity"": """"," & vbLf &
-                "  ""fromState"": """"," & vbLf &
-                "  ""fromZip"": """"," & vbLf &
-                "  ""to"": ""+447700900002""," & vbLf &
-                "  ""toCountry"": ""GB""," & vbLf &
-                "  ""toCity"": """"," & vbLf &
-                "  ""toState"": """"," & vbLf &
-                "  ""toZip"": """"," & vbLf &
-                "  ""smsStatus"": ""received""," & vbLf &
-                "  ""body"": ""Test SMS Message Received""," & vbLf &
-                "  ""numMedia"": ""0""," & vbLf &
-                "  ""numSegments"": ""1""," & vbLf &
-                "  ""messageSid"": ""SMe0000000000000000000000000000000""," & vbLf &
-                "  ""accountSid"": ""AC00000000000000000000000000000000""," & vbLf &
-                "  ""apiVersion"": ""2010-04-01""" & vbLf &
-                "}"
+            ' The result is in seconds, so Twitter's 300 means 5 minutes. Case Else returns 0,
+            ' which means no minimum. This also applies to scheduled types that are not listed,
+            ' such as AmazonS3, DynamicsOData and ALL.
+            Select Case Number
+                Case MessageSourceType.SourceTypeDatabasePull
+                    Return 10
+                Case MessageSourceType.SourceTypeAzureQueue
+                    Return 10
+                Case MessageSourceType.SourceTypeEmailExchange
+                    Return 30
+                Case MessageSourceType.SourceTypeEmailImap
+                    Return 30
+                Case MessageSourceType.SourceTypeEmailOffice365
+                    Return 30
+                Case MessageSourceType.SourceTypeEmailPop3
+                    Return 30
+                Case MessageSourceType.SourceTypeGmail
+                    Return 30
+                Case MessageSourceType.SourceTypeHttp
+                    Return 10
+                Case MessageSourceType.SourceTypeMongo
+                    Return 10
+                Case MessageSourceType.SourceTypeStaticScheduled
+                    Return 10
+                Case MessageSourceType.SourceTypeMicrosoftGraphDelta
+                    Return 30
+                Case MessageSourceType.SourceTypeTwitter
+                    Return 300
+                Case Else
+                    Return 0
+            End Select
         End Get
     End Property
-    ''' <summary>
-    ''' Appends one Comment action and then one ExtractField action per payload key, in this order,
-    ''' to the automation's action list.
-    ''' </summary>
-    Public Sub CreateTwilioExtractedFields(ThisAutomation As clsAutomation)
-        CType(ThisAutomation.ActionList.Create("Comment").ActionObject, clsActionComment).Comment = "Extract Twilio SMS Data"
-
-        ' Only the first field carries the sample payload.
-        TwilioExtractedField(ThisAutomation, "from").HelperMessage = SampleJson
-        TwilioExtractedField(ThisAutomation, "fromCountry")
-        TwilioExtractedField(ThisAutomation, "fromCity")
-        TwilioExtractedField(ThisAutomation, "fromState")
-        TwilioExtractedField(ThisAutomation, "fromZip")
-        TwilioExtractedField(ThisAutomation, "to")
-        TwilioExtractedField(ThisAutomation, "toCountry")
-        TwilioExtractedField(ThisAutomation, "toCity")
-        TwilioExtractedField(ThisAutomation, "toState")
-        TwilioExtractedField(ThisAutomation, "toZip")
-        TwilioExtractedField(ThisAutomation, "smsStatus")
-        TwilioExtractedField(ThisAutomation, "body")
-        TwilioExtractedField(ThisAutomation, "numMedia")
-        TwilioExtractedField(ThisAutomation, "numSegments")
-        TwilioExtractedField(ThisAutomation, "messageSid")
-        TwilioExtractedField(ThisAutomation, "accountSid")
-        TwilioExtractedField(ThisAutomation, "apiVersion")
-    End Sub
-    Private Function TwilioExtractedField(ThisAutomation As clsAutomation, ByVal ExtractFrom As String) As clsActionExtractField
-        Try
-            ' If Create returns another type, TryCast gives Nothing, the assignments below throw,
-            ' and Nothing is returned.
-            Dim _ExtractField = TryCast(ThisAutomation.ActionList.Create("ExtractField").ActionObject, clsActionExtractField)
-            _ExtractField.Name = ExtractFrom
-            _ExtractField.ExtractJson = True
-            ' The field name, JSON path and inserted field name all equal the top-level payload
-            ' key.
-            _ExtractField.ExtractJsonPath = ExtractFrom
-            _ExtractField.InsertFieldName = ExtractFrom
-            Return _ExtractField
-        Catch ex As Exception
-            Return Nothing
-        End Try
-    End Function
-End Class
-
-Public Class clsMessageSourceTypeAzure
-    Public Property QueueAccount As String = ""
-    Public Property QueueAccessKey As String = ""
-    Public Property QueueName As String = ""
-    Public Property QueueSSL As Boolean
-    Public Property VisibilityTimeout As Integer = 60
-    Public Property DeleteMessages As Boolean = True
 End Class
