@@ -341,7 +341,7 @@ Public Class ChilkatPart2Tests
 
     ' A local HTTP responder answering each request with its method, path, query, body and one
     ' header. Plain TcpListener: Mono's HttpListener stops parsing requests once a code-page
-    ' encoding provider is registered in the process (see the report of issue 6).
+    ' encoding provider is registered in the process.
     Private Shared Function HttpResponder(Count As Integer) As String
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
