@@ -359,21 +359,21 @@ Public Class clsActionDatabaseLookup
                 ' The description shows "variable=column", so "Name<Tab>CustName" becomes
                 ' "CustName=Name".
                 Dim l As List(Of String) = Me.FieldAssignments.Split(Chr(27)).ToList
-                Dim strProperty As String
+                Dim strEntry As String
                 Dim idx As Integer
-                Dim strString As New Text.StringBuilder
-                For Each strProperty In l
-                    If strProperty.Length > 0 Then
-                        idx = strProperty.IndexOf(vbTab)
+                Dim sbAssignments As New Text.StringBuilder
+                For Each strEntry In l
+                    If strEntry.Length > 0 Then
+                        idx = strEntry.IndexOf(vbTab)
                         ' An entry with no tab, or with the tab first (idx 0), has no column
                         ' part and is skipped.
                         If idx > 0 Then
-                            If strString.Length > 0 Then strString.Append(",")
-                            strString.Append($"{strProperty.Substring(idx + 1)}={strProperty.Substring(0, idx)}")
+                            If sbAssignments.Length > 0 Then sbAssignments.Append(",")
+                            sbAssignments.Append($"{strEntry.Substring(idx + 1)}={strEntry.Substring(0, idx)}")
                         End If
                     End If
                 Next
-                desc &= MarkUp(strString.ToString, Theme.SyntaxColor.AssignToColor)
+                desc &= MarkUp(sbAssignments.ToString, Theme.SyntaxColor.AssignToColor)
             End If
 
             desc &= MarkUpAssignTo(Me.AssignRowCountTo, "Assign Row Count To")

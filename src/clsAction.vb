@@ -175,7 +175,7 @@ Public Class clsAction
         Try
             Const csAssignToToken As String = "<TextBlock Style=""{DynamicResource SyntaxAssignTo}"">["
             Const csAssignToEnd As String = "</TextBlock>"
-            Dim strTemp, strAssignments, strTemp2, strTemp3, strreturn As String
+            Dim strTemp, strAssignments, strLabel, strVariable, strreturn As String
             Dim index As Integer
             index = XAML.LastIndexOf(csAssignToToken)
             If index <> -1 Then
@@ -197,16 +197,16 @@ Public Class clsAction
                     index = strAssignments.LastIndexOf(":")
                     If index <> -1 Then
                         Const csStartToken As String = "<TextBlock Style=""{DynamicResource SyntaxDescription}"">"
-                        strTemp2 = strAssignments.Substring(0, index).Trim
-                        strTemp3 = strAssignments.Substring(index + 1).Trim
+                        strLabel = strAssignments.Substring(0, index).Trim
+                        strVariable = strAssignments.Substring(index + 1).Trim
                         ' These exact labels are dropped before the " to" strip, so they show
                         ' no bracketed label at all.
-                        If strTemp2.ToLower = "assign to" Or strTemp2.ToLower = "assign return value to" Then strTemp2 = ""
-                        If strTemp2.Length > 0 Then
-                            If strTemp2.ToLower.EndsWith(" to") Then strTemp2 = strTemp2.Substring(0, strTemp2.Length - 3)
-                            strTemp2 = $"<TextBlock Style=""{{DynamicResource SyntaxAssignTo}}"">({strTemp2})</TextBlock>"
+                        If strLabel.ToLower = "assign to" Or strLabel.ToLower = "assign return value to" Then strLabel = ""
+                        If strLabel.Length > 0 Then
+                            If strLabel.ToLower.EndsWith(" to") Then strLabel = strLabel.Substring(0, strLabel.Length - 3)
+                            strLabel = $"<TextBlock Style=""{{DynamicResource SyntaxAssignTo}}"">({strLabel})</TextBlock>"
                         End If
-                        strAssignments = $"<TextBlock Style=""{{DynamicResource SyntaxAssignTo}}"" FontWeight=""{{DynamicResource ThemeSyntaxMedium}}"">{strTemp3}</TextBlock>{strTemp2}<TextBlock Style=""{{DynamicResource SyntaxDescription}}"">=</TextBlock>"
+                        strAssignments = $"<TextBlock Style=""{{DynamicResource SyntaxAssignTo}}"" FontWeight=""{{DynamicResource ThemeSyntaxMedium}}"">{strVariable}</TextBlock>{strLabel}<TextBlock Style=""{{DynamicResource SyntaxDescription}}"">=</TextBlock>"
                         index = strTemp.IndexOf(csStartToken)
                         If index <> -1 Then
                             strreturn = strTemp.Substring(0, index) & strAssignments & csStartToken & strTemp.Substring(index + csStartToken.Length)

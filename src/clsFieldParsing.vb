@@ -591,16 +591,16 @@ Public Class clsFieldParsing
 
                 ElseIf .Until_EndTag Then 'UNTILENDTAG
                     'find the end tag...
-                    Dim lngWhat As String
+                    Dim strEndTag As String
                     If EMessage IsNot Nothing Then
-                        lngWhat = EMessage.ReplaceFieldNames(.LookFor, False)
+                        strEndTag = EMessage.ReplaceFieldNames(.LookFor, False)
                     Else
-                        lngWhat = .LookFor
+                        strEndTag = .LookFor
                     End If
                     ' LookFor is expected to start with "<": "<total>" becomes "</total>", which
                     ' is then searched as a regex.
-                    lngWhat = $"</{lngWhat.Substring(1)}"
-                    EP = FindData(lngWhat, FP + 1, False, True)
+                    strEndTag = $"</{strEndTag.Substring(1)}"
+                    EP = FindData(strEndTag, FP + 1, False, True)
                     If EP > 0 And FP < ExtractingFrom.Length Then
                         result.Data = ExtractingFrom.Substring(FP, EP - FP - 1)
                     Else

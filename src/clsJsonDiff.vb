@@ -11,10 +11,10 @@ Public Class clsJsonDiff
                 Dim json1 As String = ThisAutomation.ToStringCompressed()
                 Dim json2 As String = PreviousAutomation.ToStringCompressed()
                 If json2 <> json1 Then
-                    Dim JsonPatch As JsonDiffPatch = New JsonDiffPatch()
+                    Dim Differ As JsonDiffPatch = New JsonDiffPatch()
                     ' The patch runs from the previous JSON to the current one, so unpatching the
                     ' current JSON with it gives back the previous version.
-                    Dim patch = JsonPatch.Diff(json2, json1)
+                    Dim patch = Differ.Diff(json2, json1)
                     Return patch
                 Else
                     Return ""
@@ -28,10 +28,10 @@ Public Class clsJsonDiff
     Public ReadOnly Property AutomationRevertedJson(ByVal ThisAutomation As clsAutomation, ByVal PatchJson As String) As String
         Get
             Try
-                Dim JsonPatch As JsonDiffPatch = New JsonDiffPatch()
+                Dim Differ As JsonDiffPatch = New JsonDiffPatch()
                 ' Expects a patch made by AutomationDiff against this same current state, and
                 ' returns the earlier JSON.
-                Dim unpatched = JsonPatch.Unpatch(ThisAutomation.ToStringCompressed(), PatchJson)
+                Dim unpatched = Differ.Unpatch(ThisAutomation.ToStringCompressed(), PatchJson)
                 Return unpatched
             Catch ex As Exception
                 Return ""
@@ -43,8 +43,8 @@ Public Class clsJsonDiff
         Get
             Try
                 If CurrentJson <> PreviousJson Then
-                    Dim JsonPatch As JsonDiffPatch = New JsonDiffPatch()
-                    Dim patch = JsonPatch.Diff(PreviousJson, CurrentJson)
+                    Dim Differ As JsonDiffPatch = New JsonDiffPatch()
+                    Dim patch = Differ.Diff(PreviousJson, CurrentJson)
                     Return patch
                 Else
                     Return ""
@@ -57,10 +57,10 @@ Public Class clsJsonDiff
     Public ReadOnly Property JsonPatched(ByVal Json As String, ByVal PatchJson As String) As String
         Get
             Try
-                Dim JsonPatch As JsonDiffPatch = New JsonDiffPatch()
+                Dim Differ As JsonDiffPatch = New JsonDiffPatch()
                 ' This reverses PatchJson, so Json must be the current side that was given to
                 ' JsonDiff.
-                Dim unpatched = JsonPatch.Unpatch(Json, PatchJson)
+                Dim unpatched = Differ.Unpatch(Json, PatchJson)
                 Return unpatched
             Catch ex As Exception
                 Return ""

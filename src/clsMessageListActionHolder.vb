@@ -265,8 +265,8 @@ Public Class clsMessageListActionHolder
                 Case 1
                     ' PadLeft only lengthens the text. Text longer than 12 characters is kept as
                     ' it is, so its key is not aligned with the padded ones.
-                    Dim InvoiceNums As String = Value.Trim.PadLeft(12, "0"c)
-                    Return $"{InvoiceNums}{vbTab}{Value}"
+                    Dim strSortKey As String = Value.Trim.PadLeft(12, "0"c)
+                    Return $"{strSortKey}{vbTab}{Value}"
                 Case 2
                     Return $"{ExtensionMethods.DateFromString(Value).DateAndTimeStringSQLFormat}{vbTab}{Value}"
                 Case Else

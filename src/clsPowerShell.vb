@@ -82,8 +82,8 @@ Public Class clsPowerShell
 
             Dim SecurePassword As New System.Security.SecureString
             If Password.Length > 0 Then
-                For Each sobj As Char In Password.ToCharArray
-                    SecurePassword.AppendChar(sobj)
+                For Each chrPassword As Char In Password.ToCharArray
+                    SecurePassword.AppendChar(chrPassword)
                 Next
             End If
 

@@ -517,16 +517,16 @@ Public Class clsSolutions
         Get
             Try
                 Dim List As New List(Of String)
-                Dim Dummy As String
+                Dim strAddress As String
                 For Each Solution As clsSolution In Items.Values
                     If Solution.Enabled Then
                         For Each MessageSource As clsMessageSource In Solution.MessageSources.Items.Values
                             If MessageSource.Enabled AndAlso MessageSource.MessageSourceType = MessageSourceType.SourceTypeSMTP Then
                                 If Not String.IsNullOrEmpty(MessageSource.SMTPEmailAddresses) Then
-                                    For Each Dummy In MessageSource.SMTPIncomingAddresses
+                                    For Each strAddress In MessageSource.SMTPIncomingAddresses
                                         ' Duplicates are removed by exact, case-sensitive
                                         ' comparison.
-                                        If Not List.Contains(Dummy) Then List.Add(Dummy)
+                                        If Not List.Contains(strAddress) Then List.Add(strAddress)
                                     Next
                                 End If
                                 ' Automation addresses are added only when their solution has
@@ -534,8 +534,8 @@ Public Class clsSolutions
                                 ' such source, and duplicates are skipped.
                                 For Each Automation As clsAutomation In MessageSource.Solution.Automations.Items.Values
                                     If Automation.Enabled AndAlso Not String.IsNullOrEmpty(Automation.SMTPEmailAddresses) Then
-                                        For Each Dummy In Automation.SMTPIncomingAddresses
-                                            If Not List.Contains(Dummy) Then List.Add(Dummy)
+                                        For Each strAddress In Automation.SMTPIncomingAddresses
+                                            If Not List.Contains(strAddress) Then List.Add(strAddress)
                                         Next
                                     End If
                                 Next

@@ -1,23 +1,23 @@
 Imports ThinkAutomationCoreClasses.ThinkAutomation
 Namespace Global.ThinkAutomationCoreClasses
 Module CoreExtensionMethods
-    Private strReservedWords As List(Of String)
+    Private lstReservedWords As List(Of String)
 
     <System.Runtime.CompilerServices.Extension>
     Public Function IsSQLReservedWord(Word As String) As Boolean
         Try
             ' Built once on first use; entries are trimmed, lowercased and deduplicated.
-            If strReservedWords Is Nothing Then
-                strReservedWords = New List(Of String)
-                Dim guidebook As List(Of String) = ThinkAutomation.My.Resources.ReservedWords.Split(","c).ToList
-                For Each str As String In guidebook
+            If lstReservedWords Is Nothing Then
+                lstReservedWords = New List(Of String)
+                Dim ReservedWordList As List(Of String) = ThinkAutomation.My.Resources.ReservedWords.Split(","c).ToList
+                For Each str As String In ReservedWordList
                     str = str.Trim.ToLower()
-                    If str.Length > 0 AndAlso Not strReservedWords.Contains(str) Then _
-                    strReservedWords.Add(str)
+                    If str.Length > 0 AndAlso Not lstReservedWords.Contains(str) Then _
+                    lstReservedWords.Add(str)
                 Next
             End If
 
-            If strReservedWords.Contains(Word.Trim.ToLower()) Then Return True
+            If lstReservedWords.Contains(Word.Trim.ToLower()) Then Return True
 
             Return False
         Catch

@@ -45,21 +45,21 @@ Namespace Global.ThinkAutomationCoreClasses.Scripting
                 ' the row numbers.
                 Dim r As Integer
                 Dim IDentries As New List(Of String)
-                For Each i0 As String In Items
-                    i0 = i0.TrimBlanks
-                    If i0.Length > 0 Then
-                        Dim ipos = i0.IndexOf("|")
+                For Each strItem As String In Items
+                    strItem = strItem.TrimBlanks
+                    If strItem.Length > 0 Then
+                        Dim ipos = strItem.IndexOf("|")
 
                         Dim itemName As String
                         Dim itemId As String
                         ' The test is ipos > 0, not >= 0. A line starting with "|" is not split,
                         ' and the whole text, pipe included, becomes both name and id.
                         If ipos > 0 Then
-                            itemName = i0.Substring(0, ipos).Trim
-                            itemId = i0.Substring(ipos + 1).Trim
+                            itemName = strItem.Substring(0, ipos).Trim
+                            itemId = strItem.Substring(ipos + 1).Trim
                         Else
-                            itemName = i0
-                            itemId = i0
+                            itemName = strItem
+                            itemId = strItem
                         End If
 
                         If itemName.Length > 0 Then
@@ -103,24 +103,24 @@ Namespace Global.ThinkAutomationCoreClasses.Scripting
                 Dim itemParentId As String = ""
 
                 Dim IDentries As New List(Of String)
-                For Each i0 As String In Items
-                    i0 = i0.TrimBlanks
-                    If i0.Length > 0 Then
+                For Each strItem As String In Items
+                    strItem = strItem.TrimBlanks
+                    If strItem.Length > 0 Then
                         ' Parts past the third are ignored. One part means the name is also used
                         ' as the id, with an empty parent.
-                        Dim spl0 = i0.SplitToList("|", False)
-                        Select Case spl0.Count
+                        Dim Parts = strItem.SplitToList("|", False)
+                        Select Case Parts.Count
 
                             Case > 2
-                                itemName = spl0(0)
-                                itemId = spl0(1)
-                                itemParentId = spl0(2)
+                                itemName = Parts(0)
+                                itemId = Parts(1)
+                                itemParentId = Parts(2)
                             Case 2
-                                itemName = spl0(0)
-                                itemId = spl0(1)
+                                itemName = Parts(0)
+                                itemId = Parts(1)
                                 itemParentId = ""
                             Case 1
-                                itemName = spl0(0)
+                                itemName = Parts(0)
                                 itemId = itemName
                                 itemParentId = ""
                         End Select
