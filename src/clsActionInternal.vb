@@ -155,21 +155,21 @@ Public Class clsActionCounter
     Private ReadOnly Property PeriodDesc As String
         Get
             Select Case Period
-                Case 1
+                Case eSolutionCounterResetPeriod.Day
                     Return "Per Day"
-                Case 2
+                Case eSolutionCounterResetPeriod.DayOfWeek
                     Return "Per Day Of Week"
-                Case 3
+                Case eSolutionCounterResetPeriod.YearAndMonth
                     Return "Per Year/Month"
-                Case 4
+                Case eSolutionCounterResetPeriod.Year
                     Return "Per Year"
-                Case 5
+                Case eSolutionCounterResetPeriod.Month
                     Return "Per Month"
-                Case 6
+                Case eSolutionCounterResetPeriod.YearAndWeek
                     Return "Per Year/Week Number"
-                Case 7
+                Case eSolutionCounterResetPeriod.Hour
                     Return "Per Hour"
-                Case 8
+                Case eSolutionCounterResetPeriod.Minute
                     Return "Per Minute"
                 Case Else
                     Return "Static"

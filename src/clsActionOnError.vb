@@ -62,10 +62,10 @@ Message:
             Dim result As String = ""
             Select Case ErrorOption
 
-                Case 0 'Resume Next
+                Case ErrorOptionType.Ignore 'Resume Next
                     result = result & TGlobals.MarkUp("Resume Next", "", False)
 
-                Case 1 'Retry
+                Case ErrorOptionType.Retry
                     result &= TGlobals.MarkUp("Retry", "", False)
                     ' A RetryCount of 0 or less adds no count text; 1 reads "(Once)" and 3 reads
                     ' "(3 Times)".
@@ -81,10 +81,10 @@ Message:
                         result &= TGlobals.MarkUp($"(Pause For {RetryPauseFor}ms)", TGlobals.Theme.SyntaxColor.Param1, False)
                     End If
 
-                Case 2 'Goto
+                Case ErrorOptionType.GoToLabel
                     result &= TGlobals.MarkUp("Go To", "", False) & TGlobals.MarkUp(GotoLabel, TGlobals.Theme.SyntaxColor.Label, False)
 
-                Case 3 'Execute Automation
+                Case ErrorOptionType.ExecuteAutomation
                     ' Falls back to the ID when no name is set; PassToAutomationName must not be
                     ' Nothing because its Length is read.
                     result &= TGlobals.MarkUp("Execute Automation", "", False) & TGlobals.MarkUp(IIf(PassToAutomationName.Length > 0, PassToAutomationName, PassToAutomationID).ToString, TGlobals.Theme.SyntaxColor.Param1, False)

@@ -77,7 +77,7 @@ Public Class clsServerMessageStoreSummaryQuery
 				TrueFalse = "LIKE"
 				' ILIKE makes the match case-insensitive for this database type. Every other type
 				' uses plain LIKE.
-				If DatabaseType = 1001 Then
+				If DatabaseType = eDatabaseTypes.PostgreSQL Then
 					TrueFalse = "ILIKE"
 				End If
 
