@@ -118,8 +118,8 @@ Public Class clsDatabaseParameter
             Select Case Param.UniDbType
                 Case Devart.Data.Universal.UniDbType.BigInt, Devart.Data.Universal.UniDbType.Currency, Devart.Data.Universal.UniDbType.Decimal, Devart.Data.Universal.UniDbType.Double, Devart.Data.Universal.UniDbType.Int, Devart.Data.Universal.UniDbType.Single, Devart.Data.Universal.UniDbType.SmallInt, Devart.Data.Universal.UniDbType.TinyInt
                     If Param.UniDbType = Devart.Data.Universal.UniDbType.Currency OrElse Param.UniDbType = Devart.Data.Universal.UniDbType.Decimal OrElse Param.UniDbType = Devart.Data.Universal.UniDbType.Double OrElse Param.UniDbType = Devart.Data.Universal.UniDbType.Single Then
-                        If Me.Precision > 0 Then Param.Precision = CType(Me.Precision, Byte)
-                        If Me.Scale > 0 Then Param.Scale = CType(Me.Scale, Byte)
+                        If Me.Precision > 0 Then Param.Precision = Me.Precision
+                        If Me.Scale > 0 Then Param.Scale = Me.Scale
                     End If
 
                     ' Val reads leading numeric characters and stops at the first one it cannot

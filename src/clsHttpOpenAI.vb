@@ -648,7 +648,7 @@ Public Class clsHttpOpenAI
                 'constructing the user prompt object using JSON objects mimick's ChatGPT portal's UI
                 Dim jsonContentArray As New Chilkat.JsonArray
                 Dim objPrompt As New Chilkat.JsonObject
-                objPrompt.AddStringAt(-1, "type", CStr(If(blnSendingPDFFile = False, "text", "input_text"))) 'note "input_text"  more of a responses thing (?)
+                objPrompt.AddStringAt(-1, "type", If(blnSendingPDFFile = False, "text", "input_text")) 'note "input_text"  more of a responses thing (?)
                 objPrompt.AddStringAt(-1, "text", Prompt)
                 ' Order inside the user content differs: for a PDF the text part comes before the
                 ' file, and for an image the image part comes before the text.
@@ -671,7 +671,7 @@ Public Class clsHttpOpenAI
                 objMessage.AddStringAt(-1, "role", "user")
                 objMessage.AddArrayCopyAt(-1, "content", jsonContentArray)
                 jsonMessagesArray.AddObjectCopyAt(-1, objMessage)
-                objRequest.AddArrayCopyAt(-1, If(blnSendingPDFFile = False, "messages", "input").ToString, jsonMessagesArray)
+                objRequest.AddArrayCopyAt(-1, If(blnSendingPDFFile = False, "messages", "input"), jsonMessagesArray)
                 If Temperature > 0 And blnSendingPDFFile = False Then
                     'https://platform.openai.com/docs/api-reference/chat/create
                     'Basically true randomness requires high temperature value else the same responses are provided.

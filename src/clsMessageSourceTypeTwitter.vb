@@ -121,9 +121,9 @@ Public Class clsMessageSourceTypeTwitter
 					' user matches, name and username stay Nothing.
 					Dim usr = FindUser(ts.author_id)
 					If usr IsNot Nothing Then
-						Call DirectCast(usr, Chilkat.JsonObject).StringOf("username")
-						ts.name = DirectCast(usr, Chilkat.JsonObject).StringOf("name")
-						ts.username = DirectCast(usr, Chilkat.JsonObject).StringOf("username")
+						Call usr.StringOf("username")
+						ts.name = usr.StringOf("name")
+						ts.username = usr.StringOf("username")
 					End If
 					l.Add(ts)
 				End If
