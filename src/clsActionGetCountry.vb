@@ -84,8 +84,7 @@ Public Class clsActionGetCountry
     End Property
 
     Public Overrides Function ToString() As String
-        Dim JS As String = JsonConvert.SerializeObject(Me, TGlobals.JsonSettings)
-        Return JS
+        Return JsonConvert.SerializeObject(Me, TGlobals.JsonSettings)
     End Function
 
 End Class

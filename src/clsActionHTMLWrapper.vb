@@ -67,7 +67,6 @@ Public Class clsActionHTMLWrapper
         End Get
     End Property
     Overrides Function ToString() As String
-        Dim s As String = JsonConvert.SerializeObject(Me, JsonSettings)
-        Return s
+        Return JsonConvert.SerializeObject(Me, JsonSettings)
     End Function
 End Class

@@ -49,8 +49,7 @@ Public Class clsActionHTTPDownload
     End Function
 
     Overrides Function ToString() As String
-        Dim s As String = JsonConvert.SerializeObject(Me, JsonSettings)
-        Return s
+        Return JsonConvert.SerializeObject(Me, JsonSettings)
     End Function
 End Class
 
@@ -139,7 +138,6 @@ Public Class clsActionHTTPGet
         End Get
     End Property
     Overrides Function ToString() As String
-        Dim s As String = JsonConvert.SerializeObject(Me, JsonSettings)
-        Return s
+        Return JsonConvert.SerializeObject(Me, JsonSettings)
     End Function
 End Class

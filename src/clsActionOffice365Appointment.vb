@@ -89,8 +89,7 @@ Public Class clsActionOffice365Appointment
     End Property
 
     Public Overrides Function ToString() As String
-        Dim JS As String = JsonConvert.SerializeObject(Me, TGlobals.JsonSettings)
-        Return JS
+        Return JsonConvert.SerializeObject(Me, TGlobals.JsonSettings)
     End Function
 
 End Class

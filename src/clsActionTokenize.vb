@@ -89,8 +89,7 @@ Public Class clsActionTokenize
 
     Public Overrides Function ToString() As String
         ' Returns the JSON form, not the display summary.
-        Dim JS As String = JsonConvert.SerializeObject(Me, TGlobals.JsonSettings)
-        Return JS
+        Return JsonConvert.SerializeObject(Me, TGlobals.JsonSettings)
     End Function
 
 End Class
