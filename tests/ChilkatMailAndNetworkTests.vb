@@ -12,9 +12,9 @@ Imports Xunit
 ''' 127.0.0.1, bounce detection, the REST and HTTP clients against a local listener, and the local
 ''' secret store.
 ''' </summary>
-Public Class ChilkatPart2Tests
+Public Class ChilkatMailAndNetworkTests
 
-    Private Shared ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ChilkatPart2Tests")
+    Private Shared ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ChilkatMailAndNetworkTests")
 
     Shared Sub New()
         Directory.CreateDirectory(Folder)

@@ -7,7 +7,7 @@ Imports Xunit
 ''' callers: HTML to Markdown and text, JSON and CSV to HTML and Markdown, Azure form results, the legacy
 ''' XML reader, message lists and the designer-script settings.
 ''' </summary>
-Public Class ChilkatPart1Tests
+Public Class ChilkatDataFormatTests
 
     Private Const PageHtml As String =
         "<html><head><title>Guide</title></head><body>" &
