@@ -43,10 +43,10 @@ Public Class clsFieldReplacements
                 ' Encoding codes: 0 none, 1 HTML, 2 RTF, 3 JSON, 4 SQL. If several flags are
                 ' set the last test wins, so HtmlEncode plus JsonEncode gives 3.
                 Dim EncodeType As Integer
-                If HtmlEncode Then EncodeType = 1
-                If RftEncode Then EncodeType = 2
-                If JsonEncode Then EncodeType = 3
-                If SQLEncode Then EncodeType = 4
+                If HtmlEncode Then EncodeType = EncodeTextType.isHTML
+                If RftEncode Then EncodeType = EncodeTextType.isRTF
+                If JsonEncode Then EncodeType = EncodeTextType.isJSON
+                If SQLEncode Then EncodeType = EncodeTextType.isSQL
 
                 'plain text for msg_body
                 If data.Length < 13 Then
@@ -89,7 +89,7 @@ Public Class clsFieldReplacements
                         If data.IndexOf(strFieldName, StringComparison.OrdinalIgnoreCase) <> -1 Then
                             ' For JSON output, date values use the JSON date format instead of
                             ' the stored text.
-                            If EncodeType = 3 Then
+                            If EncodeType = EncodeTextType.isJSON Then
                                 If ThisItem.Value.ValueIsDate Then
                                     data = Replace(data, strFieldName, ThisItem.Value.DateValue.DateAndTimeStringJsonFormat, , , CompareMethod.Text)
                                 Else
@@ -537,13 +537,13 @@ Public Class clsFieldReplacements
                 ' Names are matched lower-case with their enclosing characters removed.
                 Select Case VarNameEnclosed.ToLower.RemoveEnclosings(ReplaceEncloseStart, ReplaceEncloseEnd)
                     Case "date"
-                        If EncodeType = 3 Then
+                        If EncodeType = EncodeTextType.isJSON Then
                             strValue = Now.DateAndTimeStringJsonFormat
                         Else
                             strValue = Now.ToShortDateString
                         End If
                     Case "dateyesterday"
-                        If EncodeType = 3 Then
+                        If EncodeType = EncodeTextType.isJSON Then
                             strValue = Now.AddDays(-1).DateAndTimeStringJsonFormat
                         Else
                             strValue = Now.AddDays(-1).ToShortDateString
@@ -555,13 +555,13 @@ Public Class clsFieldReplacements
                     Case "time"
                         strValue = Now.ToLongTimeString
                     Case "datetime", "now"
-                        If EncodeType = 3 Then
+                        If EncodeType = EncodeTextType.isJSON Then
                             strValue = Now.DateAndTimeStringJsonFormat
                         Else
                             strValue = $"{Now.ToShortDateString} {Now.ToLongTimeString}"
                         End If
                     Case "datetimeutc", "nowutc"
-                        If EncodeType = 3 Then
+                        If EncodeType = EncodeTextType.isJSON Then
                             strValue = Now.ToUniversalTime.DateAndTimeStringJsonFormat
                         Else
                             strValue = $"{Now.ToUniversalTime.ToShortDateString} {Now.ToUniversalTime.ToLongTimeString}"
