@@ -365,12 +365,12 @@ Public Class clsActionDateOps
                 ' Without a locale, parsing follows the current culture's date order.
                 If DateTime.TryParse(DateString, DateOutput) Then Return DateOutput Else Return Nothing
             Else
-                Dim GetCul As Globalization.CultureInfo = Globalization.CultureInfo.CreateSpecificCulture(Locale)
-                If GetCul IsNot Nothing Then
+                Dim Culture As Globalization.CultureInfo = Globalization.CultureInfo.CreateSpecificCulture(Locale)
+                If Culture IsNot Nothing Then
                     Dim DateOutput As DateTime
                     ' With DateTimeStyles.None, a string carrying an offset or "Z" is converted to
                     ' local time.
-                    If DateTime.TryParse(DateString, GetCul, Globalization.DateTimeStyles.None, DateOutput) Then Return DateOutput Else Return Nothing
+                    If DateTime.TryParse(DateString, Culture, Globalization.DateTimeStyles.None, DateOutput) Then Return DateOutput Else Return Nothing
                 Else
                     Dim DateOutput As DateTime
                     If DateTime.TryParse(DateString, DateOutput) Then Return DateOutput Else Return Nothing
@@ -389,13 +389,13 @@ Public Class clsActionDateOps
             ' A DateTime.MinValue input is formatted as the current time.
             If TheDate = Nothing Then TheDate = Now
 
-            Dim GetCul As Globalization.CultureInfo
+            Dim Culture As Globalization.CultureInfo
             If Locale.Length = 0 Then
-                GetCul = Globalization.CultureInfo.CurrentCulture
+                Culture = Globalization.CultureInfo.CurrentCulture
             Else
-                GetCul = Globalization.CultureInfo.CreateSpecificCulture(Locale)
+                Culture = Globalization.CultureInfo.CreateSpecificCulture(Locale)
             End If
-            If GetCul Is Nothing Then GetCul = Globalization.CultureInfo.CurrentCulture
+            If Culture Is Nothing Then Culture = Globalization.CultureInfo.CurrentCulture
 
             ' Only the named formats are matched case-insensitively. Case Else passes the original
             ' FormatString, so custom patterns keep their case, where "MM" means month and "mm"
@@ -405,21 +405,21 @@ Public Class clsActionDateOps
                 ' An empty format gives the general pattern, so Get Date with no format still
                 ' includes the time.
                 Case "", "general date/time", "general"
-                    Return TheDate.ToString("G", GetCul)
+                    Return TheDate.ToString("G", Culture)
                 Case "short date", "shortdate"
-                    Return TheDate.ToString("d", GetCul)
+                    Return TheDate.ToString("d", Culture)
                 Case "long date", "longdate"
-                    Return TheDate.ToString("D", GetCul)
+                    Return TheDate.ToString("D", Culture)
                 Case "short time", "shorttime"
-                    Return TheDate.ToString("t", GetCul)
+                    Return TheDate.ToString("t", Culture)
                 Case "long time", "longtime"
-                    Return TheDate.ToString("T", GetCul)
+                    Return TheDate.ToString("T", Culture)
                 Case "short date and time"
-                    Return TheDate.ToString("d", GetCul) & " " & TheDate.ToString("t", GetCul)
+                    Return TheDate.ToString("d", Culture) & " " & TheDate.ToString("t", Culture)
                 Case "long date and time"
-                    Return TheDate.ToString("D", GetCul) & " " & TheDate.ToString("T", GetCul)
+                    Return TheDate.ToString("D", Culture) & " " & TheDate.ToString("T", Culture)
 
-                ' "r" and "O" always use the invariant layout and ignore GetCul. "r" labels the
+                ' "r" and "O" always use the invariant layout and ignore Culture. "r" labels the
                 ' value GMT without converting it, so it only shows UTC when the Utc flag has
                 ' already converted the value.
                 Case "ddd, dd mmm yyyy hh:mm:ss gmt (rfc1123)", "ddd, dd mmm yyyy hh:mm:ss gmt", "rfc1123"
@@ -441,7 +441,7 @@ Public Class clsActionDateOps
                 Case Else
                     ' A pattern that .NET rejects raises FormatException, which makes the result
                     ' an empty string.
-                    Return TheDate.ToString(FormatString, GetCul)
+                    Return TheDate.ToString(FormatString, Culture)
 
             End Select
 
@@ -455,25 +455,25 @@ Public Class clsActionDateOps
 
         Try
 
-            Dim GetCul As Globalization.CultureInfo
+            Dim Culture As Globalization.CultureInfo
             If Locale.Length = 0 Then
-                GetCul = Globalization.CultureInfo.CurrentCulture
+                Culture = Globalization.CultureInfo.CurrentCulture
             Else
-                GetCul = Globalization.CultureInfo.CreateSpecificCulture(Locale)
+                Culture = Globalization.CultureInfo.CreateSpecificCulture(Locale)
             End If
-            If GetCul Is Nothing Then GetCul = Globalization.CultureInfo.CurrentCulture
+            If Culture Is Nothing Then Culture = Globalization.CultureInfo.CurrentCulture
 
             ' Date-oriented format names map to time output here, so "short date" gives the short
             ' time.
             Select Case FormatString.ToLower
                 Case "", "general date/time"
-                    Return TheDate.ToString("T", GetCul)
+                    Return TheDate.ToString("T", Culture)
                 Case "short date", "short time", "short date and time"
-                    Return TheDate.ToString("t", GetCul)
+                    Return TheDate.ToString("t", Culture)
                 Case "long date", "long time", "long date and time"
-                    Return TheDate.ToString("T", GetCul)
+                    Return TheDate.ToString("T", Culture)
                 Case Else
-                    Return TheDate.ToString(FormatString, GetCul)
+                    Return TheDate.ToString(FormatString, Culture)
             End Select
 
         Catch ex As Exception

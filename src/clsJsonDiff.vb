@@ -8,13 +8,13 @@ Public Class clsJsonDiff
     Default Public ReadOnly Property AutomationDiff(ByVal ThisAutomation As clsAutomation, ByVal PreviousAutomation As clsAutomation) As String
         Get
             Try
-                Dim json1 As String = ThisAutomation.ToStringCompressed()
-                Dim json2 As String = PreviousAutomation.ToStringCompressed()
-                If json2 <> json1 Then
+                Dim CurrentJson As String = ThisAutomation.ToStringCompressed()
+                Dim PreviousJson As String = PreviousAutomation.ToStringCompressed()
+                If PreviousJson <> CurrentJson Then
                     Dim Differ As JsonDiffPatch = New JsonDiffPatch()
                     ' The patch runs from the previous JSON to the current one, so unpatching the
                     ' current JSON with it gives back the previous version.
-                    Dim patch = Differ.Diff(json2, json1)
+                    Dim patch = Differ.Diff(PreviousJson, CurrentJson)
                     Return patch
                 Else
                     Return ""
