@@ -267,18 +267,18 @@ Public Class clsActionExtractField
         Get
             ' Any code outside 0 to 11 is shown as "String".
             Select Case Me.FieldType
-                Case 0 : Return "String"
-                Case 1 : Return "Number"
-                Case 2 : Return "Date"
-                Case 3 : Return "Time"
-                Case 4 : Return "DateTime"
-                Case 5 : Return "Text"
-                Case 6 : Return "Integer"
-                Case 7 : Return "Decimal"
-                Case 8 : Return "Boolean"
-                Case 9 : Return "SmallInt"
-                Case 10 : Return "Single"
-                Case 11 : Return "Double"
+                Case ExtractFieldType.TypeString : Return "String"
+                Case ExtractFieldType.TypeNumeric : Return "Number"
+                Case ExtractFieldType.TypeDate : Return "Date"
+                Case ExtractFieldType.TypeTime : Return "Time"
+                Case ExtractFieldType.TypeDateTime : Return "DateTime"
+                Case ExtractFieldType.TypeText : Return "Text"
+                Case ExtractFieldType.TypeInteger : Return "Integer"
+                Case ExtractFieldType.TypeDecimal : Return "Decimal"
+                Case ExtractFieldType.TypeBoolean : Return "Boolean"
+                Case ExtractFieldType.TypeSmallInt : Return "SmallInt"
+                Case ExtractFieldType.TypeSingle : Return "Single"
+                Case ExtractFieldType.TypeDouble : Return "Double"
                 Case Else : Return "String"
             End Select
         End Get
@@ -294,14 +294,14 @@ Public Class clsActionExtractField
         Get
             ' 0=String;1=Number;2=Date;3=Time;4=DateTime;5=Text;6=Integer;7=Decimal;8=Boolean;9=SmallInt;10=Single(float);11=Double
             Select Case Me.FieldType
-                Case 0, 5 : Return GetType(System.String)
-                Case 1, 7 : Return GetType(System.Decimal)
-                Case 2, 3, 4 : Return GetType(System.DateTime)
-                Case 6 : Return GetType(System.Int32)
-                Case 8 : Return GetType(System.Boolean)
-                Case 9 : Return GetType(System.Int16)
-                Case 10 : Return GetType(System.Single)
-                Case 11 : Return GetType(System.Double)
+                Case ExtractFieldType.TypeString, ExtractFieldType.TypeText : Return GetType(System.String)
+                Case ExtractFieldType.TypeNumeric, ExtractFieldType.TypeDecimal : Return GetType(System.Decimal)
+                Case ExtractFieldType.TypeDate, ExtractFieldType.TypeTime, ExtractFieldType.TypeDateTime : Return GetType(System.DateTime)
+                Case ExtractFieldType.TypeInteger : Return GetType(System.Int32)
+                Case ExtractFieldType.TypeBoolean : Return GetType(System.Boolean)
+                Case ExtractFieldType.TypeSmallInt : Return GetType(System.Int16)
+                Case ExtractFieldType.TypeSingle : Return GetType(System.Single)
+                Case ExtractFieldType.TypeDouble : Return GetType(System.Double)
                 Case Else : Return GetType(System.String)
             End Select
         End Get
