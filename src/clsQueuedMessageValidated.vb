@@ -64,12 +64,12 @@ Public Class clsQueuedMessageValidated
             If ThisResult.Variables IsNot Nothing AndAlso ThisResult.Variables.Count > 0 Then
                 ' The list must exist before Add. The lookup alone would just return Nothing.
                 If Me.Variables Is Nothing Then Me.Variables = New List(Of clsKeyValuePair)
-                For Each est In ThisResult.Variables
-                    Dim avar As clsKeyValuePair = Me.ExistingVariable(est.Name)
+                For Each ResultVariable In ThisResult.Variables
+                    Dim avar As clsKeyValuePair = Me.ExistingVariable(ResultVariable.Name)
                     If avar IsNot Nothing Then
-                        avar.Value = est.Value
+                        avar.Value = ResultVariable.Value
                     Else
-                        Dim nVar = New clsKeyValuePair(est.Name, est.Value)
+                        Dim nVar = New clsKeyValuePair(ResultVariable.Name, ResultVariable.Value)
                         Me.Variables.Add(nVar)
                     End If
                 Next
@@ -106,18 +106,18 @@ Public Class clsQueuedMessageValidated
                 ' A non-empty request replaces the whole ForEachList. An empty or missing one
                 ' leaves the current list unchanged.
                 Me.ForEachList = New List(Of clsMessageForEachHolder)
-                For Each est In ThisValidation.ForEachList
+                For Each RequestForEach In ThisValidation.ForEachList
                     Dim nfe = New clsMessageForEachHolder
-                    nfe.Count = est.Count
-                    nfe.ID = est.ID
-                    nfe.Iteration = est.Iteration
-                    nfe.Data = est.Data
-                    nfe.DataIsJson = est.DataIsJson
-                    nfe.DataJsonPath = est.DataJsonPath
+                    nfe.Count = RequestForEach.Count
+                    nfe.ID = RequestForEach.ID
+                    nfe.Iteration = RequestForEach.Iteration
+                    nfe.Data = RequestForEach.Data
+                    nfe.DataIsJson = RequestForEach.DataIsJson
+                    nfe.DataJsonPath = RequestForEach.DataJsonPath
                     ' Items are copied into the new holder's own List rather than sharing the
                     ' request's list object.
-                    For Each estI In est.List
-                        nfe.List.Add(estI)
+                    For Each ListItem In RequestForEach.List
+                        nfe.List.Add(ListItem)
                     Next
                     Me.ForEachList.Add(nfe)
                 Next
@@ -126,9 +126,9 @@ Public Class clsQueuedMessageValidated
                 If Me.Variables Is Nothing Then Me.Variables = New List(Of clsKeyValuePair)
                 ' Unlike SetSurveyFields, request variables are appended without checking for
                 ' duplicate names.
-                For Each est In ThisValidation.Variables
-                    Dim nfe = New clsKeyValuePair(est.Name, est.Value)
-                    Me.Variables.Add(est)
+                For Each RequestVariable In ThisValidation.Variables
+                    Dim nfe = New clsKeyValuePair(RequestVariable.Name, RequestVariable.Value)
+                    Me.Variables.Add(RequestVariable)
                 Next
             End If
         Catch
