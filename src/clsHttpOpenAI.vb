@@ -869,7 +869,7 @@ Public Class clsHttpOpenAI
                 End If
 
                 Dim objRequest As New Chilkat.JsonObject
-                Dim jsonMessagesArray As List(Of clsHttpOpenAIConversationMessage) = Nothing
+                Dim CachedMessages As List(Of clsHttpOpenAIConversationMessage) = Nothing
                 Dim sbContext As New Text.StringBuilder
 
                 objRequest.EmitCompact = False
@@ -883,9 +883,9 @@ Public Class clsHttpOpenAI
                 ' History comes from the cache for this ConversationId, sized against the model's
                 ' MaxTokens. Context entries and chat entries are both in this list and are split
                 ' by isContext below.
-                jsonMessagesArray = Cache(ConversationId, Provider.Model.MaxTokens)
+                CachedMessages = Cache(ConversationId, Provider.Model.MaxTokens)
 
-                Dim jsonMessagesArray2 As New Chilkat.JsonArray
+                Dim jsonMessagesArray As New Chilkat.JsonArray
 
                 ' This rewrites the SystemPrompt property itself. A system prompt that lacks the
                 ' word "json" gets nothing appended. One that contains it gets " Output Json
@@ -906,7 +906,7 @@ Public Class clsHttpOpenAI
                     Dim objJsonMessage As New Chilkat.JsonObject
                     objJsonMessage.AddStringAt(-1, "role", "system")
                     objJsonMessage.AddStringAt(-1, "content", SystemPrompt.Trim)
-                    jsonMessagesArray2.AddObjectCopyAt(-1, objJsonMessage)
+                    jsonMessagesArray.AddObjectCopyAt(-1, objJsonMessage)
                 End If
 
                 If JsonResponse AndAlso Provider.SupportsJsonResponse Then
@@ -918,9 +918,9 @@ Public Class clsHttpOpenAI
                 ' Message order matters: system prompt first, then one user message holding all
                 ' context articles, then earlier user and assistant turns, then the current prompt
                 ' last.
-                If jsonMessagesArray IsNot Nothing Then
+                If CachedMessages IsNot Nothing Then
                     'We dont send the Prompt and Response in this method as we apply the chat history (ConversationId) instead
-                    For Each oH As clsHttpOpenAIConversationMessage In jsonMessagesArray
+                    For Each oH As clsHttpOpenAIConversationMessage In CachedMessages
                         If oH.isContext AndAlso String.IsNullOrEmpty(oH.response) = False Then
                             If sbContext.Length = 0 Then
                                 sbContext.AppendLine()
@@ -936,21 +936,21 @@ Public Class clsHttpOpenAI
                         Dim objJsonMessage As New Chilkat.JsonObject
                         objJsonMessage.AddStringAt(-1, "role", "user")
                         objJsonMessage.AddStringAt(-1, "content", sbContext.ToString)
-                        jsonMessagesArray2.AddObjectCopyAt(-1, objJsonMessage)
+                        jsonMessagesArray.AddObjectCopyAt(-1, objJsonMessage)
                     End If
-                    For Each oH As clsHttpOpenAIConversationMessage In jsonMessagesArray
+                    For Each oH As clsHttpOpenAIConversationMessage In CachedMessages
                         If oH.isContext = False Then
                             If String.IsNullOrEmpty(oH.message) = False Then
                                 Dim objJsonMessage As New Chilkat.JsonObject
                                 objJsonMessage.AddStringAt(-1, "role", "user")
                                 objJsonMessage.AddStringAt(-1, "content", oH.message)
-                                jsonMessagesArray2.AddObjectCopyAt(-1, objJsonMessage)
+                                jsonMessagesArray.AddObjectCopyAt(-1, objJsonMessage)
                             End If
                             If String.IsNullOrEmpty(oH.response) = False Then
                                 Dim objJsonUsageResponse As New Chilkat.JsonObject
                                 objJsonUsageResponse.AddStringAt(-1, "role", "assistant")
                                 objJsonUsageResponse.AddStringAt(-1, "content", oH.response)
-                                jsonMessagesArray2.AddObjectCopyAt(-1, objJsonUsageResponse)
+                                jsonMessagesArray.AddObjectCopyAt(-1, objJsonUsageResponse)
                             End If
                         End If
                     Next
@@ -958,9 +958,9 @@ Public Class clsHttpOpenAI
                 Dim objJsonCurrentMessage As New Chilkat.JsonObject
                 objJsonCurrentMessage.AddStringAt(-1, "role", "user")
                 objJsonCurrentMessage.AddStringAt(-1, "content", Prompt.Trim)
-                jsonMessagesArray2.AddObjectCopyAt(-1, objJsonCurrentMessage)
+                jsonMessagesArray.AddObjectCopyAt(-1, objJsonCurrentMessage)
 
-                objRequest.AddArrayCopyAt(-1, "messages", jsonMessagesArray2)
+                objRequest.AddArrayCopyAt(-1, "messages", jsonMessagesArray)
 
                 ' A temperature of 0 or less is never sent, so the provider's default applies.
                 ' Optima never receives one. The invariant culture keeps a decimal point, so 0.7
