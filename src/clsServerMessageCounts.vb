@@ -62,7 +62,7 @@ Public Class clsServerMessageCounts
                 Dim i As clsServerMessageCountItem = Nothing
                 For Each i In Ids.Values
                     If i.AutomationId = AutomationId Then
-                        total += Interlocked.Read(i.Count)
+                        total += i.Count
                     End If
                 Next
                 Return total
@@ -84,7 +84,7 @@ Public Class clsServerMessageCounts
                     If i.AutomationId = AutomationId AndAlso Not String.IsNullOrEmpty(i.FolderId) AndAlso (All Or i.ChangedSinceStatsSent) Then
                         If dict Is Nothing Then dict = New Dictionary(Of String, Long)
                         If Not All Then i.StatsSent()
-                        dict.Add(i.FolderId, Interlocked.Read(i.Count))
+                        dict.Add(i.FolderId, i.Count)
                     End If
                 Next
                 Return dict
@@ -119,7 +119,7 @@ Public Class clsServerMessageCounts
             Dim i As clsServerMessageCountItem = Nothing
             If String.IsNullOrEmpty(FolderId) Then FolderId = ""
             If Ids.TryGetValue(AutomationId & FolderId, i) Then
-                Return Interlocked.Read(i.Count)
+                Return i.Count
             Else
                 Return 0
             End If
