@@ -212,7 +212,7 @@ Public Class clsDatabaseSchemaCreateStatementGenerator
 
                             columnALine.Append($"[{columnName}] {dataType}")
 
-                            If dataType = "varchar" OrElse dataType = "nvarchar" OrElse dataType = "char" OrElse dataType = "nchar" Then
+                            If dataType = "varchar" OrElse dataType = "nvarchar" OrElse dataType = "char" OrElse dataType = "nchar" OrElse dataType = "varbinary" OrElse dataType = "binary" Then
                                 Dim maxLength As Integer = CInt(reader("max_length"))
                                 ' max_length is in bytes, and the n-types use two bytes per
                                 ' character. For example, nvarchar(50) reports 100, which becomes
@@ -224,6 +224,9 @@ Public Class clsDatabaseSchemaCreateStatementGenerator
                                 columnALine.Append($"({IIf(maxLength = -1, "MAX", maxLength.ToString())})")
                             ElseIf dataType = "decimal" OrElse dataType = "numeric" Then
                                 columnALine.Append($"({reader("precision")},{reader("scale")})")
+                            ElseIf dataType = "datetime2" OrElse dataType = "time" OrElse dataType = "datetimeoffset" Then
+                                ' For these types the fractional-second precision is held in scale.
+                                columnALine.Append($"({reader("scale")})")
                             End If
 
                             ' The seed and increment are always written as 1,1; the source table's
@@ -304,7 +307,7 @@ Public Class clsDatabaseSchemaCreateStatementGenerator
                 JOIN sys.tables tb ON i.object_id = tb.object_id
                 JOIN sys.schemas s ON tb.schema_id = s.schema_id
             WHERE 
-                tb.name = @TableName AND s.name = @SchemaName AND i.is_primary_key = 0
+                tb.name = @TableName AND s.name = @SchemaName AND i.is_primary_key = 0 AND ic.is_included_column = 0
             ORDER BY i.name, ic.index_column_id"
 
                 ' Both dictionaries are keyed by index name. Uniqueness is recorded from the first
@@ -585,7 +588,7 @@ Public Class clsDatabaseSchemaCreateStatementGenerator
                 "JOIN pg_attribute a ON a.attrelid = t.oid AND a.attnum = ANY(ix.indkey) " &
                 "JOIN pg_namespace n ON n.oid = t.relnamespace " &
                 "WHERE t.relname = @table AND n.nspname = @schema AND NOT ix.indisprimary " &
-                "ORDER BY i.relname, a.attnum", conn)
+                "ORDER BY i.relname, array_position(ix.indkey::int2[], a.attnum)", conn)
                     getIndexesCmd.Parameters.Add("@table", tableName)
                     getIndexesCmd.Parameters.Add("@schema", schemaName)
 
@@ -857,8 +860,9 @@ Public Class clsDatabaseSchemaCreateStatementGenerator
                     autoIncColumn = col.ColumnName ' Track the auto-increment column
                 End If
 
-                ' Handle nullable and NOT NULL constraints
-                If Not col.AllowDBNull Then
+                ' Handle nullable and NOT NULL constraints; the auto-increment column becomes the
+                ' primary key, which cannot be NULL
+                If Not col.AllowDBNull OrElse col.AutoIncrement Then
                     columnDef.Append(" NOT NULL")
                 Else
                     columnDef.Append(" NULL")
@@ -922,8 +926,9 @@ Public Class clsDatabaseSchemaCreateStatementGenerator
                     autoIncColumn = col.ColumnName ' Track the auto-increment column
                 End If
 
-                ' Handle nullable and NOT NULL constraints
-                If Not col.AllowDBNull Then
+                ' Handle nullable and NOT NULL constraints; the auto-increment column becomes the
+                ' primary key, which cannot be NULL
+                If Not col.AllowDBNull OrElse col.AutoIncrement Then
                     columnDef.Append(" NOT NULL")
                 Else
                     columnDef.Append(" NULL")

@@ -151,6 +151,7 @@ Public Class DatabaseTests
     Public Sub CreateStatementScriptRebuildsTheLiveTable(db As DatabaseType, schemaName As String)
         CreateOrders(db)
         Execute(db, "ALTER TABLE orders ADD note VARCHAR(20) DEFAULT 'it''s'")
+        Execute(db, "CREATE INDEX ix_orders_date ON orders (order_date, amount)")
         Dim generator As New clsDatabaseSchemaCreateStatementGenerator With {.DBType = db, .ConnectionString = Connection(db).ConnectionStringWithProvider}
         Dim script As String = generator("orders", schemaName)
         Assert.Contains("CREATE UNIQUE INDEX", script)
@@ -161,6 +162,8 @@ Public Class DatabaseTests
         Dim orders = schema("orders")
         Assert.Equal({"id", "customer_name", "amount", "order_date", "note"}, orders.Columns.Select(Function(c) c.Name))
         Assert.Contains(orders.Indexes, Function(i) i.Unique AndAlso i.ColumnNames = "customer_name,order_date")
+        ' An index keeps its own column order, not the table's.
+        Assert.Contains(orders.Indexes, Function(i) i.ColumnNames = "order_date,amount")
         ' The string default comes back as it was.
         Execute(db, "INSERT INTO orders (id, customer_name) VALUES (7, @v0)", "Ann")
         Assert.Equal("it's", Execute(db, "SELECT note FROM orders WHERE customer_name = @v0", "Ann"))
@@ -175,8 +178,8 @@ Public Class DatabaseTests
         Execute(db, "DROP TABLE IF EXISTS items")
         Dim table As New DataTable("items")
         Dim id = table.Columns.Add("id", GetType(Integer))
+        ' The auto-increment key is left at the default AllowDBNull.
         id.AutoIncrement = True
-        id.AllowDBNull = False
         table.Columns.Add("name", GetType(String)).AllowDBNull = False
         table.Columns("name").MaxLength = 40
         table.Columns.Add("price", GetType(Decimal))
@@ -190,6 +193,10 @@ Public Class DatabaseTests
         ' The auto-increment key numbers the rows and the default fills the column left out.
         Assert.Equal(2L, Convert.ToInt64(Execute(db, "SELECT id FROM items WHERE name = @v0", "ink")))
         Assert.True(Convert.ToBoolean(Execute(db, "SELECT active FROM items WHERE name = @v0", "pen")))
+        ' The key is written NOT NULL, as SQL Server and MySQL need for a primary key.
+        generator.DBType = DatabaseType.SQLServer
+        Assert.Contains("[id] INT IDENTITY(1,1) NOT NULL", generator.CreateStatementFromDataTable(table))
+        If db = DatabaseType.MySQL Then Assert.Contains("AUTO_INCREMENT NOT NULL", script)
         ' A table without a name gives no script.
         Assert.Equal("", generator.CreateStatementFromDataTable(New DataTable()))
     End Sub
