@@ -456,7 +456,7 @@ Public Class clsHttpOpenAI
                                         intUsedPromptTokens = objJson.IntOf("usage.prompt_tokens")
                                     End If
                                     If objJson.HasMember("usage.total_tokens") Then
-                                        intUsedCompletionTokens = objJson.IntOf("usage.total_tokens")
+                                        intUsedTotalTokens = objJson.IntOf("usage.total_tokens")
                                     End If
                                     If objJson.HasMember("data") Then
                                         Dim ja As Chilkat.JsonArray
@@ -582,8 +582,8 @@ Public Class clsHttpOpenAI
                     If SystemPrompt.Length = 0 Then
                         SystemPrompt = "Output Json Only"
                     Else
-                        If SystemPrompt.ContainsCaseInsensitive("json") Then
-                            SystemPrompt.AppendToEndIfCharMissing(".")
+                        If Not SystemPrompt.ContainsCaseInsensitive("json") Then
+                            SystemPrompt = SystemPrompt.AppendToEndIfCharMissing(".")
                             SystemPrompt &= " Output Json Only."
                         End If
                     End If
@@ -668,6 +668,7 @@ Public Class clsHttpOpenAI
                     jsonContentArray.AddObjectCopyAt(-1, objImage)
                     jsonContentArray.AddObjectCopyAt(-1, objPrompt)
                 End If
+                objMessage = New Chilkat.JsonObject
                 objMessage.AddStringAt(-1, "role", "user")
                 objMessage.AddArrayCopyAt(-1, "content", jsonContentArray)
                 jsonMessagesArray.AddObjectCopyAt(-1, objMessage)
@@ -678,8 +679,8 @@ Public Class clsHttpOpenAI
                     objRequest.AddNumberAt(-1, "temperature", CDbl(Temperature).ToString(System.Globalization.CultureInfo.InvariantCulture))
                 End If
 
-                ' The format goes under "text.format", the Responses layout, even when the request
-                ' is sent to the chat completions endpoint for an image.
+                ' The format goes under "text.format" in the Responses layout used for a PDF, and
+                ' under "response_format" for the chat completions endpoint used for an image.
                 If JsonResponse AndAlso Provider.SupportsJsonResponse Then
                     Dim objFormatType As New Chilkat.JsonObject
                     objFormatType.AddStringAt(-1, "type", "json_object")
@@ -687,7 +688,11 @@ Public Class clsHttpOpenAI
                     Dim objTextType As New Chilkat.JsonObject
                     objTextType.AddObjectCopyAt(-1, "format", objFormatType)
 
-                    objRequest.AppendObjectCopy("text", objTextType)
+                    If blnSendingPDFFile Then
+                        objRequest.AppendObjectCopy("text", objTextType)
+                    Else
+                        objRequest.AddObjectCopyAt(-1, "response_format", objFormatType)
+                    End If
                 End If
 
                 Dim strReturn As String = ""
@@ -887,15 +892,14 @@ Public Class clsHttpOpenAI
 
                 Dim jsonMessagesArray As New Chilkat.JsonArray
 
-                ' This rewrites the SystemPrompt property itself. A system prompt that lacks the
-                ' word "json" gets nothing appended. One that contains it gets " Output Json
-                ' Only." added again on every call on the same instance.
+                ' This rewrites the SystemPrompt property itself: a system prompt that lacks the
+                ' word "json" gets " Output Json Only." once.
                 If JsonResponse Then
                     If SystemPrompt.Length = 0 Then
                         SystemPrompt = "Output Json Only"
                     Else
-                        If SystemPrompt.ContainsCaseInsensitive("json") Then
-                            SystemPrompt.AppendToEndIfCharMissing(".")
+                        If Not SystemPrompt.ContainsCaseInsensitive("json") Then
+                            SystemPrompt = SystemPrompt.AppendToEndIfCharMissing(".")
                             SystemPrompt &= " Output Json Only."
                         End If
                     End If

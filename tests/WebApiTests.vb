@@ -62,6 +62,12 @@ Public Class WebApiTests
         Assert.True(ai.LastUsagePromptTokens > 0 AndAlso ai.LastUsageCompletionTokens > 0)
         Assert.Equal("When does the office open?", ai.LastQuestion)
         Assert.Equal("The office opens at 9am on weekdays.", ai.LastResponse)
+        ' Asked for JSON, a system prompt without the word gets the instruction once, however often it is sent.
+        ai.JsonResponse = True
+        ai.SystemPrompt = "Be brief"
+        Assert.NotEmpty(ai.Completion())
+        Assert.NotEmpty(ai.Completion())
+        Assert.Equal("Be brief. Output Json Only.", ai.SystemPrompt)
     End Sub
 
     <Fact>
@@ -91,6 +97,12 @@ Public Class WebApiTests
             ai.PromptFile = Path.Combine(folder, "photo.png")
             Assert.Equal("Describe the picture", ai.CompletionWithFile())
             Assert.Contains(Server.Requests, Function(r) r = "POST /v1/chat/completions")
+            ' Asked for JSON, the image request carries the chat endpoint's response_format.
+            ai.JsonResponse = True
+            ai.PromptFile = Path.Combine(folder, "photo.png")
+            Assert.Equal("{""answer"":""Describe the picture""}", ai.CompletionWithFile())
+            ai.JsonResponse = False
+            ai.SystemPrompt = ""
 
             IO.File.WriteAllText(Path.Combine(folder, "invoice.pdf"), "%PDF-1.4" & vbLf & "%%EOF")
             ai.Prompt = "Summarise the invoice"
@@ -111,6 +123,8 @@ Public Class WebApiTests
         Dim ai = OpenAI(True)
         Dim first As String = ai.GetEmbeddings("invoice payment overdue")
         Dim a = ai.LastEmbeddingVectors
+        ' An embedding uses no completion tokens.
+        Assert.Equal(0, ai.LastUsageCompletionTokens)
         Assert.NotNull(ai.GetEmbeddings("overdue invoice payment reminder"))
         Dim b = ai.LastEmbeddingVectors
         Assert.NotNull(ai.GetEmbeddings("holiday weather forecast"))

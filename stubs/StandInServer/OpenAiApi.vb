@@ -3,7 +3,8 @@
 ' OptimaGPT's optima/v1/capabilities and optima/v1/models. No model runs here; answers are computed
 ' from the request:
 ' - a chat answer is the sentence (without surrounding quotes) of the system and earlier messages
-'   that shares most words with the last user message, else that message repeated; asked for JSON it is wrapped as {"answer": ...};
+'   that shares most words with the last user message, else that message repeated; asked for JSON (chat's response_format,
+'   the responses layout's text.format) it is wrapped as {"answer": ...};
 ' - an embedding is the text's words hashed into a normalised vector (shared words, similar vectors);
 ' - moderation flags the categories whose words (Categories) occur in the input;
 ' - usage counts a token per 4 characters.
@@ -97,7 +98,7 @@ Namespace StandIn
             Dim question = If(lastUser?.Item2, "")
             Dim answer = BestSentence(question, texts.Where(Function(t) t IsNot lastUser).Select(Function(t) t.Item2))
             If answer.Length = 0 Then answer = question
-            Dim format = CStr(If(x.Json.SelectToken("response_format.type"), x.Json.SelectToken("text.format.type")))
+            Dim format = CStr(x.Json.SelectToken(If(responsesLayout, "text.format.type", "response_format.type")))
             If format = "json_object" Then answer = New JObject From {{"answer", answer}}.ToString(Newtonsoft.Json.Formatting.None)
             Dim promptTokens = Tokens(String.Concat(texts.Select(Function(t) t.Item2)))
             Dim completionTokens = Tokens(answer)
