@@ -178,7 +178,7 @@ Public Class clsCosmos
                     Return Nothing
                 End If
                 Dim rest As Rest = CreateRest(GenerateMasterKeyAuthorizationSignature("GET",
-                                                                                       $"dbs/{DatabaseName.ToLowerInvariant}",
+                                                                                       $"dbs/{DatabaseName}",
                                                                                        "colls", masterKey, "master",
                                                                                        "1.0"))
                 If rest Is Nothing Then
@@ -230,7 +230,7 @@ Public Class clsCosmos
                 End If
 
                 Dim rest As Rest = CreateRest(GenerateMasterKeyAuthorizationSignature("GET",
-                                                                                       $"dbs/{DatabaseName.ToLowerInvariant}/colls/{ContainerName.ToLowerInvariant}",
+                                                                                       $"dbs/{DatabaseName}/colls/{ContainerName}",
                                                                                        "colls", masterKey, "master",
                                                                                        "1.0"))
                 If rest Is Nothing Then
@@ -264,7 +264,7 @@ Public Class clsCosmos
             End If
 
             Dim rest As Rest = CreateRest(GenerateMasterKeyAuthorizationSignature("POST",
-                                                                                   $"dbs/{DatabaseName.ToLowerInvariant}",
+                                                                                   $"dbs/{DatabaseName}",
                                                                                    "colls", masterKey, "master",
                                                                                    "1.0"), True)
             If rest Is Nothing Then
@@ -345,7 +345,7 @@ Public Class clsCosmos
             End If
 
             Dim rest As Rest = CreateRest(GenerateMasterKeyAuthorizationSignature("POST",
-                                                                                   $"dbs/{DatabaseName.ToLowerInvariant}/colls/{ContainerName.ToLowerInvariant}",
+                                                                                   $"dbs/{DatabaseName}/colls/{ContainerName}",
                                                                                    "docs", masterKey, "master",
                                                                                    "1.0"), True)
             If rest Is Nothing Then

@@ -226,7 +226,8 @@ Public Class WebApiTests
     Public Sub CosmosStoresAndQueriesDocuments()
         Dim key = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("stand-in-cosmos-key"))
         Dim cosmos As New clsCosmos(StandInServerFixture.CosmosAccount, key)
-        Dim db = "orders" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        ' The signed resource link keeps the names' case.
+        Dim db = "Orders" & Guid.NewGuid().ToString("N").Substring(0, 6)
         Assert.False(cosmos(db))
         Assert.Equal(db, cosmos.CreateDatabase(db))
         Assert.True(cosmos(db))
@@ -234,20 +235,20 @@ Public Class WebApiTests
         Assert.Equal("", cosmos.CreateDatabase(db))
         Assert.Equal("Conflict", cosmos.LastError)
 
-        Assert.Equal("items", cosmos.CreateContainer(db, "items", "region"))
-        Assert.True(cosmos.ContainerExists(db, "items"))
-        Assert.Equal({"items"}, cosmos.GetContainers(db))
-        Dim link = cosmos.Upsert(db, "items", "region", "{""region"":""north"",""qty"":2}")
-        Assert.StartsWith($"https://{StandInServerFixture.CosmosAccount}.documents.azure.com/dbs/{db}/colls/items/docs/", link)
-        cosmos.Upsert(db, "items", "region", "{""id"":""a1"",""region"":""south"",""qty"":5}")
+        Assert.Equal("Items", cosmos.CreateContainer(db, "Items", "region"))
+        Assert.True(cosmos.ContainerExists(db, "Items"))
+        Assert.Equal({"Items"}, cosmos.GetContainers(db))
+        Dim link = cosmos.Upsert(db, "Items", "region", "{""region"":""north"",""qty"":2}")
+        Assert.StartsWith($"https://{StandInServerFixture.CosmosAccount}.documents.azure.com/dbs/{db}/colls/Items/docs/", link)
+        cosmos.Upsert(db, "Items", "region", "{""id"":""a1"",""region"":""south"",""qty"":5}")
         ' Upserting a stored id replaces the document (200) and still returns its link.
-        Assert.StartsWith($"https://{StandInServerFixture.CosmosAccount}.documents.azure.com/dbs/{db}/colls/items/docs/", cosmos.Upsert(db, "items", "region", "{""id"":""a1"",""region"":""south"",""qty"":7}"))
+        Assert.StartsWith($"https://{StandInServerFixture.CosmosAccount}.documents.azure.com/dbs/{db}/colls/Items/docs/", cosmos.Upsert(db, "Items", "region", "{""id"":""a1"",""region"":""south"",""qty"":7}"))
 
-        Dim found = cosmos.Query(db, "items", "SELECT * FROM c WHERE c.region = @region", New List(Of clsKeyValuePair) From {New clsKeyValuePair("@region", "south")})
+        Dim found = cosmos.Query(db, "Items", "SELECT * FROM c WHERE c.region = @region", New List(Of clsKeyValuePair) From {New clsKeyValuePair("@region", "south")})
         Assert.Equal("1", found.Name)
         Assert.Contains("""id"": ""a1""", found.Value)
         Assert.Contains("""qty"": 7", found.Value)
-        Assert.Equal("2", cosmos.Query(db, "items", "SELECT * FROM c", Nothing).Name)
+        Assert.Equal("2", cosmos.Query(db, "Items", "SELECT * FROM c", Nothing).Name)
     End Sub
 
     <Fact>

@@ -1,6 +1,7 @@
 ' Stand-in for Azure Cosmos DB's REST API (dbs, colls, docs): databases, containers and JSON documents
 ' kept in memory for the life of the server. Documents are created (201), upserted (201 new, 200
 ' replaced) and queried with "SELECT * FROM c [WHERE c.field = value|@param [AND ...]]".
+' Each request must carry a master-key signature made with AccountKey.
 Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json.Linq
 
@@ -14,9 +15,13 @@ Namespace StandIn
         Private Shared ReadOnly SelectAll As New Regex("^\s*SELECT\s+\*\s+FROM\s+(\w+)(?:\s+WHERE\s+(.+))?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Private Shared ReadOnly Condition As New Regex("^\s*(\w+)\.(\w+)\s*=\s*(@\w+|'[^']*'|""[^""]*""|-?[\d.]+|true|false)\s*$", RegexOptions.IgnoreCase)
 
+        ' The account key (base64) that requests are signed with.
+        Private Shared ReadOnly AccountKey As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("stand-in-cosmos-key"))
+
         Friend Overrides Function Handle(x As Exchange) As Boolean
             If Not x.Path.StartsWith("/dbs", StringComparison.Ordinal) Then Return False
             Dim parts = x.Path.Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
+            If Not Signed(x, parts) Then Return Fail(x, 401, "Unauthorized", "The input authorization token can't serve the request.")
             SyncLock databases
                 Select Case parts.Length
                     Case 1
@@ -108,6 +113,17 @@ Namespace StandIn
                 Next
             End If
             Return documents.Where(Function(d) tests.All(Function(t) d(t.Item1) IsNot Nothing AndAlso JToken.DeepEquals(d(t.Item1), t.Item2))).Select(Function(d) CType(d.DeepClone(), JObject)).ToList()
+        End Function
+
+        ' Whether the Authorization header signs this request: verb, resource type, resource link in the
+        ' path's own case and the x-ms-date header, each on its own line.
+        Private Shared Function Signed(x As Exchange, parts As String()) As Boolean
+            Dim linkParts = If(parts.Length Mod 2 = 1, parts.Length - 1, parts.Length)
+            Dim payload = String.Join(vbLf, x.Method.ToLowerInvariant(), parts(If(parts.Length Mod 2 = 1, parts.Length - 1, parts.Length - 2)),
+                                      String.Join("/", parts.Take(linkParts)), x.Header("x-ms-date").ToLowerInvariant(), "", "")
+            Using hmac As New Security.Cryptography.HMACSHA256(Convert.FromBase64String(AccountKey))
+                Return Uri.UnescapeDataString(x.Header("Authorization")) = "type=master&ver=1.0&sig=" & Convert.ToBase64String(hmac.ComputeHash(Text.Encoding.UTF8.GetBytes(payload)))
+            End Using
         End Function
 
         Private Shared Function Resource(id As String, self As String) As JObject
