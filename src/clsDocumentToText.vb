@@ -129,9 +129,7 @@ Public Class clsDocumentToText
                     MessageAppend.AppendText = True
                     MessageAppend.DropAttachmentsAfter = False
                     MessageAppend.ForKnowledgeBase = Settings.ForKnowledgeBase
-                    ' ASCII decoding turns any byte above 0x7F into "?", so this path relies on
-                    ' 7-bit MIME.
-                    MessageAppend.Mime = Encoding.ASCII.GetString(Settings.InputContent)
+                    MessageAppend.Mime = Encoding.UTF8.GetString(Settings.InputContent)
                     Settings.OutputText = MessageAppend.PlainTextBody
                     Settings.OutputSubject = MessageAppend.Subject
                     MessageAppend.CleanUp()

@@ -111,7 +111,8 @@ Public Class DocumentTests
             Tuple.Create("a.csv", Encoding.UTF8.GetBytes("name,qty" & vbCrLf & "fig,3"), "fig,3"),
             Tuple.Create("a.txt", Encoding.UTF8.GetBytes("plain words"), "plain words"),
             Tuple.Create("a.md", Encoding.UTF8.GetBytes("# Title" & vbLf & vbLf & "Some **bold** words"), "bold"),
-            Tuple.Create("a.eml", Encoding.ASCII.GetBytes(Mime()), "Attached delivery notes")}
+            Tuple.Create("a.eml", Encoding.ASCII.GetBytes(Mime()), "Attached delivery notes"),
+            Tuple.Create("b.eml", Encoding.UTF8.GetBytes("Subject: Café" & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf & "Content-Transfer-Encoding: 8bit" & vbCrLf & vbCrLf & "Crème brûlée for two"), "Crème brûlée")}
         For Each Item In Cases
             Dim Result = ToText(Item.Item1, Item.Item2)
             Assert.True(Result.Success, $"{Item.Item1}: {Result.ErrorMessage}")
