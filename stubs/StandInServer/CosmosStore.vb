@@ -118,9 +118,9 @@ Namespace StandIn
         ' Whether the Authorization header signs this request: verb, resource type, resource link in the
         ' path's own case and the x-ms-date header, each on its own line.
         Private Shared Function Signed(x As Exchange, parts As String()) As Boolean
-            Dim linkParts = If(parts.Length Mod 2 = 1, parts.Length - 1, parts.Length)
-            Dim payload = String.Join(vbLf, x.Method.ToLowerInvariant(), parts(If(parts.Length Mod 2 = 1, parts.Length - 1, parts.Length - 2)),
-                                      String.Join("/", parts.Take(linkParts)), x.Header("x-ms-date").ToLowerInvariant(), "", "")
+            ' The type is the last type segment (dbs, colls, docs); a path ending in a type signs its parent's link.
+            Dim payload = String.Join(vbLf, x.Method.ToLowerInvariant(), parts(((parts.Length - 1) \ 2) * 2),
+                                      String.Join("/", parts.Take(parts.Length - parts.Length Mod 2)), x.Header("x-ms-date").ToLowerInvariant(), "", "")
             Using hmac As New Security.Cryptography.HMACSHA256(Convert.FromBase64String(AccountKey))
                 Return Uri.UnescapeDataString(x.Header("Authorization")) = "type=master&ver=1.0&sig=" & Convert.ToBase64String(hmac.ComputeHash(Text.Encoding.UTF8.GetBytes(payload)))
             End Using
