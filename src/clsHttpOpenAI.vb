@@ -685,10 +685,9 @@ Public Class clsHttpOpenAI
                     Dim objFormatType As New Chilkat.JsonObject
                     objFormatType.AddStringAt(-1, "type", "json_object")
 
-                    Dim objTextType As New Chilkat.JsonObject
-                    objTextType.AddObjectCopyAt(-1, "format", objFormatType)
-
                     If blnSendingPDFFile Then
+                        Dim objTextType As New Chilkat.JsonObject
+                        objTextType.AddObjectCopyAt(-1, "format", objFormatType)
                         objRequest.AppendObjectCopy("text", objTextType)
                     Else
                         objRequest.AddObjectCopyAt(-1, "response_format", objFormatType)
